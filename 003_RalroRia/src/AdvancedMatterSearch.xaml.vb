@@ -1,0 +1,205 @@
+Imports EvlavelData
+Imports System.Windows.Input
+
+Partial Public Class MatterSearchControl
+    Inherits System.Windows.Controls.UserControl
+
+    Friend WithEvents AdvancedMatterSearchFmw As MatterSearchControl
+
+    Friend WithEvents gMain As System.Windows.Controls.Grid
+
+    Friend WithEvents gBody As System.Windows.Controls.Grid
+
+    Friend WithEvents lblUserPrompt1 As System.Windows.Controls.Label
+
+    Friend WithEvents lblUserPrompt2 As System.Windows.Controls.Label
+
+    Friend WithEvents lblUserPrompt3 As System.Windows.Controls.Label
+
+    Friend WithEvents lblYourRef As System.Windows.Controls.Label
+
+    Friend WithEvents grdMatterChoices As System.Windows.Controls.Grid
+
+    Friend WithEvents RAD_CasesRecent As System.Windows.Controls.RadioButton
+
+    Friend WithEvents RAD_CasesOpen As System.Windows.Controls.RadioButton
+
+    Friend WithEvents RAD_CasesClosed As System.Windows.Controls.RadioButton
+
+    Friend WithEvents gMatterSelection As System.Windows.Controls.Grid
+
+    Friend WithEvents txtSearch As System.Windows.Controls.TextBox
+
+    Friend WithEvents btnSearch As System.Windows.Controls.Button
+
+    Friend WithEvents btnReset As System.Windows.Controls.Button
+
+    Friend WithEvents btnExpand As System.Windows.Controls.Button
+
+    Friend WithEvents grdExtraOptions As System.Windows.Controls.Grid
+
+    Friend WithEvents lblSearch_Copy1 As System.Windows.Controls.TextBlock
+
+    Friend WithEvents CBX_ClientName As System.Windows.Controls.CheckBox
+
+    Friend WithEvents CBX_CaseDesc As System.Windows.Controls.CheckBox
+
+    Friend WithEvents CBX_ClientAddress As System.Windows.Controls.CheckBox
+
+    Friend WithEvents CBX_ClientEmail As System.Windows.Controls.CheckBox
+
+    Friend WithEvents CBX_CaseCode As System.Windows.Controls.CheckBox
+
+    Friend WithEvents CBX_OldRef As System.Windows.Controls.CheckBox
+
+    Friend WithEvents CBX_User1 As System.Windows.Controls.CheckBox
+
+    Friend WithEvents lblAndOrClientName As System.Windows.Controls.TextBlock
+
+    Friend WithEvents txtAndOrClientName As System.Windows.Controls.TextBox
+
+    Friend WithEvents lblAndOrUser1 As System.Windows.Controls.TextBlock
+
+    Friend WithEvents txtAndOrUser1 As System.Windows.Controls.TextBox
+
+    Friend WithEvents lblAndOrCaseDesc As System.Windows.Controls.TextBlock
+
+    Friend WithEvents rAndOrCaseDescMatterLabel As System.Windows.Documents.Run
+
+    Friend WithEvents txtAndOrCaseDesc As System.Windows.Controls.TextBox
+
+    Friend WithEvents lblAndOrUser2 As System.Windows.Controls.TextBlock
+
+    Friend WithEvents txtAndOrUser2 As System.Windows.Controls.TextBox
+
+    Friend WithEvents lblAndOrClientAddress As System.Windows.Controls.TextBlock
+
+    Friend WithEvents txtAndOrClientAddress As System.Windows.Controls.TextBox
+
+    Friend WithEvents lblAndOrUser3 As System.Windows.Controls.TextBlock
+
+    Friend WithEvents iDocFolderTreePinSet As System.Windows.Controls.Image
+
+    Friend WithEvents iDocFolderTreeUnPin As System.Windows.Controls.Image
+
+    ''' <summary>
+    ''' The timer is Shared WithEvents so the Shared Tick handler below can attach to it with
+    ''' Handles.
+    ''' </summary>
+    Private Shared WithEvents mdtFillMatterList As System.Windows.Forms.Timer
+
+    ''' <summary>
+    ''' Clicking the pin image shows the unpin image and hides this one, so only one of the pair is
+    ''' ever visible after a click.
+    ''' </summary>
+    Private Sub iDocFolderTreePinSet_MouseLeftButtonUp(sender As Object, e As MouseButtonEventArgs) Handles iDocFolderTreePinSet.MouseLeftButtonUp
+        Me.iDocFolderTreeUnPin.Visibility = Windows.Visibility.Visible
+        Me.iDocFolderTreePinSet.Visibility = Windows.Visibility.Collapsed
+        ' Passing a String to SetValue stores a plain string value. The setting is read back as
+        ' the text "True" or "False".
+        Globals.GetAdvancedMatterSearchRegistryKey.SetValue("PinDocFolders", "True") ' note don't want to write REG_EXPAND_SZ
+        ' Although this is written through Me, the field is Shared, so pinning applies to all
+        ' instances.
+        Me.mbPinDocFolders = True
+    End Sub
+
+    ''' <summary>
+    ''' This is the mirror of the pin handler. It restores the pin image and stores "False".
+    ''' </summary>
+    Private Sub iDocFolderTreeUnPin_MouseLeftButtonUp(sender As Object, e As MouseButtonEventArgs) Handles iDocFolderTreeUnPin.MouseLeftButtonUp
+        Me.iDocFolderTreePinSet.Visibility = Windows.Visibility.Visible
+        Me.iDocFolderTreeUnPin.Visibility = Windows.Visibility.Collapsed
+        Globals.GetAdvancedMatterSearchRegistryKey.SetValue("PinDocFolders", "False") ' note don't want to write REG_EXPAND_SZ
+        Me.mbPinDocFolders = False
+    End Sub
+
+#Region "Timers"
+
+    ''' <summary>
+    ''' The timer is used as a one-shot. It is stopped, disposed and set to Nothing on the first
+    ''' tick, so the list is filled once per scheduling. Each call has its own Try so that a failing
+    ''' Stop cannot skip the Dispose.
+    ''' </summary>
+    Private Shared Sub mdtFillMatterList_Tick(ByVal sender As Object, ByVal e As System.EventArgs) Handles mdtFillMatterList.Tick
+        If Not mdtFillMatterList Is Nothing Then
+            Try
+                mdtFillMatterList.Stop()
+            Catch
+            End Try
+            Try
+                mdtFillMatterList.Dispose()
+            Catch
+            End Try
+            ' Clearing the shared field means any later scheduling has to create a new timer, and
+            ' the Nothing check above stays valid.
+            mdtFillMatterList = Nothing
+        End If
+        ' want here to allow time for the StoreTiles Timer to fire first
+
+        MatterSearchControl.mbFirstTimeFillMatterList = False
+
+        ' This uses whatever SQL was last stored in the shared field, so the value set before the
+        ' timer started is the one that is run.
+        ThreadedData.FillMatterList(msMatterListSQL)
+    End Sub
+#End Region
+
+    Public ReadOnly Property MatterLabel() As String
+        Get
+            Return Globals.MatterLabel
+        End Get
+    End Property
+
+    Public ReadOnly Property ClientLabel() As String
+        Get
+            Return Globals.ClientLabel
+        End Get
+    End Property
+
+    Public ReadOnly Property ClientNameLabel() As String
+        Get
+            ' This is built from the configurable client label. For example, a label of "Client"
+            ' gives "Client Name".
+            Return Globals.ClientLabel + " Name"
+        End Get
+    End Property
+
+    Public ReadOnly Property ClientAddressLabel() As String
+        Get
+            Return Globals.ClientLabel + " Address"
+        End Get
+    End Property
+
+    Public ReadOnly Property ClientEmailLabel() As String
+        Get
+            Return Globals.ClientLabel + " Email"
+        End Get
+    End Property
+
+    ' tooltips added 08.02.05
+    Public ReadOnly Property AlwaysExpandTooltip() As String
+        Get
+            AlwaysExpandTooltip = "Always show the advanced " + Globals.MatterLabel + " search options immediately when a " + Globals.MatterLabel + " code was found in the Subject"
+        End Get
+    End Property
+
+    Public ReadOnly Property AcceptTooltip() As String
+        Get
+            ' Doubled quotes produce a literal quote mark, and the two vbNewLines leave a blank
+            ' line in the tooltip.
+            AcceptTooltip = "Assign this e-mail to the " + Globals.MatterLabel + " that was found in the Subject Line." _
+                + vbNewLine + vbNewLine _
+                 + "Click ""Change""; to pick a different " + Globals.MatterLabel + vbNewLine + "or to change how you Save the email."
+
+        End Get
+    End Property
+
+    Public ReadOnly Property ChangeTooltip() As String
+        Get
+            ChangeTooltip = "Expands this dialog to show the " + Globals.MatterLabel + " list," + vbNewLine + _
+                    "and/or lets you choose whether to ""Save"" or ""save with options"""
+
+        End Get
+    End Property
+
+End Class
