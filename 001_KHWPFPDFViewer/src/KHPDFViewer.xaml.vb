@@ -843,7 +843,7 @@ Public Class KHPDFViewer
         btnNext.IsEnabled = True
 
         rPage.Text = "1"
-        rPages.Text = mnPages.ToString
+        rPages.Text = "/" & mnPages.ToString
 
         tbPage.Visibility = Windows.Visibility.Visible
     End Sub
@@ -1044,7 +1044,7 @@ Public Class KHPDFViewer
     Public Sub New()
         InitializeComponent()
         Try
-            m_oME = Window.GetWindow(Me)
+            AddHandler Loaded, Sub() m_oME = Window.GetWindow(Me)
         Catch
         End Try
     End Sub
