@@ -28,27 +28,11 @@ Partial Public Class MatterSearchControl
 
 #Region " Declarations "
 
-    Public Event ItemNavigated As ItemNavigatedEventHandler
-    Private WithEvents moMatterDoubleclicked As System.Windows.Forms.Timer
-    Public Event ItemSelected As ItemSelectedEventHandler
-
-    Public Event DocFoldersSelected As DocFoldersSelectedEventHandler
-
     Private mbShowOpenClosedOptions As Boolean = True
     Dim msSearch As String = ""
 
     Dim mbSearchCleared As Boolean = False
 
-    Dim mnMatterCodeWidth As Integer = 0
-
-    Private UCW As UCWinControls = New UCWinControls
-
-    Public mbUseDocFolders As Boolean = False
-
-    ''' <summary>
-    ''' Key is the design-time column index. It is filled once in the constructor.
-    ''' </summary>
-    Private moMatterGridColumnsOriginalOrder As Dictionary(Of Integer, GridViewColumn)
 #End Region ' Declarations 
 
 #Region "Events"
@@ -465,8 +449,8 @@ Partial Public Class MatterSearchControl
     ''' rows.
     ''' </summary>
     Private Sub lvMatters_SelectionChanged(sender As Object, e As SelectionChangedEventArgs) Handles lvMatters.SelectionChanged
-        gMatterSelection.RowDefinitions(2).Height = New GridLength(1, GridUnitType.Star)
-        gMatterSelection.RowDefinitions(3).Height = GridLength.Auto
+        gMatterSelection.RowDefinitions(0).Height = New GridLength(1, GridUnitType.Star)
+        gMatterSelection.RowDefinitions(1).Height = GridLength.Auto
         gdfControl.Visibility = Visibility.Collapsed
         moMultiSelectDocFolders = Nothing
         dfControl.Clear()

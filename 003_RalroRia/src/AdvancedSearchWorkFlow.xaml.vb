@@ -19,7 +19,6 @@ Partial Public Class MatterSearchControl
     ''' </summary>
     Public Shared Property msCurrentHandler As String
 
-    Dim mbShowOpenClosedOptions As Boolean
     Dim mbStartExpanded As Boolean
     Private WithEvents mdtDelayedListMatters As System.Windows.Forms.Timer
     Private Shared mbFirstTimeFillMatterList As Boolean = True
@@ -32,7 +31,7 @@ Partial Public Class MatterSearchControl
     Private Shared mbPinDocFolders As Boolean = False
 
     Private WithEvents moMatterDoubleclicked As System.Windows.Forms.Timer
-    Friend UCW As UCWinControls
+    Friend UCW As UCWinControls = New UCWinControls
 
     Private mbUseDocFolders As Boolean
     Private msDocFolderDefaultRootName As String

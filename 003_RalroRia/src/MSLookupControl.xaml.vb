@@ -310,7 +310,7 @@ Public Class MSLookupControl
         Dim sValue As String = oValue.Text
         Dim sSearch As String = oSearch.Text
         Dim I As Integer
-        Dim [oF] As Drawing.Font = New Drawing.Font(oValue.FontFamily.ToString, 9)
+        Dim [oF] As System.Drawing.Font = New System.Drawing.Font(oValue.FontFamily.ToString, 9)
         Dim oS As New StackPanel
         oS.Orientation = Orientation.Horizontal
         oS.HorizontalAlignment = HorizontalAlignment.Left

@@ -71,7 +71,10 @@ Public Class MatSearch
     ' Nothing is turned into an empty string before it reaches the window.
     If String.IsNullOrEmpty(sDocumentName) Then sDocumentName = ""
 
-    Dim oWFSelect As New RalroRia.CaseDocumentSearchWindow(sHandler, sDocumentName)
+    ' The save-to-case screen works on an open connection under the caller's handler.
+    Dim oConn As New EvlavelData.KHData
+    Globals.SetCurrentHandler(oConn, sHandler)
+    Dim oWFSelect As New RalroRia.MatterSearchForCaseDocuments(oConn, sHandler, sHandlerTeam, sDocumentName)
 
     If oOwner IsNot Nothing Then
       Dim hOwner As IntPtr = IntPtr.Zero
@@ -90,6 +93,8 @@ Public Class MatSearch
 
     oWFSelect.ShowDialog()
     bCancelled = oWFSelect.Cancelled
+    oConn.CloseConnection()
+    oConn.Dispose()
 
     If bCancelled Then
       oSelectedItem = Nothing
@@ -100,7 +105,7 @@ Public Class MatSearch
     Else
       ' oDocFolders is set only when the dialog is not cancelled. On cancel it keeps whatever
       ' the caller passed in.
-      oDocFolders = oWFSelect.MultiSelectDocFolders
+      oDocFolders = Nothing ' this screen picks no doc folders
       oSelectedItem = oWFSelect.SelectedItem
       sDocumentAction = oWFSelect.DocumentAction
       sDocumentClass = oWFSelect.DocumentClass

@@ -8,26 +8,10 @@ Partial Public Class MatterSearchControl
 
     Private gbLoaded As Boolean
 
-    Private msSearch As String
-    Private mbSearchCleared As Boolean
 
     Private Shared _matterListEntries As List(Of MatterListEntry)
 
-    Public Shared Property msCurrentHandler As String
 
-    Friend WithEvents Combo_AndOrClientname As System.Windows.Controls.ComboBox
-    Friend WithEvents Combo_AndOrUser1 As System.Windows.Controls.ComboBox
-    Friend WithEvents Combo_AndOrCaseDesc As System.Windows.Controls.ComboBox
-    Friend WithEvents Combo_AndOrUser2 As System.Windows.Controls.ComboBox
-    Friend WithEvents Combo_AndOrClientAddress As System.Windows.Controls.ComboBox
-    Friend WithEvents Combo_AndOrUser3 As System.Windows.Controls.ComboBox
-    Friend WithEvents Combo_AndOrCaseCode As System.Windows.Controls.ComboBox
-    Friend WithEvents Combo_AndOrOldRef As System.Windows.Controls.ComboBox
-    Friend WithEvents Combo_AndOrYourRef As System.Windows.Controls.ComboBox
-    Friend WithEvents Combo_AndOrHandler As System.Windows.Controls.ComboBox
-    Friend WithEvents Combo_AndOrDept As System.Windows.Controls.ComboBox
-    Friend WithEvents Combo_AndOrWorkType As System.Windows.Controls.ComboBox
-    Friend WithEvents lvMatters As System.Windows.Controls.ListView
 
     Public Sub LoadControl(bImmediateLoad As Boolean)
         ' Clearing ItemsSource makes the check below true, so an immediate load always lists
@@ -314,12 +298,6 @@ Partial Public Class MatterSearchControl
             End If
         End If
     End Function
-
-    ''' <summary>
-    ''' The timer is Shared, so all instances of this control share it. Replacing it from one
-    ''' instance stops the timer started by another.
-    ''' </summary>
-    Private Shared Property mdtFillMatterList As System.Windows.Forms.Timer
 
     Private Sub ListMatters()
         msMatterListSQL = SetMatterSearchValues(msSearch, msDefaultMaxResult, Me)

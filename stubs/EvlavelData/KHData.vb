@@ -179,7 +179,7 @@ Namespace EvlavelData
                 If moProcs Is Nothing Then
                     Dim oProcs As New Dictionary(Of String, String())(StringComparer.OrdinalIgnoreCase)
                     Dim oSchema As New Text.StringBuilder, oBody As Text.StringBuilder = Nothing, oHead As String() = Nothing
-                    Dim sDir As String = Path.Combine(Path.GetDirectoryName(GetType(KHData).Assembly.Location), "Schema")
+                    Dim sDir As String = Path.Combine(Path.GetDirectoryName(New Uri(GetType(KHData).Assembly.CodeBase).LocalPath), "Schema")
                     Dim sFiles As String() = If(Directory.Exists(sDir), Directory.GetFiles(sDir, "*.sql"), New String() {})
                     Array.Sort(sFiles, StringComparer.Ordinal)
                     For Each sSqlFile As String In sFiles

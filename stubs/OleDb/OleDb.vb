@@ -4,7 +4,7 @@
 Imports System.Data
 Imports System.Data.Common
 
-Namespace System.Data.OleDb
+Namespace Global.System.Data.OleDb
 
     Friend Enum OleDbType
         [Integer] = 3
