@@ -2,7 +2,7 @@ Imports System.Collections.Generic
 Imports System.Runtime.Serialization.Formatters.Binary
 Imports System.Runtime.InteropServices
 Imports Microsoft.Office.Interop
-Imports KeyhouseData
+Imports EvlavelData
 Imports System.Resources
 Imports System.Reflection
 
@@ -18,7 +18,7 @@ Partial Public Class CaseDoc
     ''' </summary>
     Private Sub DocumentVersionData(ByRef sMatterCode As String, ByRef nActionID As Integer, ByRef nTrackReference As Integer, ByRef nVersionNumber As Integer _
                                     , ByRef sError As String)
-        Dim oKeyhouse As KeyhouseData.KHData = Nothing
+        Dim oKeyhouse As EvlavelData.KHData = Nothing
         Dim oDS As DataSet = Nothing
         Dim sSQL As String
         Dim sLogon As String
@@ -87,9 +87,9 @@ Partial Public Class CaseDoc
         Dim oResManager As ResourceManager = New ResourceManager("IxdeRia.SQL", Assembly.GetExecutingAssembly())
         sKHDErrorString = ""
         If Me.HasFramework = True Then
-            ComponentLogon.LogonHandler.LogonToKeyhouse("KHFramework", "KHDesktop_OfficeAddin")
+            ComponentLogon.LogonHandler.LogonToEvlavel("KHFramework", "KHDesktop_OfficeAddin")
         End If
-        oKeyhouse = GetKeyhouseDataObject()
+        oKeyhouse = GetEvlavelDataObject()
         ' A positive error code means the data object could not be used. The text, for example "5
         ' - message", goes to both sKHDErrorString and sError. The CleanUp block at the end still
         ' runs.
@@ -268,14 +268,14 @@ Partial Public Class CaseDoc
                                     ' See if our property exists.
                                     oProperty = Nothing
                                     Try
-                                        oProperty = oDocProperties.Item("KeyhouseVersionNumber")
+                                        oProperty = oDocProperties.Item("EvlavelVersionNumber")
                                     Catch
 
                                     End Try
 
                                     If oProperty Is Nothing Then
                                         ' Not present. Set as 0
-                                        oDocProperties.Add("KeyhouseVersionNumber", False, Microsoft.Office.Core.MsoDocProperties.msoPropertyTypeString, "0")
+                                        oDocProperties.Add("EvlavelVersionNumber", False, Microsoft.Office.Core.MsoDocProperties.msoPropertyTypeString, "0")
                                         If Not oActiveDoc Is Nothing Then
                                             oActiveDoc.Saved = False
                                         Else
@@ -288,7 +288,7 @@ Partial Public Class CaseDoc
                                     ' See if our property exists.
                                     oProperty = Nothing
                                     Try
-                                        oProperty = oDocProperties.Item("KeyhouseTrackReference")
+                                        oProperty = oDocProperties.Item("EvlavelTrackReference")
                                     Catch
 
                                     End Try
@@ -301,7 +301,7 @@ Partial Public Class CaseDoc
                                         End Try
                                     Else
                                         ' Not present. Set as 0
-                                        oDocProperties.Add("KeyhouseTrackReference", False, Microsoft.Office.Core.MsoDocProperties.msoPropertyTypeString, "0")
+                                        oDocProperties.Add("EvlavelTrackReference", False, Microsoft.Office.Core.MsoDocProperties.msoPropertyTypeString, "0")
                                         If Not oActiveDoc Is Nothing Then
                                             oActiveDoc.Saved = False
                                         Else
@@ -318,8 +318,8 @@ Partial Public Class CaseDoc
                                     End If
                                 Else
                                     ' Create Track Reference and Version Number Action properties.
-                                    oDocProperties.Add("KeyhouseTrackReference", False, Microsoft.Office.Core.MsoDocProperties.msoPropertyTypeString, "0")
-                                    oDocProperties.Add("KeyhouseVersionNumber", False, Microsoft.Office.Core.MsoDocProperties.msoPropertyTypeString, "0")
+                                    oDocProperties.Add("EvlavelTrackReference", False, Microsoft.Office.Core.MsoDocProperties.msoPropertyTypeString, "0")
+                                    oDocProperties.Add("EvlavelVersionNumber", False, Microsoft.Office.Core.MsoDocProperties.msoPropertyTypeString, "0")
 
                                     If Not oActiveDoc Is Nothing Then
                                         oActiveDoc.Saved = False
@@ -463,7 +463,7 @@ Partial Public Class CaseDoc
                         ' here before being disposed.
                         If nFound > 0 Then
                             ' load it.
-                            Dim oAlreadyInCase As New RalroRia.DocAlreadyInCase
+                            Dim oAlreadyInCase As New RalroRia.DocAlreadyInCase : moAlreadyInCase = oAlreadyInCase
                             Dim oCaseDR As DataRow
 
                             Try

@@ -397,7 +397,7 @@ Partial Public Class CaseDoc
                             Dim lActionID As Integer
                             '
                             If Not iRowCount = 0 Then
-                                oDocLinkData = New DocAlreadyInCase
+                                oDocLinkData = New DocAlreadyInCase : moAlreadyInCase = oDocLinkData
                                 Try
                                     oDR = oResultData.Tables(0).Rows(0)
                                     oDocLinkData.TrackReference = iTrackReference

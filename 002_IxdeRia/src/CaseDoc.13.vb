@@ -698,4 +698,102 @@ Partial Public Class CaseDoc
 
     End Function
 
+    ''' <summary>
+    ''' Excel counterpart of FindWordInCase, same return codes and rules.
+    ''' </summary>
+    Private Function FindExcelInCase() As FindInCaseReturnCodes
+        Dim oBook As Excel.Workbook = Nothing
+        Try
+            If moExcelApp Is Nothing OrElse moExcelApp.Workbooks.Count = 0 Then Return FindInCaseReturnCodes.NoOpenDocument
+        Catch ex As Exception
+            Return FindInCaseReturnCodes.DocumentError
+        End Try
+        Try
+            oBook = moExcelApp.ActiveWorkbook
+        Catch
+        End Try
+        If oBook Is Nothing Then Return FindInCaseReturnCodes.NoActiveDocument
+        Return FindTrackReferenceInCase(oBook.CustomDocumentProperties, oBook.Name)
+    End Function
+
+    ''' <summary>
+    ''' PowerPoint counterpart of FindWordInCase, same return codes and rules.
+    ''' </summary>
+    Private Function FindPowerPointInCase() As FindInCaseReturnCodes
+        Dim oPres As PowerPoint.Presentation = Nothing
+        Try
+            If moPowerPointApp Is Nothing OrElse moPowerPointApp.Presentations.Count = 0 Then Return FindInCaseReturnCodes.NoOpenDocument
+        Catch ex As Exception
+            Return FindInCaseReturnCodes.DocumentError
+        End Try
+        Try
+            oPres = moPowerPointApp.ActivePresentation
+        Catch
+        End Try
+        If oPres Is Nothing Then Return FindInCaseReturnCodes.NoActiveDocument
+        Return FindTrackReferenceInCase(oPres.CustomDocumentProperties, oPres.Name)
+    End Function
+
+    ''' <summary>
+    ''' The track reference is the EvlavelTrackReference property, else the digits after the last
+    ''' "_" of the file name (as in FindWordInCase). 0 is NotFound; otherwise the host is asked to
+    ''' open it.
+    ''' </summary>
+    Private Function FindTrackReferenceInCase(ByVal oProps As Object, ByVal sName As String) As FindInCaseReturnCodes
+        Dim nTrackRef As Integer = 0
+        Try
+            nTrackRef = CType(CType(oProps, Office.DocumentProperties)("EvlavelTrackReference").Value, Integer)
+        Catch
+        End Try
+        If nTrackRef = 0 Then
+            Try
+                If sName.LastIndexOf(".") > -1 Then sName = sName.Substring(0, sName.LastIndexOf("."))
+                sName = sName.Substring(sName.LastIndexOf("_") + 1)
+                If CInt(Val(sName)).ToString = sName Then nTrackRef = CInt(Val(sName))
+            Catch
+            End Try
+        End If
+        If nTrackRef = 0 Then Return FindInCaseReturnCodes.NotFound
+        OpenFrameworkTrackReference(nTrackRef)
+        Return FindInCaseReturnCodes.Success
+    End Function
+
+    ''' <summary>
+    ''' Asks the host to open a case document by raising the Open...FromTrackReference event that fits
+    ''' the stored file's extension (GetExistingCaseDoc FILEPATH). When the file cannot be looked up or
+    ''' its type is none of these, the event for the application this CaseDoc serves is raised.
+    ''' </summary>
+    Private Sub OpenFrameworkTrackReference(ByVal nTrackReference As Integer)
+        Dim sExt As String = String.Empty
+        Dim oKHData As KHData = Nothing
+        Dim oDS As DataSet = Nothing
+        Try
+            oKHData = GetEvlavelDataObject()
+            oDS = oKHData.FillDataSetFromStatementWithoutTransaction(New System.Resources.ResourceManager("IxdeRia.SQL", System.Reflection.Assembly.GetExecutingAssembly).GetString("GetExistingCaseDoc").Replace("{pTrackRef}", nTrackReference.ToString))
+            sExt = Path.GetExtension(CStr(oDS.Tables(0).Rows(0)("FILEPATH"))).ToUpperInvariant
+        Catch
+        Finally
+            If oDS IsNot Nothing Then oDS.Dispose()
+            If oKHData IsNot Nothing Then oKHData.Dispose()
+        End Try
+        Select Case sExt
+            Case ".PDF"
+                RaiseEvent OpenPDFFromTrackReference(nTrackReference)
+            Case ".DOC", ".DOCX", ".DOCM", ".DOT", ".DOTX", ".DOTM", ".RTF"
+                RaiseEvent OpenWordDocumentFromTrackReference(nTrackReference)
+            Case ".XLS", ".XLSX", ".XLSM", ".XLSB", ".XLT", ".XLTX", ".CSV"
+                RaiseEvent OpenExcelDocumentFromTrackReference(nTrackReference)
+            Case ".PPT", ".PPTX", ".PPTM", ".POT", ".POTX", ".PPS", ".PPSX"
+                RaiseEvent OpenPowerpointDocumentFromTrackReference(nTrackReference)
+            Case Else
+                If moWordApp Is Nothing AndAlso moExcelApp IsNot Nothing Then
+                    RaiseEvent OpenExcelDocumentFromTrackReference(nTrackReference)
+                ElseIf moWordApp Is Nothing AndAlso moPowerPointApp IsNot Nothing Then
+                    RaiseEvent OpenPowerpointDocumentFromTrackReference(nTrackReference)
+                Else
+                    RaiseEvent OpenWordDocumentFromTrackReference(nTrackReference)
+                End If
+        End Select
+    End Sub
+
 End Class

@@ -372,7 +372,7 @@ Partial Public Class CaseDoc
             oKHData = Nothing
             MsgBox(sError)
             RaiseEvent CheckConnection()
-            Return CStr(nError)
+            Return String.Empty
         End If
         If HasFramework Then oKHData.CurrentHandlerCode = ComponentLogon.LogonHandler.sHandler
 
@@ -534,6 +534,24 @@ Partial Public Class CaseDoc
         Next
 
         Return sTmp
+    End Function
+
+    ''' <summary>
+    ''' Stricter form of MakeFilePathSafe, for a second attempt when a name was refused: only ASCII
+    ''' letters and digits, space and - _ ( ) . are kept, any other character becomes "_", and
+    ''' trailing dots and spaces are dropped. "Smith, J & Co #2" gives "Smith_ J _ Co _2".
+    ''' </summary>
+    Private Shared Function MakeFilePathEvenSafer(ByVal sOrg As String) As String
+        If String.IsNullOrEmpty(sOrg) Then Return String.Empty
+        Dim oSB As New System.Text.StringBuilder(sOrg.Length)
+        For Each c As Char In sOrg
+            If (AscW(c) < 128 AndAlso Char.IsLetterOrDigit(c)) OrElse " -_().".IndexOf(c) > -1 Then
+                oSB.Append(c)
+            Else
+                oSB.Append("_"c)
+            End If
+        Next
+        Return oSB.ToString.TrimEnd("."c, " "c)
     End Function
 
     Public Function SaveDocument(ByRef nNewAzureTrackReference As Integer, ByVal sNewVersionComment As String, ByVal bForceSaveToEvlavel As Boolean) As Boolean

@@ -22,11 +22,11 @@ Partial Public Class CaseDoc
     ''' logged-on handler. sHandlerName is used only when that handler still holds the checkout.
     ''' </summary>
     Private Shared Sub LastOpenedMessage(nTrackReference As Integer, sHandlerName As String)
-        Dim ked As KeyhouseData.KHData = Nothing
+        Dim ked As EvlavelData.KHData = Nothing
         Dim ds As DataSet = Nothing
         Dim s As String = String.Empty
         Try
-            ked = GetKeyhouseDataObject()
+            ked = GetEvlavelDataObject()
 
             Dim sprmTrackRef As New OleDb.OleDbParameter("TrackReference", OleDb.OleDbType.Integer)
             sprmTrackRef.Value = nTrackReference

@@ -544,7 +544,7 @@ Partial Public Class CaseDoc
                                                 Dim oDS As DataSet = Nothing
                                                 Dim oData As EvlavelData.KHData = Nothing
 
-                                                Dim oResLib As New Resources.ResourceManager("IxdeRia.SQL",
+                                                Dim oResLib As New System.Resources.ResourceManager("IxdeRia.SQL",
                                                                                              System.Reflection.Assembly.GetExecutingAssembly)
                                                 sSQL = oResLib.GetString("GetExistingCaseDoc")
 

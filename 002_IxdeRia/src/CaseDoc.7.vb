@@ -590,14 +590,14 @@ Partial Public Class CaseDoc
                         ' oAzureResult stays set and no upload happens. Execution then falls
                         ' through to the case-document checks below.
                         If oAzureResult IsNot Nothing Then
-                            If oAzureResult.ErrorCode = AzureResult.AzureResultCode.Success Then
+                            If oAzureResult.ErrorCode = AzureResult.AzureResultCode.None Then
                                 oAzureResult = Nothing
                                 Try
                                     oAzureResult = AzureFunctions.DeleteAzureDocument(sPrecedentLocation, NetworkSecurity.AzureBlobStorageTemplatesFolder)
                                 Catch
                                 End Try
                                 If oAzureResult IsNot Nothing Then
-                                    If oAzureResult.ErrorCode = AzureResult.AzureResultCode.Success Then
+                                    If oAzureResult.ErrorCode = AzureResult.AzureResultCode.None Then
                                         oAzureResult = Nothing
                                     End If
                                 End If
@@ -614,7 +614,7 @@ Partial Public Class CaseDoc
                             oAzureResult = Nothing
                         End If
                         If oAzureResult IsNot Nothing Then
-                            If oAzureResult.ErrorCode = AzureResult.AzureResultCode.Success Then
+                            If oAzureResult.ErrorCode = AzureResult.AzureResultCode.None Then
                                 Try
                                     sTempFilename = System.IO.Path.GetDirectoryName(sFileName)
                                     Dim sExtension As String = System.IO.Path.GetExtension(sFileName).ToLower
@@ -689,14 +689,14 @@ Partial Public Class CaseDoc
                                     Catch
                                     End Try
                                     If oAzureResult IsNot Nothing Then
-                                        If oAzureResult.ErrorCode = AzureResult.AzureResultCode.Success Then
+                                        If oAzureResult.ErrorCode = AzureResult.AzureResultCode.None Then
                                             oAzureResult = Nothing
                                             Try
                                                 oAzureResult = AzureFunctions.DeleteAzureDocument(sPrecedentLocation & ".mirror", NetworkSecurity.AzureBlobStorageTemplatesFolder)
                                             Catch
                                             End Try
                                             If oAzureResult IsNot Nothing Then
-                                                If oAzureResult.ErrorCode = AzureResult.AzureResultCode.Success Then
+                                                If oAzureResult.ErrorCode = AzureResult.AzureResultCode.None Then
                                                     oAzureResult = Nothing
                                                 End If
                                             End If

@@ -1,5 +1,5 @@
 Imports Microsoft.Office.Interop
-Imports KeyhouseData
+Imports EvlavelData
 
 Partial Public Class CaseDoc
 
@@ -31,7 +31,7 @@ Partial Public Class CaseDoc
                            ByRef nNewAzureTrackReference As Integer) As Integer
 
         ' Word is checked first, then Excel, then PowerPoint, and only the first open
-        ' application is saved. The result is 0 when none is open.
+        ' application is saved. The result is 6 when none is set.
         If moWordApp IsNot Nothing Then
 
             Return SaveWordToCase(False, _
@@ -51,7 +51,7 @@ Partial Public Class CaseDoc
                                         nNewAzureTrackReference)
         Else
 
-            Return 0
+            Return 6
 
         End If
 
@@ -79,7 +79,7 @@ Partial Public Class CaseDoc
                                         nNewAzureTrackReference)
         Else
 
-            Return 0
+            Return 6
 
         End If
 
@@ -128,7 +128,7 @@ Partial Public Class CaseDoc
 
         Else
 
-            Return SaveDocumentToCase(wdoDoc, sDocName, "Word", nNewAzureTrackReference)
+            Return SaveDocumentToCase(wdoDoc, sDocName, "Word", nNewAzureTrackReference, bAsVersion)
 
         End If
 
@@ -173,7 +173,7 @@ Partial Public Class CaseDoc
 
         Else
 
-            Return SaveDocumentToCase(objWorkbook, sDocName, "Excel", nNewAzureTrackReference)
+            Return SaveDocumentToCase(objWorkbook, sDocName, "Excel", nNewAzureTrackReference, bAsVersion)
 
         End If
 
@@ -218,7 +218,7 @@ Partial Public Class CaseDoc
 
         Else
 
-            Return SaveDocumentToCase(pptPresentation, sDocName, "PowerPoint", nNewAzureTrackReference)
+            Return SaveDocumentToCase(pptPresentation, sDocName, "PowerPoint", nNewAzureTrackReference, bAsVersion)
 
         End If
 
@@ -547,7 +547,7 @@ Partial Public Class CaseDoc
 
             Try
 
-                oKHD = GetKeyhouseDataObject()
+                oKHD = GetEvlavelDataObject()
 
                 dstWorking = oKHD.FillDataSetFromStatementWithoutTransaction(StatementText:=strSQL)
 
@@ -853,7 +853,7 @@ Partial Public Class CaseDoc
         Try
 
 
-            oKHD = GetKeyhouseDataObject()
+            oKHD = GetEvlavelDataObject()
 
             ' The statement only runs when the data object reports error code 0. Any other
             ' code skips the write without raising.
@@ -949,7 +949,7 @@ Partial Public Class CaseDoc
                             newValue:=dDate.ToString(format:="yyyyMMdd HH:mm:ss"))
 
 
-            oKHD = GetKeyhouseDataObject()
+            oKHD = GetEvlavelDataObject()
 
             oKHD.ExecuteStatement(strSQL, True)
 

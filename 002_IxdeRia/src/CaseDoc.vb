@@ -254,6 +254,20 @@ Partial Public Class CaseDoc
         End Get
     End Property
 
+    ''' <summary>
+    ''' The add-in's local work folder, %LOCALAPPDATA%\Evlavel\KHFramework. Callers derive the other
+    ''' Office work folders from it by replacing "KHFramework" (WINWORD, EXCEL, POWERPOINT,
+    ''' AzurePrecedents) and use its Temp\MoveActionTemp subfolder (as CaseDoc.9 does).
+    ''' </summary>
+    Public Shared ReadOnly Property EvlavelAppPath() As String
+        Get
+            If String.IsNullOrEmpty(msEvlavelAppPath) Then
+                msEvlavelAppPath = Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData), "Evlavel", "KHFramework")
+            End If
+            Return msEvlavelAppPath
+        End Get
+    End Property
+
     Private Shared ReadOnly Property DoSaveDocumentToCaseLogging() As Boolean
         Get
             ' Tri-state cache: 0 means not read yet, 1 means on, 2 means off.

@@ -1,6 +1,6 @@
 Option Strict Off
 Imports System.IO
-Imports KeyhouseData.KHData
+Imports EvlavelData.KHData
 Imports System.Data.OleDb
 Imports System.Runtime.InteropServices
 Imports ComponentLogon.LogonHandler
@@ -29,7 +29,7 @@ Partial Public Class CaseDoc
         Dim sBackupFilename As String = String.Empty
         Dim sNewPartialBackupFilename As String = String.Empty
         sRecoveryFolder = System.Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData)
-        sRecoveryFolder = Path.Combine(sRecoveryFolder, "Keyhouse", "Recovery")
+        sRecoveryFolder = Path.Combine(sRecoveryFolder, "Evlavel", "Recovery")
         ' & appends to the folder name instead of adding a path segment. The backup folder is
         ' therefore <LocalAppData>\Keyhouse\RecoveryBackup, a sibling of Recovery.
         sBackupFolder = sRecoveryFolder & "Backup"
@@ -135,7 +135,7 @@ Partial Public Class CaseDoc
                 bLocalDocIsChanged = oWorkbook.Saved
                 ' The GUID without dashes gives each save its own temp folder, so repeated saves
                 ' never collide.
-                Dim sTempFolder As String = Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData), "Keyhouse", "EXCEL", "Temp", Guid.NewGuid.ToString.Replace("-", ""))
+                Dim sTempFolder As String = Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData), "Evlavel", "EXCEL", "Temp", Guid.NewGuid.ToString.Replace("-", ""))
                 Try
                     Directory.CreateDirectory(sTempFolder)
                 Catch
@@ -160,13 +160,13 @@ Partial Public Class CaseDoc
             ' bIsNewDoc is True only when the path starts with none of these roots (an IndexOf of
             ' 0 means the root is a prefix). The roots are the WINWORD, EXCEL and POWERPOINT Temp
             ' folders, AzurePrecedents and Temp\MoveActionTemp, each built by replacing
-            ' "KHFramework" in KeyhouseAppPath. A workbook counted as new has its Keyhouse custom
+            ' "KHFramework" in EvlavelAppPath. A workbook counted as new has its Keyhouse custom
             ' properties deleted further down instead of read.
-            If sActiveDocumentPath.IndexOf(Path.Combine(KeyhouseAppPath.Replace("KHFramework", "WINWORD"), "Temp"), 0, StringComparison.CurrentCultureIgnoreCase) <> 0 AndAlso
-                sActiveDocumentPath.IndexOf(Path.Combine(KeyhouseAppPath.Replace("KHFramework", "EXCEL"), "Temp"), 0, StringComparison.CurrentCultureIgnoreCase) <> 0 AndAlso
-                sActiveDocumentPath.IndexOf(Path.Combine(KeyhouseAppPath.Replace("KHFramework", "POWERPOINT"), "Temp"), 0, StringComparison.CurrentCultureIgnoreCase) <> 0 AndAlso
-                sActiveDocumentPath.IndexOf(KeyhouseAppPath.Replace("KHFramework", "AzurePrecedents"), 0, StringComparison.CurrentCultureIgnoreCase) <> 0 AndAlso
-                sActiveDocumentPath.IndexOf(Path.Combine(KeyhouseAppPath, "Temp", "MoveActionTemp"), 0, StringComparison.CurrentCultureIgnoreCase) <> 0 Then
+            If sActiveDocumentPath.IndexOf(Path.Combine(EvlavelAppPath.Replace("KHFramework", "WINWORD"), "Temp"), 0, StringComparison.CurrentCultureIgnoreCase) <> 0 AndAlso
+                sActiveDocumentPath.IndexOf(Path.Combine(EvlavelAppPath.Replace("KHFramework", "EXCEL"), "Temp"), 0, StringComparison.CurrentCultureIgnoreCase) <> 0 AndAlso
+                sActiveDocumentPath.IndexOf(Path.Combine(EvlavelAppPath.Replace("KHFramework", "POWERPOINT"), "Temp"), 0, StringComparison.CurrentCultureIgnoreCase) <> 0 AndAlso
+                sActiveDocumentPath.IndexOf(EvlavelAppPath.Replace("KHFramework", "AzurePrecedents"), 0, StringComparison.CurrentCultureIgnoreCase) <> 0 AndAlso
+                sActiveDocumentPath.IndexOf(Path.Combine(EvlavelAppPath, "Temp", "MoveActionTemp"), 0, StringComparison.CurrentCultureIgnoreCase) <> 0 Then
                 bIsNewDoc = True
             End If
 
@@ -242,14 +242,14 @@ Partial Public Class CaseDoc
                         Try
                             ' Looking up a missing custom property raises an error, which leaves
                             ' oCustProp as Nothing.
-                            oCustProp = oCustDocProps("KeyhousePrecedentCode")
+                            oCustProp = oCustDocProps("EvlavelPrecedentCode")
                         Catch
                         End Try
                         ' Precedent code and location are read only for existing documents opened
                         ' from the AzurePrecedents folder.
                         If oCustProp IsNot Nothing AndAlso Not bIsNewDoc Then
                             Try
-                                If sActiveDocumentPath.IndexOf(KeyhouseAppPath.Replace("KHFramework", "AzurePrecedents"), 0, StringComparison.CurrentCultureIgnoreCase) = 0 Then
+                                If sActiveDocumentPath.IndexOf(EvlavelAppPath.Replace("KHFramework", "AzurePrecedents"), 0, StringComparison.CurrentCultureIgnoreCase) = 0 Then
                                     '16
                                     sPrecedentCode = CStr(oCustProp.Value)
                                 End If
@@ -277,12 +277,12 @@ Partial Public Class CaseDoc
                             oCustProp = Nothing
                         End If
                         Try
-                            oCustProp = oCustDocProps("KeyhousePrecedentLocation")
+                            oCustProp = oCustDocProps("EvlavelPrecedentLocation")
                         Catch
                         End Try
                         If oCustProp IsNot Nothing AndAlso Not bIsNewDoc Then
                             Try
-                                If sActiveDocumentPath.IndexOf(KeyhouseAppPath.Replace("KHFramework", "AzurePrecedents"), 0, StringComparison.CurrentCultureIgnoreCase) = 0 Then
+                                If sActiveDocumentPath.IndexOf(EvlavelAppPath.Replace("KHFramework", "AzurePrecedents"), 0, StringComparison.CurrentCultureIgnoreCase) = 0 Then
                                     '16
                                     sPrecedentLocation = CStr(oCustProp.Value)
                                 End If
@@ -310,7 +310,7 @@ Partial Public Class CaseDoc
                             ' Site, track, matter, version and file-location properties are
                             ' handled only when no precedent code was found.
                             Try
-                                oCustProp = oCustDocProps("KeyhouseSiteID")
+                                oCustProp = oCustDocProps("EvlavelSiteID")
                             Catch
                             End Try
                             If oCustProp IsNot Nothing Then
@@ -346,7 +346,7 @@ Partial Public Class CaseDoc
                                 oCustProp = Nothing
                             End If
                             Try
-                                oCustProp = oCustDocProps("KeyhouseTrackReference")
+                                oCustProp = oCustDocProps("EvlavelTrackReference")
                             Catch
                             End Try
                             If oCustProp IsNot Nothing Then
@@ -378,7 +378,7 @@ Partial Public Class CaseDoc
                             ' from new documents.
                             If bIsNewDoc Then
                                 Try
-                                    oCustProp = oCustDocProps("KeyhouseMatterReference")
+                                    oCustProp = oCustDocProps("EvlavelMatterReference")
                                 Catch ex As Exception
 
                                 End Try
@@ -402,7 +402,7 @@ Partial Public Class CaseDoc
                             '165C
                             If bIsNewDoc Then
                                 Try
-                                    oCustProp = oCustDocProps("KeyhouseVersionNumber")
+                                    oCustProp = oCustDocProps("EvlavelVersionNumber")
                                 Catch ex As Exception
 
                                 End Try
@@ -424,7 +424,7 @@ Partial Public Class CaseDoc
                                 oCustProp = Nothing
                             End If
                             Try
-                                oCustProp = oCustDocProps("KeyhouseFileLocation")
+                                oCustProp = oCustDocProps("EvlavelFileLocation")
                             Catch
                             End Try
                             If oCustProp IsNot Nothing Then
@@ -449,14 +449,14 @@ Partial Public Class CaseDoc
                                                         Dim oResources As New ResourceManager("IxdeRia.SQL", Assembly.GetExecutingAssembly())
                                                         Dim sSQLStmt As String
                                                         Dim oDS As DataSet = Nothing
-                                                        Dim oData As KeyhouseData.KHData = Nothing
+                                                        Dim oData As EvlavelData.KHData = Nothing
                                                         ' The {pTrackRef} placeholder in the resource
                                                         ' statement is replaced by the track reference's
                                                         ' decimal digits.
                                                         sSQLStmt = oResources.GetString("GetExistingCaseDoc")
                                                         sSQLStmt = sSQLStmt.Replace("{pTrackRef}", nDocuSignTrackReference.ToString)
                                                         Try
-                                                            oData = GetKeyhouseDataObject()
+                                                            oData = GetEvlavelDataObject()
                                                             oDS = oData.FillDataSetFromStatementWithoutTransaction(sSQLStmt)
                                                             ' Both sides are reduced with
                                                             ' GetUnversionedFilename, so they compare without
@@ -577,14 +577,14 @@ Partial Public Class CaseDoc
                             ' that fails or throws is treated as "absent" and goes straight to the
                             ' upload.
                             If oResult IsNot Nothing Then
-                                If oResult.ErrorCode = KHAzureFunctions.AzureResult.AzureResultCode.OK Then
+                                If oResult.ErrorCode = KHAzureFunctions.AzureResult.AzureResultCode.None Then
                                     oResult = Nothing
                                     Try
                                         oResult = AzureFunctions.DeleteAzureDocument(sPrecedentLocation, NetworkSecurity.AzureBlobStorageTemplatesFolder)
                                     Catch
                                     End Try
                                     If oResult IsNot Nothing Then
-                                        If oResult.ErrorCode = KHAzureFunctions.AzureResult.AzureResultCode.OK Then
+                                        If oResult.ErrorCode = KHAzureFunctions.AzureResult.AzureResultCode.None Then
                                             oResult = Nothing
                                         End If
                                     End If
@@ -605,7 +605,7 @@ Partial Public Class CaseDoc
                             ' Only an OK upload leads to the mirror, the relinking and the early
                             ' return True.
                             If oResult IsNot Nothing Then
-                                If oResult.ErrorCode = KHAzureFunctions.AzureResult.AzureResultCode.OK Then
+                                If oResult.ErrorCode = KHAzureFunctions.AzureResult.AzureResultCode.None Then
                                     '19D
                                     '
                                     'Save a mirror copy of the file in the Azure Storage Blob
@@ -684,14 +684,14 @@ Partial Public Class CaseDoc
                                         Catch
                                         End Try
                                         If oResult IsNot Nothing Then
-                                            If oResult.ErrorCode = KHAzureFunctions.AzureResult.AzureResultCode.OK Then
+                                            If oResult.ErrorCode = KHAzureFunctions.AzureResult.AzureResultCode.None Then
                                                 oResult = Nothing
                                                 Try
                                                     oResult = AzureFunctions.DeleteAzureDocument(sPrecedentLocation & ".mirror", NetworkSecurity.AzureBlobStorageTemplatesFolder)
                                                 Catch
                                                 End Try
                                                 If oResult IsNot Nothing Then
-                                                    If oResult.ErrorCode = KHAzureFunctions.AzureResult.AzureResultCode.OK Then
+                                                    If oResult.ErrorCode = KHAzureFunctions.AzureResult.AzureResultCode.None Then
                                                         oResult = Nothing
                                                     End If
                                                 End If
@@ -711,10 +711,10 @@ Partial Public Class CaseDoc
 
                                     End Try
 
-                                    Dim oKHData As KeyhouseData.KHData = Nothing
+                                    Dim oKHData As EvlavelData.KHData = Nothing
                                     Try
                                         If Not String.IsNullOrEmpty(sPrecedentCode) Then
-                                            oKHData = GetKeyhouseDataObject()
+                                            oKHData = GetEvlavelDataObject()
                                             '20
                                             Dim oParam As New OleDb.OleDbParameter("TemplateCode", OleDb.OleDbType.VarChar, 10)
                                             oParam.Value = sPrecedentCode
@@ -1050,7 +1050,7 @@ Partial Public Class CaseDoc
                                         oWorkbook.SaveAs(Path.Combine(Path.GetDirectoryName(oWorkbook.FullName), GetUnversionedFilename(oWorkbook.FullName)))
                                         Try
                                             oCustDocProps = oWorkbook.CustomDocumentProperties
-                                            oCustProp = oCustDocProps("KeyhouseFileLocation")
+                                            oCustProp = oCustDocProps("EvlavelFileLocation")
                                             ' Only the file name of KeyhouseFileLocation changes;
                                             ' its folder is kept. Errors here are swallowed, so
                                             ' the property may keep its old value while the
@@ -1332,7 +1332,7 @@ ExtractText:
                                         oWorkbook.SaveAs(Path.Combine(Path.GetDirectoryName(oWorkbook.FullName), GetUnversionedFilename(oWorkbook.FullName)))
                                         Try
                                             oCustDocProps = oWorkbook.CustomDocumentProperties
-                                            oCustProp = oCustDocProps("KeyhouseFileLocation")
+                                            oCustProp = oCustDocProps("EvlavelFileLocation")
                                             oCustProp.Value = Path.Combine(Path.GetDirectoryName(CStr(oCustProp.Value)), GetUnversionedFilename(oWorkbook.FullName))
                                         Catch ex As Exception
 

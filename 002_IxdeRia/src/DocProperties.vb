@@ -15,7 +15,7 @@ Public Class DocProperties
         ' Add any initialization after the InitializeComponent() call.
 
         Dim sStatement As String
-        Dim oData As KeyhouseData.KHData
+        Dim oData As EvlavelData.KHData
         Dim sErrMessage As String
 
         Dim dst As DataSet = Nothing
@@ -23,7 +23,7 @@ Public Class DocProperties
 
         Dim rm As New Resources.ResourceManager("IxdeRia.SQL", Reflection.Assembly.GetExecutingAssembly)
 
-        oData = CaseDoc.GetKeyhouseDataObject
+        oData = CaseDoc.GetEvlavelDataObject
         ' On a connection error the message is shown and the constructor returns early, so the
         ' dialog still opens with every field blank.
         If oData.KHErrorCode > 0 Then

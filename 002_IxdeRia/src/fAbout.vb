@@ -7,7 +7,7 @@ Public Class fAbout
         InitializeComponent()
         
         ' Add any initialization after the InitializeComponent() call.
-        Dim xData As EvlavelData.IxvoNix = Nothing
+        Dim xData As EvlavelData.KHData = Nothing
         Dim oRst As System.Data.DataSet = Nothing
         Dim sExePath As String, sSamPath As String
         
@@ -15,7 +15,7 @@ Public Class fAbout
             New System.Resources.ResourceManager("IxdeRia.SQL", _
                                                  System.Reflection.Assembly.GetExecutingAssembly())
 
-        xData = New EvlavelData.IxvoNix
+        xData = New EvlavelData.KHData
         Try
             Try
                 xData.ApplicationName("WelvaNia_OfficeAddin")
@@ -45,7 +45,7 @@ Public Class fAbout
                 ' Adds a trailing backslash so "sam.ini" lands inside the folder. The empty check
                 ' comes first because Substring on an empty string would throw.
                 If sExePath <> "" AndAlso sExePath.Substring(sExePath.Length - 1) <> "\" Then sExePath = sExePath & "\"
-                If GarlaZo.NetworkSecurity.FileExists(sExePath & "sam.ini") Then
+                If KHNetworkSecurity.NetworkSecurity.FileExists(sExePath & "sam.ini") Then
                     lblSAM.Text = sExePath & "sam.ini"
                     sSamPath = lblSAM.Text
                 End If

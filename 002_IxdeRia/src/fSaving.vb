@@ -27,6 +27,7 @@ Public Class fSaving
     End Sub
 
     Public nResult As Integer
+    Public nNewAzureTrackReference As Integer
 
     Private Sub tmrDoSave_Tick(ByVal sender As Object, ByVal e As System.EventArgs) Handles tmrDoSave.Tick
 
@@ -34,9 +35,9 @@ Public Class fSaving
         Me.tmrDoSave.Enabled = False
 
         If Me.SaveAsVersion = True Then
-            Me.nResult = moCaseDoc.SaveAsVersion2()
+            Me.nResult = moCaseDoc.SaveAsVersion2(nNewAzureTrackReference)
         Else
-            Me.nResult = moCaseDoc.SaveToCase2()
+            Me.nResult = moCaseDoc.SaveToCase2(False, nNewAzureTrackReference)
         End If
 
         Me.Close()
