@@ -18,4 +18,27 @@ Public Class SaveToCaseTests
         Assert.Equal(nTrackReference.ToString, CStr(oDoc.CustomDocumentProperties.Item("EvlavelTrackReference").Value))
     End Sub
 
+    ' Save as a new version: SaveAsVersion's matter and document choice is a WPF dialog (RalroRia.MatSearch), so the
+    ' version is stored as it does once the user has picked the document.
+    <Fact>
+    Public Sub StoreVersionInCase_StoresTheEditedWordDocumentAsTheCaseDocumentsNextVersion()
+        Dim o As New CaseWordDocument
+        o.Type("Edited ")
+        Dim oSet As New List(Of Integer)
+        Dim oHandler As IxdeRia.CaseDoc.SetFileAsTrackReferenceEventHandler = Sub(oDoc, nTrackReference) oSet.Add(nTrackReference)
+        AddHandler IxdeRia.CaseDoc.SetFileAsTrackReference, oHandler
+        Try
+            Dim nStored As Integer
+            Assert.Empty(Dialogs.Answer(Windows.Forms.DialogResult.OK, Sub() nStored = o.CaseDoc.StoreVersionInCase(o.Doc, False, o.TrackReference, o.Stored, "Second draft", ".docx")).Texts)
+            Assert.Equal(o.TrackReference, nStored)
+        Finally
+            RemoveHandler IxdeRia.CaseDoc.SetFileAsTrackReference, oHandler
+        End Try
+
+        Assert.Equal("1 Saved to case | First draft | 2 Second draft | Edited First draft", o.Versions())
+        Assert.Equal({o.TrackReference}, oSet)
+        Assert.Equal("2", CStr(o.Doc.CustomDocumentProperties.Item("EvlavelVersionNumber").Value))
+        Assert.Equal(2, IxdeRia.CaseDoc.LastOpenedVersion(o.TrackReference))
+    End Sub
+
 End Class
