@@ -72,33 +72,15 @@ Namespace Microsoft.Office.Interop.Excel
     End Class
 
     Public Class Workbook
+        Inherits OfficeDocument
 
         Public ReadOnly Property Application As Application
-        Private ReadOnly moFile As OfficeFile
         Private mbCsv As Boolean
 
         Friend Sub New(ByVal oApp As Application, ByVal sFileName As String, ByVal bReadOnly As Boolean)
             Application = oApp
             moFile = New OfficeFile(sFileName, bReadOnly, Function(s) SpreadsheetDocument.Open(s, True))
         End Sub
-
-        Public ReadOnly Property FullName As String
-            Get
-                Return moFile.FullName
-            End Get
-        End Property
-
-        Public ReadOnly Property Name As String
-            Get
-                Return IO.Path.GetFileName(moFile.FullName)
-            End Get
-        End Property
-
-        Public ReadOnly Property Path As String
-            Get
-                Return IO.Path.GetDirectoryName(moFile.FullName)
-            End Get
-        End Property
 
         Public Property Saved As Boolean
             Get
@@ -112,12 +94,6 @@ Namespace Microsoft.Office.Interop.Excel
         Public ReadOnly Property [ReadOnly] As Boolean
             Get
                 Return moFile.IsReadOnly
-            End Get
-        End Property
-
-        Public ReadOnly Property CustomDocumentProperties As Object
-            Get
-                Return New Microsoft.Office.Core.DocumentProperties(moFile)
             End Get
         End Property
 

@@ -132,3 +132,34 @@ Friend Class OfficeFile
     End Function
 
 End Class
+
+' What an open document of each host (Word document, Excel workbook, PowerPoint presentation) has alike.
+Public MustInherit Class OfficeDocument
+
+    Friend moFile As OfficeFile
+
+    Public ReadOnly Property FullName As String
+        Get
+            Return moFile.FullName
+        End Get
+    End Property
+
+    Public ReadOnly Property Name As String
+        Get
+            Return IO.Path.GetFileName(moFile.FullName)
+        End Get
+    End Property
+
+    Public ReadOnly Property Path As String
+        Get
+            Return IO.Path.GetDirectoryName(moFile.FullName)
+        End Get
+    End Property
+
+    Public ReadOnly Property CustomDocumentProperties As Object
+        Get
+            Return New Microsoft.Office.Core.DocumentProperties(moFile)
+        End Get
+    End Property
+
+End Class

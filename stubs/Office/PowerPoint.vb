@@ -89,32 +89,14 @@ Namespace Microsoft.Office.Interop.PowerPoint
     End Class
 
     Public Class Presentation
+        Inherits OfficeDocument
 
         Public ReadOnly Property Application As Application
-        Private ReadOnly moFile As OfficeFile
 
         Friend Sub New(ByVal oApp As Application, ByVal sFileName As String, ByVal bReadOnly As Boolean)
             Application = oApp
             moFile = New OfficeFile(sFileName, bReadOnly, Function(s) PresentationDocument.Open(s, True))
         End Sub
-
-        Public ReadOnly Property FullName As String
-            Get
-                Return moFile.FullName
-            End Get
-        End Property
-
-        Public ReadOnly Property Name As String
-            Get
-                Return IO.Path.GetFileName(moFile.FullName)
-            End Get
-        End Property
-
-        Public ReadOnly Property Path As String
-            Get
-                Return IO.Path.GetDirectoryName(moFile.FullName)
-            End Get
-        End Property
 
         Public Property Saved As Microsoft.Office.Core.MsoTriState
             Get
@@ -128,12 +110,6 @@ Namespace Microsoft.Office.Interop.PowerPoint
         Public ReadOnly Property [ReadOnly] As Microsoft.Office.Core.MsoTriState
             Get
                 Return If(moFile.IsReadOnly, Microsoft.Office.Core.MsoTriState.msoTrue, Microsoft.Office.Core.MsoTriState.msoFalse)
-            End Get
-        End Property
-
-        Public ReadOnly Property CustomDocumentProperties As Object
-            Get
-                Return New Microsoft.Office.Core.DocumentProperties(moFile)
             End Get
         End Property
 

@@ -103,8 +103,8 @@ Namespace Microsoft.Office.Interop.Word
     End Class
 
     Public Class Document
+        Inherits OfficeDocument
 
-        Friend ReadOnly moFile As OfficeFile
         Friend ReadOnly moSelection As Selection
         Public ReadOnly Property Application As Application
         Public ReadOnly Property ActiveWindow As Window
@@ -122,24 +122,6 @@ Namespace Microsoft.Office.Interop.Word
             End Get
         End Property
 
-        Public ReadOnly Property FullName As String
-            Get
-                Return moFile.FullName
-            End Get
-        End Property
-
-        Public ReadOnly Property Name As String
-            Get
-                Return IO.Path.GetFileName(moFile.FullName)
-            End Get
-        End Property
-
-        Public ReadOnly Property Path As String
-            Get
-                Return IO.Path.GetDirectoryName(moFile.FullName)
-            End Get
-        End Property
-
         Public Property Saved As Boolean
             Get
                 Return moFile.Saved
@@ -152,12 +134,6 @@ Namespace Microsoft.Office.Interop.Word
         Public ReadOnly Property [ReadOnly] As Boolean
             Get
                 Return moFile.IsReadOnly
-            End Get
-        End Property
-
-        Public ReadOnly Property CustomDocumentProperties As Object
-            Get
-                Return New Microsoft.Office.Core.DocumentProperties(moFile)
             End Get
         End Property
 
