@@ -2,14 +2,13 @@ Imports System.Windows
 Imports System.Windows.Controls
 
 ''' <summary>
-''' Cell of the code column in the matter list: the matter code on the matter's file colour
-''' (lightened so that black text stays readable). MatterListData is bound to the row's MatterListEntry.
+''' A cell of the matter list that shows a part of its row's MatterListEntry; MatterListData is bound to that entry.
 ''' </summary>
-Public Class MatterListingMatterCode
+Public MustInherit Class MatterListingCell
     Inherits TextBlock
 
-    Public Shared ReadOnly MatterListDataProperty As DependencyProperty = DependencyProperty.Register("MatterListData", GetType(MatterListEntry), GetType(MatterListingMatterCode),
-        New PropertyMetadata(Nothing, Sub(o, e) CType(o, MatterListingMatterCode).ShowEntry(TryCast(e.NewValue, MatterListEntry))))
+    Public Shared ReadOnly MatterListDataProperty As DependencyProperty = DependencyProperty.Register("MatterListData", GetType(MatterListEntry), GetType(MatterListingCell),
+        New PropertyMetadata(Nothing, Sub(o, e) CType(o, MatterListingCell).ShowEntry(TryCast(e.NewValue, MatterListEntry))))
 
     Public Property MatterListData As MatterListEntry
         Get
@@ -20,7 +19,17 @@ Public Class MatterListingMatterCode
         End Set
     End Property
 
-    Private Sub ShowEntry(oEntry As MatterListEntry)
+    Protected MustOverride Sub ShowEntry(oEntry As MatterListEntry)
+End Class
+
+''' <summary>
+''' Cell of the code column in the matter list: the matter code on the matter's file colour
+''' (lightened so that black text stays readable).
+''' </summary>
+Public Class MatterListingMatterCode
+    Inherits MatterListingCell
+
+    Protected Overrides Sub ShowEntry(oEntry As MatterListEntry)
         Text = If(oEntry Is Nothing, "", oEntry.Matter)
         Background = Nothing
         If oEntry Is Nothing Then Exit Sub
@@ -35,24 +44,12 @@ End Class
 
 ''' <summary>
 ''' Cell of the client address column: the address on one line (line breaks become ", "), the full
-''' address as its tooltip. MatterListData is bound to the row's MatterListEntry.
+''' address as its tooltip.
 ''' </summary>
 Public Class MatterListingClientAddress
-    Inherits TextBlock
+    Inherits MatterListingCell
 
-    Public Shared ReadOnly MatterListDataProperty As DependencyProperty = DependencyProperty.Register("MatterListData", GetType(MatterListEntry), GetType(MatterListingClientAddress),
-        New PropertyMetadata(Nothing, Sub(o, e) CType(o, MatterListingClientAddress).ShowEntry(TryCast(e.NewValue, MatterListEntry))))
-
-    Public Property MatterListData As MatterListEntry
-        Get
-            Return GetValue(MatterListDataProperty)
-        End Get
-        Set(value As MatterListEntry)
-            SetValue(MatterListDataProperty, value)
-        End Set
-    End Property
-
-    Private Sub ShowEntry(oEntry As MatterListEntry)
+    Protected Overrides Sub ShowEntry(oEntry As MatterListEntry)
         Dim sAddress As String = If(oEntry Is Nothing OrElse oEntry.Address Is Nothing, "", oEntry.Address.Trim)
         Text = String.Join(", ", sAddress.Split(New String() {vbCrLf, vbLf, vbCr}, StringSplitOptions.RemoveEmptyEntries))
         ToolTip = If(sAddress = "", Nothing, sAddress)
