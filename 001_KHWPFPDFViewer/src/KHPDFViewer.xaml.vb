@@ -891,6 +891,8 @@ Public Class KHPDFViewer
         If String.IsNullOrEmpty(sFilename) Then
             msCurrentPDF = String.Empty
             KillTimers()
+            ClearGrid()
+            gPW.Visibility = Windows.Visibility.Collapsed
             imgImage.Source = Nothing
             Exit Sub
         End If
@@ -901,6 +903,8 @@ Public Class KHPDFViewer
         If Not (IO.File.Exists(sFilename)) Then
             msCurrentPDF = String.Empty
             KillTimers()
+            ClearGrid()
+            gPW.Visibility = Windows.Visibility.Collapsed
             imgImage.Source = Nothing
             Exit Sub
         End If
@@ -911,12 +915,16 @@ Public Class KHPDFViewer
         If String.IsNullOrEmpty(IO.Path.GetExtension(sFilename)) Then
             msCurrentPDF = String.Empty
             KillTimers()
+            ClearGrid()
+            gPW.Visibility = Windows.Visibility.Collapsed
             imgImage.Source = Nothing
             Exit Sub
         End If
         If IO.Path.GetExtension(sFilename).ToLower() <> ".pdf" Then
             msCurrentPDF = String.Empty
             KillTimers()
+            ClearGrid()
+            gPW.Visibility = Windows.Visibility.Collapsed
             imgImage.Source = Nothing
             Exit Sub
         End If
