@@ -40,6 +40,8 @@ Public Class MatterListEntry
 
   Public Property DeptDescription As String
 
+  Public Property WorkType As String
+
   Public Property FileColourName As String
 
   Public Property FileColourInt As Integer

@@ -262,6 +262,7 @@ Partial Public Class MatterSearchControl
                     oMLE.ClientCode = oRow("ClientCode").ToString
                     oMLE.Dept = oRow("DepartmentCode").ToString
                     oMLE.DeptDescription = oRow("Dept").ToString
+                    oMLE.WorkType = oRow("WorkType").ToString
                     oMLE.FE = oRow("FeeCode").ToString
                     oMLE.FEDescription = oRow("Fe").ToString
                     oMLE.Matter = oRow("Code").ToString

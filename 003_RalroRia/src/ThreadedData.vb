@@ -303,6 +303,7 @@ Class ThreadedData
 					oMLE.ClientCode = oRow.Item("ClientCode").ToString
 					oMLE.Dept = oRow.Item("DepartmentCode").ToString
 					oMLE.DeptDescription = oRow.Item("Dept").ToString
+					oMLE.WorkType = oRow.Item("WorkType").ToString
 					oMLE.FE = oRow.Item("FeeCode").ToString
 					oMLE.FEDescription = oRow.Item("Fe").ToString
 					oMLE.Matter = oRow.Item("Code").ToString

@@ -37,12 +37,17 @@ UNION ALL SELECT [Code], 'wtype', [WorkType] FROM [SearchMatters];
 
 -- Matter search from the XML <search handler search closed which howmany [orderby order]><include><includefield name>True
 -- ..</include><andor><andorfield name andor search/>..</andor></search> (KHData hands @includefield/@andorfield over as
--- JSON). The search text must be found in one included field, each AND filter must match, and one OR filter if any.
+-- JSON). The search text must be found in one included field (none included: the seven fields of a search without a
+-- screen), each AND filter must match, and one OR filter if any.
 -- closed Y: closed matters only, else open ones; which 2: the handler's recent matters first, else by code.
 -- PROCEDURE ky_NETSPXMLMatterSearch2 @XML
 WITH [F]([grp], [fld], [txt]) AS (
   SELECT 'S', json_extract([value], '$.name'), '%' || @search || '%' FROM json_each(COALESCE(@includefield, '[]'))
    WHERE COALESCE(@search, '') <> '' AND json_extract([value], '$.text') = 'True'
+  UNION ALL
+  SELECT 'S', [column1], '%' || @search || '%'
+    FROM (VALUES ('description'), ('name'), ('address'), ('email'), ('oldref'), ('user1'), ('code'))
+   WHERE COALESCE(@search, '') <> '' AND json_array_length(COALESCE(@includefield, '[]')) = 0
   UNION ALL
   SELECT CASE json_extract([value], '$.andor') WHEN 'AND' THEN 'A' || [key] ELSE 'O' END, json_extract([value], '$.name'),
          '%' || json_extract([value], '$.search') || '%' FROM json_each(COALESCE(@andorfield, '[]')))
@@ -83,7 +88,7 @@ SELECT [S].[Description] AS [MatterDescription], [S].[Address] AS [ClientAddress
 
 -- the matter whose code the text (an e-mail subject) holds; the longest code wins
 -- PROCEDURE ky_NETSPMatterFromSubject @subject
-SELECT [code] AS [Code], [description] AS [Description] FROM [matters] WHERE instr(@subject, [code]) > 0 ORDER BY length([code]) DESC;
+SELECT [code] AS [Code], [description] AS [Description] FROM [matters] WHERE instr(lower(@subject), lower([code])) > 0 ORDER BY length([code]) DESC;
 -- END
 
 -- PROCEDURE ky_NETSPGetMatterDocFolderTree @matter
