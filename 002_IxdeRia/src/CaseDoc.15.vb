@@ -99,13 +99,20 @@ Partial Public Class CaseDoc
                     Case 0
                         Return 1
                     Case 2, 3
-                        ' 2 saves the document back to the case, 3 as a new version with its comment.
+                        ' 2 saves the document back to the case, 3 as a new version with its comment. Moved into
+                        ' the work area first, so that the save-back routines treat it as the case document it is.
+                        Try
+                            SaveLocalCopy(oDoc, False, Path.GetFileName(CStr(oDoc.FullName)))
+                        Catch ex As Exception
+                            Return SaveToCaseFailed(ex.Message)
+                        End Try
                         If Not SaveDocument(nNewAzureTrackReference, If(moAlreadyInCase.nResult = 3, moAlreadyInCase.VersionComment, ""), False) Then Return 2
                         nNewAzureTrackReference = nTrackReference
                         Return 0
                     Case Else
-                        ' 1: a new copy, under the name given in the dialog.
+                        ' 1: a new copy, under the name given in the dialog, stored as a new document.
                         sDocName = moAlreadyInCase.DocumentName
+                        bAsVersion = False
                 End Select
             End If
             nTrackReference = 0
@@ -265,7 +272,7 @@ Partial Public Class CaseDoc
     ''' Saves oDoc as sFileName in a new folder of its application's work area (as SaveWordDocument
     ''' re-homes an SCWP document), or for bPDF exports a PDF of it to the temp folder; returns the file.
     ''' </summary>
-    Private Function SaveLocalCopy(ByVal oDoc As Object, ByVal bPDF As Boolean, ByVal sFileName As String) As String
+    Friend Function SaveLocalCopy(ByVal oDoc As Object, ByVal bPDF As Boolean, ByVal sFileName As String) As String
         Dim sFile As String = String.Empty
         If bPDF Then
             Dim sTempPath As String = String.Empty

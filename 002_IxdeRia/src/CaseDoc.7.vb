@@ -972,7 +972,7 @@ Partial Public Class CaseDoc
                                             Return False
                                         Else
                                             RaiseEvent CheckConnection()
-                                            CObj(oPresentation).SaveAs2(System.IO.Path.Combine(System.IO.Path.GetDirectoryName(oPresentation.FullName), GetUnversionedFilename(oPresentation.FullName)))
+                                            oPresentation.SaveAs(System.IO.Path.Combine(System.IO.Path.GetDirectoryName(oPresentation.FullName), GetUnversionedFilename(oPresentation.FullName)))
                                             Try
                                                 oDocProperties = oPresentation.CustomDocumentProperties
                                                 oDocProperty = oDocProperties("EvlavelFileLocation")

@@ -49,6 +49,30 @@ Public Class ExcelPowerPointSaveTests
         End Try
     End Sub
 
+    ' Save to case's already-in-case choice 3 (a new version with its comment) for a copy of a case workbook opened from
+    ' outside the work area: SaveDocumentToCase moves it into the work area, then saves it back (the dialog is WPF).
+    <Fact>
+    Public Sub SaveLocalCopy_ThenSaveDocument_StoresACaseWorkbookOpenedFromElsewhereAsANewVersion()
+        Dim oExcel As New Excel.Application
+        Dim oCaseDoc As New IxdeRia.CaseDoc With {.moExcelApp = oExcel}
+        Dim nTrackReference As Integer = CaseFile.Store(oCaseDoc, oExcel.Workbooks.Open(CaseFile.NewExcel()), "Excel")
+        Dim sCopy As String = Path.Combine(TestCase.NewFolder(), Path.GetFileName(CaseFile.Stored(nTrackReference)))
+        File.Copy(CaseFile.Stored(nTrackReference), sCopy)
+        Dim oCopy As Excel.Workbook = oExcel.Workbooks.Open(sCopy)
+        CaseFile.Edit(oCopy, "from elsewhere")
+
+        Dim bSaved As Boolean
+        Dim oDialogs = Dialogs.Answer(DialogResult.OK, Sub()
+                                                           oCaseDoc.SaveLocalCopy(oCopy, False, Path.GetFileName(sCopy))
+                                                           bSaved = oCaseDoc.SaveDocument(0, "Sent back", False)
+                                                       End Sub)
+
+        Assert.True(bSaved, oDialogs.Text)
+        Assert.Equal("Sent back", TestCase.Scalar("SELECT [ShortComments] FROM [dbo].[DiaryAttachmentVersioning] WHERE [Version] = 2 AND [TrackReference] = " & nTrackReference))
+        Assert.Contains("from elsewhere", CaseFile.StoredProperties(nTrackReference))
+        Assert.Equal(nTrackReference.ToString, CaseFile.Prop(oCopy, "EvlavelTrackReference"))
+    End Sub
+
     <Fact>
     Public Sub SaveDocument_Excel_RefusesAWorkbookCheckedOutToAnotherHandlerOrOnAnotherMachine()
         Dim oExcel As New Excel.Application
