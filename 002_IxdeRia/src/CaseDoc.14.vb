@@ -99,6 +99,9 @@ Partial Public Class CaseDoc
                     End If
                 Catch ex As Exception
                     Try
+                        If Not oWord Is Nothing Then
+                            oWord.Quit(0)
+                        End If
                         oWord = Nothing
                     Catch ex2 As Exception
 
@@ -261,11 +264,17 @@ Partial Public Class CaseDoc
                     End If
                 Catch ex As Exception
                     Try
+                        If Not oWorkbook Is Nothing Then
+                            oWorkbook.Close(False)
+                        End If
                         oWorkbook = Nothing
                     Catch ex2 As Exception
 
                     End Try
                     Try
+                        If Not oExcel Is Nothing Then
+                            oExcel.Quit()
+                        End If
                         oExcel = Nothing
                     Catch ex2 As Exception
 

@@ -365,7 +365,9 @@ Partial Public Class CaseDoc
 
             ' The fallback takes the first four characters as the prefix and records nothing
             ' unless the fourth is ":". This lets other three-letter prefixes through, such as
-            ' "abc:Field".
+            ' "abc:Field". A name shorter than four characters is not recorded either.
+            If sFieldName.Length < 4 Then Exit Sub
+
             sPrefix = sFieldName.Substring(0, 4)
 
             sFullName = sFieldName.Substring(4)
@@ -1035,7 +1037,7 @@ Partial Public Class CaseDoc
 
             End Try
 
-            If bInsertCDA = False Then
+            If bInsertCDA = True Then
 
                 strSQL = "UPDATE [DIA]" &
                          " SET [DIA].[ATTACHMENTS] = 'Y'" &

@@ -41,7 +41,7 @@ Partial Public Class CaseDoc
                         File.SetAttributes(sRecoveryBackup, FileAttributes.Normal)
                         File.Delete(sRecoveryBackup)
                     Catch
-                        ' If the older copy cannot be removed, or the Word save fails, the
+                        ' If the older copy cannot be removed, or the save fails, the
                         ' temporary file is kept and no warning is shown.
                         Exit Sub
                     End Try
@@ -62,7 +62,7 @@ Partial Public Class CaseDoc
                         Dim oExcelBook As Excel.Workbook = oDoc
                         oExcelBook.SaveAs(sRecoveryBackup)
                     Catch
-
+                        Exit Sub
                     End Try
                 End If
 
@@ -71,10 +71,13 @@ Partial Public Class CaseDoc
                         Dim oPPres As PowerPoint.Presentation = oDoc
                         oPPres.SaveAs(sRecoveryBackup)
                     Catch
-
+                        Exit Sub
                     End Try
                 End If
 
+            Else
+                ' With no recovery folder no copy can be saved, so the temporary file is kept.
+                Exit Sub
             End If
 
             Try

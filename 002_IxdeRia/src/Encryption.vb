@@ -139,11 +139,18 @@ Public Shared Function Decrypt(cipherText As [String]) As [String]
 	' plaintext is never longer than ciphertext.
 	Dim plainTextBytes As Byte() = New Byte(cipherTextBytes.Length - 1) {}
 
-	' Start decrypting.
+	' Start decrypting. Read until the stream ends, as one read may return only part of it.
 	Dim decryptedByteCount As Integer = 0
+	Dim readByteCount As Integer = 0
+	Dim readError As Exception = Nothing
 	Try
-		decryptedByteCount = cryptoStream.Read(plainTextBytes, 0, plainTextBytes.Length)
-	Catch
+		Do
+			readByteCount = cryptoStream.Read(plainTextBytes, decryptedByteCount, plainTextBytes.Length - decryptedByteCount)
+			decryptedByteCount += readByteCount
+		Loop While readByteCount > 0
+	Catch ex As Exception
+		' A corrupted or wrongly keyed ciphertext is reported once the streams are released.
+		readError = ex
 	End Try
 	' Release any resources held by the MemoryStream and CryptoStream
 	Try
@@ -162,6 +169,9 @@ Public Shared Function Decrypt(cipherText As [String]) As [String]
 		cryptoStream.Dispose()
 	Catch
 	End Try
+	If readError IsNot Nothing Then
+		Throw readError
+	End If
 	' Convert decrypted data into a string. 
 	' Let us assume that the original plaintext string was UTF8-encoded.
 	Dim plainText As [String] = String.Empty

@@ -111,6 +111,16 @@ Public Class FieldsTests
     End Sub
 
     <Fact>
+    Public Sub ProcessDocumentField_RecordsAPrefixedFieldAndSkipsAShortNameWithoutOne()
+        TestCase.Ready()
+        Using oData As New EvlavelData.KHData
+            IxdeRia.CaseDoc.ProcessDocumentField(oData, "SHORTNAME", "Re")
+            IxdeRia.CaseDoc.ProcessDocumentField(oData, "SHORTNAME", "abc:Name")
+        End Using
+        Assert.Equal("abc:", TestCase.Scalar("SELECT GROUP_CONCAT([Prefix]) FROM [dbo].[SUFDocumentXRefs] WHERE [TemplateCode] = 'SHORTNAME'"))
+    End Sub
+
+    <Fact>
     Public Sub UpdateWordTags_RetypesEachBracketedTagOfBodyHeaderAndFooterAsOneRun()
         Dim sFile As String = Path.Combine(TestCase.NewFolder(), "Precedent.docx")
         Using oPackage = WordprocessingDocument.Create(sFile, DocumentFormat.OpenXml.WordprocessingDocumentType.Document)

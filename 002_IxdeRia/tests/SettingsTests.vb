@@ -179,6 +179,13 @@ Public Class SettingsTests
     End Sub
 
     <Fact>
+    Public Sub Decrypt_ACorruptedCiphertextThrowsInsteadOfGivingEmptyText()
+        Dim aCipher As Byte() = Convert.FromBase64String(Encryption.Encrypt("s3cret"))
+        aCipher(aCipher.Length - 1) = aCipher(aCipher.Length - 1) Xor CByte(1)
+        Assert.ThrowsAny(Of Security.Cryptography.CryptographicException)(Function() Encryption.Decrypt(Convert.ToBase64String(aCipher)))
+    End Sub
+
+    <Fact>
     Public Sub GetUnversionedFilename_DropsTheVersionAndFolder()
         Assert.Equal("Letter.docx", CaseDoc.GetUnversionedFilename(Path.Combine(Path.GetTempPath(), "Letter_V3.docx")))
     End Sub
