@@ -286,6 +286,9 @@ Partial Public Class CaseDoc
                                     End If
 
                                     ' See if our property exists.
+                                    If Not oProperty Is Nothing Then
+                                        Marshal.ReleaseComObject(oProperty)
+                                    End If
                                     oProperty = Nothing
                                     Try
                                         oProperty = oDocProperties.Item("EvlavelTrackReference")

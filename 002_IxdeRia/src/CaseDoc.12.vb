@@ -100,6 +100,7 @@ Partial Public Class CaseDoc
             Return False
         End If
 
+        Try
         If HasFramework Then
             sSQL = "select RTRIM(ISNULL(han.[code], '')) AS [code], RTRIM(ISNULL(han.[team], '')) AS [team] from handlers han where han.[code] = '{pCode}'"
             ' Single quotes are doubled so the value stays inside the SQL literal; ab'c becomes
@@ -513,8 +514,9 @@ Partial Public Class CaseDoc
             End If
         End If
 
-        ' Runs on every path past the data object check, so the DataSet and connection are always
-        ' released here.
+        ' Runs on every path past the data object check, also when Word refuses a field, so the
+        ' DataSet and connection are always released here.
+        Finally
         If Not oResultData Is Nothing Then
             Try
                 oResultData.Dispose()
@@ -534,6 +536,7 @@ Partial Public Class CaseDoc
             End Try
         End If
         oHandlerData = Nothing
+        End Try
 
         Return bReturnValue
     End Function

@@ -199,9 +199,9 @@ Partial Public Class CaseDoc
             End If
 
             ' The version property is written only when a non-zero version comes back. If the
-            ' property does not exist yet, it is created as "0", whatever the version or the
-            ' increment flag. The increment applies only to an existing property. For example, a
-            ' version of 3 with bIncreaseVersion True writes "4".
+            ' property does not exist yet, it is created with that version, whatever the increment
+            ' flag. The increment applies only to an existing property. For example, a version of 3
+            ' with bIncreaseVersion True writes "4".
             If nCurrentVersion <> 0 Then
                 Dim oCDPDef As Office.DocumentProperty = Nothing
                 Try
@@ -209,7 +209,7 @@ Partial Public Class CaseDoc
                 Catch
                 End Try
                 If oCDPDef Is Nothing Then
-                    oCDPDef = oCDP.Add("EvlavelVersionNumber", False, Core.MsoDocProperties.msoPropertyTypeString, "0")
+                    oCDPDef = oCDP.Add("EvlavelVersionNumber", False, Core.MsoDocProperties.msoPropertyTypeString, nCurrentVersion.ToString)
                 Else
                     If bIncreaseVersion = True Then
                         nCurrentVersion += 1
@@ -330,9 +330,11 @@ Partial Public Class CaseDoc
                 Dim sSQL As String
                 Dim oData As KHData = Nothing
                 Dim oDS As DataSet = Nothing
+                Dim oFW As RegistryKey = Nothing
+                Dim oApps As RegistryKey = Nothing
+                Dim oKHFW As RegistryKey = Nothing
                 Try
 
-                    Dim oFW As RegistryKey = Nothing
                     Try
                         oFW = Registry.CurrentUser.OpenSubKey("Software", RegistryKeyPermissionCheck.ReadWriteSubTree)
                     Catch ex As Exception
@@ -351,7 +353,6 @@ Partial Public Class CaseDoc
                         Return False
                     End If
 
-                    Dim oApps As RegistryKey
                     oApps = Nothing
                     Try
                         oApps = oFW.OpenSubKey("Evlavel", RegistryKeyPermissionCheck.ReadWriteSubTree)
@@ -371,7 +372,6 @@ Partial Public Class CaseDoc
                         Return False
                     End If
 
-                    Dim oKHFW As RegistryKey
                     oKHFW = Nothing
                     Try
                         oKHFW = oApps.OpenSubKey("KHFramework", RegistryKeyPermissionCheck.ReadWriteSubTree)
@@ -421,6 +421,9 @@ Partial Public Class CaseDoc
                         End Try
                     End If
                     oData = Nothing
+                    If oKHFW IsNot Nothing Then oKHFW.Close()
+                    If oApps IsNot Nothing Then oApps.Close()
+                    If oFW IsNot Nothing Then oFW.Close()
                 End Try
             End If
             If mnHasFramework = 0 Then
@@ -652,10 +655,10 @@ Partial Public Class CaseDoc
                         ' A non-numeric value leaves nTrackRef at 0, so the file name fallback is
                         ' used.
                         nTrackRef = CType(oCDP.Value, Integer)
-                        System.Runtime.InteropServices.Marshal.ReleaseComObject(oCDP)
-                        oCDP = Nothing
                     Catch ex As Exception
                     End Try
+                    System.Runtime.InteropServices.Marshal.ReleaseComObject(oCDP)
+                    oCDP = Nothing
                 End If
                 System.Runtime.InteropServices.Marshal.ReleaseComObject(oMatterDoc)
                 oMatterDoc = Nothing

@@ -352,6 +352,10 @@ Partial Public Class CaseDoc
         ' Error code 6 returns an empty string with no message. IsDBCompatible treats that as an
         ' unreadable version.
         If oKHData.KHErrorCode() = 6 Then
+            Try
+                oKHData.Dispose()
+            Catch
+            End Try
             Return String.Empty
         End If
         ' Any other error closes the connection, shows the message, raises CheckConnection and

@@ -63,6 +63,8 @@ Partial Public Class CaseDoc
                 s &= vbNewLine & "Please be advised that doing so will lead to loss of all the changes made by " & sHandlerName
             End If
         Catch ex As Exception
+            ' A failed lookup still explains itself in the message below.
+            s &= vbNewLine & vbNewLine & ex.Message
         Finally
             ' Each object is disposed in its own Try, so a failure in one does not skip the other.
             If ds IsNot Nothing Then

@@ -162,7 +162,7 @@ Partial Public Class CaseDoc
                         oKHData.Dispose()
                     Catch
                     End Try
-                    oKHData.Dispose()
+                    oKHData = Nothing
                 End If
             End Try
         End If
@@ -311,10 +311,12 @@ Partial Public Class CaseDoc
                             oSoftwareKey.CreateSubKey("Evlavel",
                                                       Microsoft.Win32.RegistryKeyPermissionCheck.ReadWriteSubTree)
                     Catch ex As Exception
+                        oSoftwareKey.Close()
                         Return False
                     End Try
                 End If
                 If oPrimaryKey Is Nothing Then
+                    oSoftwareKey.Close()
                     Return False
                 End If
 
@@ -323,6 +325,8 @@ Partial Public Class CaseDoc
                     sLogSaveAs = CStr(oPrimaryKey.GetValue("DoSaveDocumentToCaseLogging", "False"))
                 Catch
                 End Try
+                oPrimaryKey.Close()
+                oSoftwareKey.Close()
                 ' Only the exact, case-sensitive text "True" turns logging on. A missing value
                 ' reads as "False".
                 If sLogSaveAs = "True" Then

@@ -53,10 +53,10 @@ Public Class DocProperties
         ' The stored statement's %01 placeholder takes the track reference.
         sStatement = sStatement.Replace("%01", nTrackReference.ToString)
         Try
-            ' A failed query is swallowed; dst stays Nothing and the fields stay blank.
+            ' On a failed query the message is shown; dst stays Nothing and the fields stay blank.
             dst = oData.FillDataSetFromStatementWithoutTransaction(sStatement)
-        Catch
-
+        Catch ex As Exception
+            MsgBox(ex.Message)
         End Try
         If dst IsNot Nothing Then
 

@@ -12,6 +12,7 @@ Public Class frmSaved
     End Sub
 
     Private Sub GoAwayNow(sender As System.Object, e As System.EventArgs)
+        Call DirectCast(sender, DispatcherTimer).Stop()
         Call Close()
     End Sub
 End Class
