@@ -951,6 +951,9 @@ Public Class KHPDFViewer
                 moThread.SetApartmentState(ApartmentState.STA)
                 moThread.Start()
             End If
+        ElseIf gPW.Visibility <> Windows.Visibility.Visible Then
+            ' The same file again: show the page that SetDocument hid, unless the locked notice is up.
+            imgImage.Visibility = Windows.Visibility.Visible
         End If
     End Sub
 
