@@ -102,8 +102,8 @@ Public Class KHPDFViewer
     '	----------------------------------------------------------------
     Private Sub LoadGrid(ByVal bThreaded As Boolean)
         ' bPassive stays True only when nothing of this document has been loaded yet (nLastPage <
-        ' 0). Only in that case does the threaded path set up the page navigation controls, so
-        ' later batches leave the current page and buttons alone.
+        ' 0). Only in that case are the page navigation controls set up, so later batches leave
+        ' the current page and buttons alone.
         Dim bPassive As Boolean = True
         Dim sPDF As String = String.Empty
         Dim nLastPage As Integer = 0
@@ -393,7 +393,7 @@ Public Class KHPDFViewer
                 End If
                 If bThreaded = False Then
                     Try
-                        LoadRemainingImages()
+                        If bPassive = True Then LoadRemainingImages()
                     Catch
                         Try
                             moThread = Nothing
@@ -404,14 +404,13 @@ Public Class KHPDFViewer
                 Else
                     If Application.Current IsNot Nothing Then
                         If Application.Current.Dispatcher IsNot Nothing Then
-                            ' With a dispatcher present, the navigation is prepared only after the
-                            ' first batch.
+                            ' The navigation is prepared only after the first batch.
                             If bPassive = True Then
                                 Application.Current.Dispatcher.Invoke(Sub() LoadRemainingImages(), Windows.Threading.DispatcherPriority.Render)
                             End If
                         Else
                             Try
-                                LoadRemainingImages()
+                                If bPassive = True Then LoadRemainingImages()
                             Catch
                                 Try
                                     moThread = Nothing
@@ -422,7 +421,7 @@ Public Class KHPDFViewer
                         End If
                     Else
                         Try
-                            LoadRemainingImages()
+                            If bPassive = True Then LoadRemainingImages()
                         Catch
                             Try
                                 moThread = Nothing
