@@ -354,8 +354,8 @@ Class ThreadedData
 #Region "Public subs"
 	Public Shared Sub LoadControl2()
 		' Once loaded, the event is raised at once on the calling thread rather than through
-		' the dispatcher.
-		If Not msUserPrompt1 Is Nothing Then
+		' the dispatcher. While a load still runs, the event it raises when done answers this call.
+		If Not msUserPrompt1 Is Nothing AndAlso (moLoadControlThread Is Nothing OrElse Not moLoadControlThread.IsAlive) Then
 			RaiseEvent Control2Loaded()
 		ElseIf moLoadControlThread Is Nothing OrElse Not moLoadControlThread.IsAlive Then
 			' The dispatcher is taken from the calling thread, so call this from the UI thread
