@@ -214,6 +214,7 @@ Public Class Globals
 
 
                 oData.CloseConnection()
+                oData.Dispose()
                 ' The flag is set only after a completed read. A failed logon or unusable
                 ' connection leaves it False, so the next property access retries while the
                 ' defaults are returned.
@@ -270,6 +271,15 @@ Public Class Globals
         End If
 
         iNewId = oData.ExecuteScalar("ky_NETSPAddDocFolderUploadedImage", oParams, True)
+        Try
+            oData.CloseConnection()
+        Catch
+        End Try
+        Try
+            oData.Dispose()
+        Catch
+        End Try
+        oData = Nothing
 
         Dim oimg1 As New Windows.Media.Imaging.BitmapImage
         Dim oms1 As New IO.MemoryStream(oImg)
@@ -345,6 +355,15 @@ Public Class Globals
             oDS = oData.FillDataSet("ky_NETSPGetDocFolderUploadedImage", oParams)
         Catch
         End Try
+        Try
+            oData.CloseConnection()
+        Catch
+        End Try
+        Try
+            oData.Dispose()
+        Catch
+        End Try
+        oData = Nothing
 
         If oDS Is Nothing Then
             oImg = Nothing
@@ -452,13 +471,14 @@ Public Class Globals
                 oEvlavelKey = Nothing
             End Try
         End If
+        oSoftwareKey.Close()
         If oEvlavelKey Is Nothing Then
             Return Nothing
         End If
 
         oMatterSearchKey = Nothing
         Try
-            oMatterSearchKey = oSoftwareKey.OpenSubKey("AdvancedMatterSearch", Microsoft.Win32.RegistryKeyPermissionCheck.ReadWriteSubTree)
+            oMatterSearchKey = oEvlavelKey.OpenSubKey("AdvancedMatterSearch", Microsoft.Win32.RegistryKeyPermissionCheck.ReadWriteSubTree)
         Catch ex As Exception
             oMatterSearchKey = Nothing
         End Try
@@ -469,6 +489,7 @@ Public Class Globals
                 oMatterSearchKey = Nothing
             End Try
         End If
+        oEvlavelKey.Close()
         Return oMatterSearchKey
     End Function
 
