@@ -210,7 +210,7 @@ Partial Public Class AdvancedMatterSearchWindow
         Dim bAlwaysExpand As Boolean = False
 
         Dim oReg As Microsoft.Win32.RegistryKey = Globals.GetAdvancedMatterSearchRegistryKey()
-        If oReg.GetValue("PinDocFolders", "False") = "True" Then
+        If Not oReg Is Nothing AndAlso oReg.GetValue("PinDocFolders", "False") = "True" Then
             mbPinDocFolders = True
         Else
             mbPinDocFolders = False
@@ -231,6 +231,7 @@ Partial Public Class AdvancedMatterSearchWindow
             If CStr(oReg.GetValue("SubjectMatterExpand")) = "True" Then
                 bAlwaysExpand = True
             End If
+            oReg.Close()
         End If
 
         msHandler = sHandler
@@ -1645,9 +1646,10 @@ Partial Public Class AdvancedMatterSearchWindow
         ' This key lives under the window's own RALRORIA subkey, not under the key from
         ' Globals.GetAdvancedMatterSearchRegistryKey that holds the other settings.
         Dim oReg As Microsoft.Win32.RegistryKey = GetRalroRiaRegistryKey()
-        If oReg.GetValue("AdvancedMatterSearch_maximized", "no") = "yes" Then
+        If Not oReg Is Nothing AndAlso oReg.GetValue("AdvancedMatterSearch_maximized", "no") = "yes" Then
             WindowState = Windows.WindowState.Maximized
         End If
+        If Not oReg Is Nothing Then oReg.Close()
 
         If Me.ShowMatterChoices = False Then
             grdMatterChoices.Visibility = Windows.Visibility.Hidden
@@ -1711,13 +1713,15 @@ Partial Public Class AdvancedMatterSearchWindow
     ''' ProcessSelectedItem checks the selection, so it fires even when the window then stays open.
     ''' </summary>
     Private Sub btnDefaultOption_Click(sender As System.Object, e As System.Windows.RoutedEventArgs) Handles btnDefaultOption.Click, btnAccept.Click
-        For Each oChoice In oChoices
-            If oChoice.DefaultOption Then
-                If oChoice.RequestAction Then
-                    RaiseEvent RequestAction(oChoice.ButtonOption)
+        If Not oChoices Is Nothing Then
+            For Each oChoice In oChoices
+                If oChoice.DefaultOption Then
+                    If oChoice.RequestAction Then
+                        RaiseEvent RequestAction(oChoice.ButtonOption)
+                    End If
                 End If
-            End If
-        Next
+            Next
+        End If
         ProcessSelectedItem()
     End Sub
 
@@ -1877,6 +1881,7 @@ Partial Public Class AdvancedMatterSearchWindow
                 End Try
 
             End If
+            oLM.Close()
             If cms Is Nothing Then
                 Return Nothing
             Else
@@ -1895,6 +1900,7 @@ Partial Public Class AdvancedMatterSearchWindow
                         Return Nothing
                     End Try
                 End If
+                cms.Close()
                 If oReg Is Nothing Then
                     Return Nothing
                 Else
@@ -2200,6 +2206,17 @@ Partial Public Class AdvancedMatterSearchWindow
                 oData = Nothing
                 Return
             End If
+            Try
+                oData.CloseConnection()
+            Catch
+
+            End Try
+            Try
+                oData.Dispose()
+            Catch
+
+            End Try
+            oData = Nothing
 
         End If
 
