@@ -48,11 +48,12 @@ Partial Public Class AdvancedMatterSearch
             End Try
 
         End If
+        If Not (oSoftware Is Nothing) Then oSoftware.Close()
 
         oReg = Nothing
         If Not (oEvlavel Is Nothing) Then
             Try
-                oReg = oSoftware.OpenSubKey("AdvancedMatterSearch", Microsoft.Win32.RegistryKeyPermissionCheck.ReadWriteSubTree)
+                oReg = oEvlavel.OpenSubKey("AdvancedMatterSearch", Microsoft.Win32.RegistryKeyPermissionCheck.ReadWriteSubTree)
             Catch ex As Exception
                 oReg = Nothing
             End Try
@@ -64,6 +65,7 @@ Partial Public Class AdvancedMatterSearch
                 oReg = Nothing
             End Try
         End If
+        If Not (oEvlavel Is Nothing) Then oEvlavel.Close()
 
         If oReg Is Nothing Then
             txtMaxResult.Text = "100"
@@ -74,6 +76,7 @@ Partial Public Class AdvancedMatterSearch
                 sValue = 100
             End If
             txtMaxResult.Text = sValue
+            oReg.Close()
         End If
 
         msHandler = sHandler
@@ -270,11 +273,12 @@ Partial Public Class AdvancedMatterSearch
             End Try
 
         End If
+        If Not (oSoftware Is Nothing) Then oSoftware.Close()
 
         oReg = Nothing
         If Not (oEvlavel Is Nothing) Then
             Try
-                oReg = oSoftware.OpenSubKey("AdvancedMatterSearch", Microsoft.Win32.RegistryKeyPermissionCheck.ReadWriteSubTree)
+                oReg = oEvlavel.OpenSubKey("AdvancedMatterSearch", Microsoft.Win32.RegistryKeyPermissionCheck.ReadWriteSubTree)
             Catch ex As Exception
                 oReg = Nothing
             End Try
@@ -286,6 +290,7 @@ Partial Public Class AdvancedMatterSearch
                 oReg = Nothing
             End Try
         End If
+        If Not (oEvlavel Is Nothing) Then oEvlavel.Close()
 
   
         ' save max result
@@ -296,6 +301,7 @@ Partial Public Class AdvancedMatterSearch
         End If
         If Not (oReg Is Nothing) Then
             oReg.SetValue("MaxResult", sMaxResult, Microsoft.Win32.RegistryValueKind.String)
+            oReg.Close()
         End If
         Dim rm As New System.Resources.ResourceManager("RalroRia.SQL", _
                    System.Reflection.Assembly.GetExecutingAssembly())
@@ -879,9 +885,10 @@ Partial Public Class AdvancedMatterSearch
         Dim oReg As Microsoft.Win32.RegistryKey = GetRalroRiaRegistryKey()
 
         ' restore state (if maximized)
-        If oReg.GetValue("AdvancedMatterSearch_maximized", "no") = "yes" Then
+        If Not (oReg Is Nothing) AndAlso oReg.GetValue("AdvancedMatterSearch_maximized", "no") = "yes" Then
             Me.WindowState = Windows.WindowState.Maximized
         End If
+        If Not (oReg Is Nothing) Then oReg.Close()
 
         If Not ShowMatterChoices Then
             grdMatterChoices.Visibility = Windows.Visibility.Hidden
@@ -969,6 +976,7 @@ Partial Public Class AdvancedMatterSearch
         Else
             oReg.SetValue("AdvancedMatterSearch_maximized", "no", Microsoft.Win32.RegistryValueKind.String)
         End If
+        oReg.Close()
     End Sub
 
     Private Function GetRalroRiaRegistryKey() As Microsoft.Win32.RegistryKey
@@ -1012,6 +1020,7 @@ Partial Public Class AdvancedMatterSearch
                 Return Nothing
             End Try
         End If
+        oSoftware.Close()
 
         If oEvlavel Is Nothing Then
             Return Nothing
@@ -1032,6 +1041,7 @@ Partial Public Class AdvancedMatterSearch
                 Return Nothing
             End Try
         End If
+        oEvlavel.Close()
 
         If oRALRORIA Is Nothing Then
             Return Nothing
