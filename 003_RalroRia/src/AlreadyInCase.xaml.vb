@@ -77,9 +77,9 @@ Partial Public Class AlreadyInCaseDialog
     Private Sub btnCancel_Click(sender As Object, e As RoutedEventArgs) Handles btnCancel.Click
         If gVersionComment.Visibility = Windows.Visibility.Visible Then
             gVersionComment.Visibility = Windows.Visibility.Collapsed
-            btnSave.IsEnabled = True
+            btnSave.IsEnabled = (txtDocumentName.Text = Me.DocumentName)
             btnSaveAs.IsEnabled = True
-            btnSaveAsVersion.IsEnabled = True
+            btnSaveAsVersion.IsEnabled = (txtDocumentName.Text = Me.DocumentName)
             txtVersionComment.Text = ""
             Exit Sub
         End If
@@ -124,9 +124,11 @@ Partial Public Class AlreadyInCaseDialog
         If txtDocumentName.Text <> Me.DocumentName Then
             btnSave.IsEnabled = False
             btnSaveAsVersion.IsEnabled = False
+            btnSaveAsVersion2.IsEnabled = False
         Else
             btnSave.IsEnabled = True
             btnSaveAsVersion.IsEnabled = True
+            btnSaveAsVersion2.IsEnabled = True
         End If
     End Sub
 

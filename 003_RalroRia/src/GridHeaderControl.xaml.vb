@@ -24,10 +24,12 @@ Partial Public Class GridHeaderControl
     Public Property CanSort As Boolean
         Set(value As Boolean)
             mbCanSort = value
-            ' Turning sorting off resets the state and raises Sort so listeners drop the ordering;
-            ' no event if nothing was sorted.
+            ' Turning sorting off resets the state, hides the arrow and raises Sort so listeners
+            ' drop the ordering; no event if nothing was sorted.
             If value = False AndAlso mnSortedState <> SortingState.NotSorted Then
                 mnSortedState = SortingState.NotSorted
+                gcSortedUp.Visibility = Windows.Visibility.Collapsed
+                gcSortedDown.Visibility = Windows.Visibility.Collapsed
                 RaiseEvent Sort()
             End If
         End Set

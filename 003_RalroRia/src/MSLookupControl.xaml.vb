@@ -190,6 +190,7 @@ Public Class MSLookupControl
 
         If e.Key = Key.Down Then
             If poPopup.IsOpen = False Then Exit Sub
+            If lvItems Is Nothing Then Exit Sub
             lvItems.Focus()
             If lvItems.SelectedItem Is Nothing Then Exit Sub
             Dim oLvi As ListViewItem = Nothing
@@ -231,7 +232,7 @@ Public Class MSLookupControl
         If oText.Text = "" Then Exit Sub
         If mbLoading Then Exit Sub
         mbLoading = True
-        lvItems.UnselectAll()
+        If Not lvItems Is Nothing Then lvItems.UnselectAll()
         ' The list must be fresh before Filter is assigned, because assigning it calls
         ' DoesItemMatch for each item and each match is appended here in view order.
         lvFiltered = New List(Of Object)
