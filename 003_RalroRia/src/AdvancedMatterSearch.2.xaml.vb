@@ -971,6 +971,7 @@ Partial Public Class AdvancedMatterSearch
     ' save state (if maximized)
     Private Sub SaveWindowState()
         Dim oReg As Microsoft.Win32.RegistryKey = GetRalroRiaRegistryKey()
+        If oReg Is Nothing Then Exit Sub
         If Me.WindowState = Windows.WindowState.Maximized Then
             oReg.SetValue("AdvancedMatterSearch_maximized", "yes", Microsoft.Win32.RegistryValueKind.String)
         Else

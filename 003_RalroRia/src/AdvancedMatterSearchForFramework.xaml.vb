@@ -842,6 +842,7 @@ Partial Public Class AdvancedMatterSearchWindow
             Else
                 oReg.SetValue("SubjectMatterExpand", "False")
             End If
+            oReg.Close()
         End If
     End Sub
 
@@ -2279,7 +2280,10 @@ Partial Public Class AdvancedMatterSearchWindow
         Me.iDocFolderTreePinSet.Visibility = Windows.Visibility.Collapsed
 
         Dim oReg As Microsoft.Win32.RegistryKey = Globals.GetAdvancedMatterSearchRegistryKey()
-        oReg.SetValue("PinDocFolders", "True")
+        If Not oReg Is Nothing Then
+            oReg.SetValue("PinDocFolders", "True")
+            oReg.Close()
+        End If
 
         Me.mbPinDocFolders = True
 
@@ -2290,7 +2294,10 @@ Partial Public Class AdvancedMatterSearchWindow
         Me.iDocFolderTreeUnPin.Visibility = Windows.Visibility.Collapsed
 
         Dim oReg As Microsoft.Win32.RegistryKey = Globals.GetAdvancedMatterSearchRegistryKey()
-        oReg.SetValue("PinDocFolders", "False")
+        If Not oReg Is Nothing Then
+            oReg.SetValue("PinDocFolders", "False")
+            oReg.Close()
+        End If
 
         Me.mbPinDocFolders = False
     End Sub
