@@ -19,7 +19,11 @@ Partial Public Class MatterSearchControl
         Me.iDocFolderTreePinSet.Visibility = Windows.Visibility.Collapsed
         ' Passing a String to SetValue stores a plain string value. The setting is read back as
         ' the text "True" or "False".
-        Globals.GetAdvancedMatterSearchRegistryKey.SetValue("PinDocFolders", "True") ' note don't want to write REG_EXPAND_SZ
+        Dim oReg As Microsoft.Win32.RegistryKey = Globals.GetAdvancedMatterSearchRegistryKey()
+        If Not oReg Is Nothing Then
+            oReg.SetValue("PinDocFolders", "True") ' note don't want to write REG_EXPAND_SZ
+            oReg.Close()
+        End If
         ' Although this is written through Me, the field is Shared, so pinning applies to all
         ' instances.
         Me.mbPinDocFolders = True
@@ -31,7 +35,11 @@ Partial Public Class MatterSearchControl
     Private Sub iDocFolderTreeUnPin_MouseLeftButtonUp(sender As Object, e As MouseButtonEventArgs) Handles iDocFolderTreeUnPin.MouseLeftButtonUp
         Me.iDocFolderTreePinSet.Visibility = Windows.Visibility.Visible
         Me.iDocFolderTreeUnPin.Visibility = Windows.Visibility.Collapsed
-        Globals.GetAdvancedMatterSearchRegistryKey.SetValue("PinDocFolders", "False") ' note don't want to write REG_EXPAND_SZ
+        Dim oReg As Microsoft.Win32.RegistryKey = Globals.GetAdvancedMatterSearchRegistryKey()
+        If Not oReg Is Nothing Then
+            oReg.SetValue("PinDocFolders", "False") ' note don't want to write REG_EXPAND_SZ
+            oReg.Close()
+        End If
         Me.mbPinDocFolders = False
     End Sub
 

@@ -96,6 +96,7 @@ Partial Public Class MatterSearchControl
             msDefaultMaxResult = "100"
             If oKey IsNot Nothing Then
                 msDefaultMaxResult = CStr(oKey.GetValue("MaxResult", msDefaultMaxResult))
+                oKey.Close()
             End If
         End If
 

@@ -447,6 +447,7 @@ ExitRoutine:
 
             If nKey IsNot Nothing Then
                 sMaxResult = CStr(nKey.GetValue("MaxResult", sMaxResult))
+                nKey.Close()
 
             End If
             'set Max number of Matters returned

@@ -58,7 +58,7 @@ Partial Public Class MatterSearchControl
 
         Dim regKey As RegistryKey = Globals.GetAdvancedMatterSearchRegistryKey()
         ' Pinning is on only for the exact string "True". A missing value reads as "False".
-        If regKey.GetValue("PinDocFolders", "False") = "True" Then
+        If regKey IsNot Nothing AndAlso regKey.GetValue("PinDocFolders", "False") = "True" Then
             mbPinDocFolders = True
         Else
             mbPinDocFolders = False
@@ -96,6 +96,7 @@ Partial Public Class MatterSearchControl
                 oUCW.cbStoreMaxResults.IsChecked = False
             End If
         End If
+        If regKey IsNot Nothing Then regKey.Close()
 
         Dim oRM As System.Resources.ResourceManager = New System.Resources.ResourceManager("RalroRia.SQL", System.Reflection.Assembly.GetExecutingAssembly())
         Dim XMLDoc As New XmlDocument()
