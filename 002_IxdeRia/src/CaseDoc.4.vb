@@ -237,7 +237,7 @@ Partial Public Class CaseDoc
             If NetworkSecurity.FileExists(sActiveDocumentFileName) Then
 
                 Try
-                    ' Paired with FileRevokeFolderAccess after the Try block that follows.
+                    ' Paired with FileRevokeFolderAccess in the Finally of the Try block that follows.
                     NetworkSecurity.FileGetFolderAccess(sActiveDocumentFileName)
                 Catch
                 End Try
@@ -1811,14 +1811,13 @@ Partial Public Class CaseDoc
                 Catch ex As Exception
                     ' Any failure in the store save is kept and reported once at the end.
                     oSaveException = ex
-                End Try
-
-                'Spool down when done
-                Try
-                    ' Access is revoked whether the save succeeded or failed, as long as the Try
-                    ' block exits without returning.
-                    NetworkSecurity.FileRevokeFolderAccess(sActiveDocumentFileName)
-                Catch
+                Finally
+                    'Spool down when done
+                    Try
+                        ' Access is revoked whether the save succeeded, failed or returned early.
+                        NetworkSecurity.FileRevokeFolderAccess(sActiveDocumentFileName)
+                    Catch
+                    End Try
                 End Try
 
             Else

@@ -199,8 +199,8 @@ Partial Public Class CaseDoc
             End Try
             Return True
         End If
-        ' Folder access granted here is revoked after the main Try below, when that block runs to
-        ' its end.
+        ' Folder access granted here is revoked in the Finally of the main Try below, also when
+        ' that block returns early.
         If NetworkSecurity.FileExists(sFileName) = True Then
             Try
                 NetworkSecurity.FileGetFolderAccess(sFileName)
@@ -1335,11 +1335,11 @@ Partial Public Class CaseDoc
                 ' Any exception inside the Evlavel steps is held here and shown after folder
                 ' access is revoked.
                 oSaveError = ex
-            End Try
-
-            Try
-                NetworkSecurity.FileRevokeFolderAccess(sFileName)
-            Catch
+            Finally
+                Try
+                    NetworkSecurity.FileRevokeFolderAccess(sFileName)
+                Catch
+                End Try
             End Try
 
         Else

@@ -203,7 +203,7 @@ Partial Public Class CaseDoc
                     '09
                     Try
                         ' Folder access is granted before any save into the location and revoked
-                        ' at 1228.
+                        ' in the Finally of the save block below.
                         NetworkSecurity.FileGetFolderAccess(sActiveDocumentPath)
                     Catch
                     End Try
@@ -1476,12 +1476,13 @@ ProcessDocxFromTempLocation:
                         ' Any exception escaping the save block is kept in x. It is reported after
                         ' folder access is revoked and it turns the result into False.
                         x = ex
-                    End Try
-                    Try
-                        ' Revokes the access granted at 167. Paths that Return inside the Try
-                        ' block above leave before reaching this step.
-                        NetworkSecurity.FileRevokeFolderAccess(sActiveDocumentPath)
-                    Catch
+                    Finally
+                        Try
+                            ' Revokes the access granted above, also on the paths that Return
+                            ' inside the save block.
+                            NetworkSecurity.FileRevokeFolderAccess(sActiveDocumentPath)
+                        Catch
+                        End Try
                     End Try
                 Else
                     ' The document is missing from its location as seen by

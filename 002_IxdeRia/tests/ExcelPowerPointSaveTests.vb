@@ -94,6 +94,23 @@ Public Class ExcelPowerPointSaveTests
         Assert.Equal(aStored, File.ReadAllBytes(CaseFile.Stored(nTrackReference)))
     End Sub
 
+    <Fact>
+    Public Sub SaveDocument_Excel_PutsBackTheFolderAccessItGrantedWhenTheSaveIsRefused()
+        Dim oExcel As New Excel.Application
+        Dim oCaseDoc As New IxdeRia.CaseDoc With {.moExcelApp = oExcel}
+        Dim nTrackReference As Integer = CaseFile.Store(oCaseDoc, oExcel.Workbooks.Open(CaseFile.NewExcel()), "Excel")
+        Dim sWorkCopy As String = oExcel.ActiveWorkbook.FullName
+        File.SetAttributes(sWorkCopy, FileAttributes.ReadOnly)
+        TestCase.Run("INSERT INTO [dbo].[DiaryAttachmentCheckouts] ([TrackReference], [Handler], [LocalHost], [LocalPath], [CheckedOutDate]) VALUES (" & nTrackReference & ", 'OTH', 'PC9', 'x', GETDATE())")
+
+        Dim bSaved As Boolean = True
+        Dim oDialogs = Dialogs.Answer(DialogResult.OK, Sub() bSaved = oCaseDoc.SaveDocument(0, "", False))
+
+        Assert.False(bSaved)
+        Assert.Contains("Checked Out by Other Handler", oDialogs.Text)
+        Assert.True(File.GetAttributes(sWorkCopy).HasFlag(FileAttributes.ReadOnly))
+    End Sub
+
 End Class
 
 ''' <summary>
