@@ -1519,12 +1519,12 @@ Partial Public Class CaseDoc
 
                                                     oData = GetEvlavelDataObject()
                                                     oDS = oData.FillDataSetWithoutTransaction("[dbo].[ky_NETSPGetAzureDATInfo]", oParams)
-                                                    ' Only when the stored FilePath's file name,
-                                                    ' lower-cased, equals sGenericFilePath (the
-                                                    ' location's name without its extension) is the save
+                                                    ' Only when the stored FilePath's file name without
+                                                    ' its extension, lower-cased, equals sGenericFilePath
+                                                    ' (the location's name without its extension) is the save
                                                     ' redirected to nActionRef. In that case the default
                                                     ' comment code becomes 7e.
-                                                    If Path.GetFileName(oDS.Tables(0).Rows(0).Item("FilePath")).ToString.ToLower = sGenericFilePath.ToLower Then
+                                                    If Path.GetFileNameWithoutExtension(oDS.Tables(0).Rows(0).Item("FilePath")).ToString.ToLower = sGenericFilePath.ToLower Then
                                                         nDocumentPropertyTrackReference = nActionRef
                                                         If bDefaultNewVersionComment Then
                                                             sNewVersionComment = "Document modified by " & ComponentLogon.LogonHandler.sHandler & " (7e)"
