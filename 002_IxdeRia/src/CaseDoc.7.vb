@@ -618,22 +618,22 @@ Partial Public Class CaseDoc
                                 Try
                                     sTempFilename = System.IO.Path.GetDirectoryName(sFileName)
                                     Dim sExtension As String = System.IO.Path.GetExtension(sFileName).ToLower
-                                    ' The temp name is the file name plus "Copy.docx" in the same
-                                    ' folder, e.g. C:\P\Letter.pptx gives C:\P\LetterCopy.docx.
+                                    ' The temp name is the file name plus "Copy.pptx" in the same
+                                    ' folder, e.g. C:\P\Letter.potx gives C:\P\LetterCopy.pptx.
                                     ' Other extensions are first copied to LetterCopy plus their
-                                    ' own extension.
-                                    sTempFilename = System.IO.Path.Combine(sTempFilename, System.IO.Path.GetFileNameWithoutExtension(sFileName)) & "Copy.docx"
+                                    ' own extension, opened in PowerPoint and saved as a presentation.
+                                    sTempFilename = System.IO.Path.Combine(sTempFilename, System.IO.Path.GetFileNameWithoutExtension(sFileName)) & "Copy.pptx"
                                     Try
-                                        If sExtension = ".docx" Then
+                                        If sExtension = ".pptx" Then
                                             NetworkSecurity.FileCopy(sFileName, sTempFilename, True)
                                         Else
-                                            NetworkSecurity.FileCopy(sFileName, sTempFilename.Replace("Copy.docx", "Copy" & sExtension), True)
-                                            Dim oTempDoc As Microsoft.Office.Interop.Word.Document = Nothing
+                                            NetworkSecurity.FileCopy(sFileName, sTempFilename.Replace("Copy.pptx", "Copy" & sExtension), True)
+                                            Dim oTempDoc As Microsoft.Office.Interop.PowerPoint.Presentation = Nothing
                                             Try
-                                                oTempDoc = CObj(oPresentation.Application).Documents().Open(sTempFilename.Replace("Copy.docx", "Copy" & sExtension))
-                                                oTempDoc.SaveAs2(sTempFilename, Microsoft.Office.Interop.Word.WdSaveFormat.wdFormatDocumentDefault)
+                                                oTempDoc = oPresentation.Application.Presentations.Open(sTempFilename.Replace("Copy.pptx", "Copy" & sExtension))
+                                                oTempDoc.SaveAs(sTempFilename, Microsoft.Office.Interop.PowerPoint.PpSaveAsFileType.ppSaveAsOpenXMLPresentation)
                                                 Try
-                                                    oTempDoc.Close(Microsoft.Office.Interop.Word.WdSaveOptions.wdDoNotSaveChanges)
+                                                    oTempDoc.Close()
                                                 Catch
                                                 End Try
                                                 Try
@@ -642,7 +642,7 @@ Partial Public Class CaseDoc
                                                 End Try
                                                 oTempDoc = Nothing
                                                 Try
-                                                    System.IO.File.Delete(sTempFilename.Replace("Copy.docx", "Copy" & sExtension))
+                                                    System.IO.File.Delete(sTempFilename.Replace("Copy.pptx", "Copy" & sExtension))
                                                 Catch ex As Exception
                                                 End Try
                                             Catch ex As Exception

@@ -24,6 +24,11 @@ Namespace Microsoft.Office.Interop.PowerPoint
         ppPrintAll = 1
     End Enum
 
+    Public Enum PpSaveAsFileType
+        ppSaveAsDefault = 11
+        ppSaveAsOpenXMLPresentation = 24
+    End Enum
+
     Public Class Application
 
         Friend ReadOnly moList As New List(Of Presentation)
@@ -117,8 +122,9 @@ Namespace Microsoft.Office.Interop.PowerPoint
             moFile.Save()
         End Sub
 
-        ''' <summary>Saves under a new name; the kind (presentation, template, show, macro-enabled) follows the extension.</summary>
-        Public Sub SaveAs(ByVal FileName As String)
+        ''' <summary>Saves under a new name; the kind (presentation, template, show, macro-enabled) follows the extension,
+        ''' which the callers give to fit FileFormat.</summary>
+        Public Sub SaveAs(ByVal FileName As String, Optional ByVal FileFormat As PpSaveAsFileType = PpSaveAsFileType.ppSaveAsDefault)
             Dim oPackage = DirectCast(moFile.Package, PresentationDocument)
             Dim aTypes = {PresentationDocumentType.Presentation, PresentationDocumentType.MacroEnabledPresentation, PresentationDocumentType.Template,
                           PresentationDocumentType.MacroEnabledTemplate, PresentationDocumentType.Slideshow}
