@@ -955,13 +955,14 @@ Partial Public Class CaseDoc
                                     End Try
 
                                     ' This return happens only after a successful template upload.
-                                    ' Otherwise execution continues to the track-reference check,
-                                    ' where a precedent document has no site or track reference.
+                                    ' Otherwise the save fails with an error, unless it is forced:
+                                    ' then execution continues to the track-reference check.
                                     SaveWordDocument = True
                                     Exit Function
 
                                 End If
                             End If
+                            If Not bForceSaveToEvlavel Then Throw New Exception("The template could not be uploaded to the template store.")
 
                         End If
 

@@ -570,7 +570,8 @@ Partial Public Class CaseDoc
                 End Try
 
                 ' Precedents in blob storage are saved locally and then uploaded. When the upload
-                ' succeeds, the method returns True and nothing after this branch runs.
+                ' succeeds, the method returns True and nothing after this branch runs; when it
+                ' fails, the save fails with an error unless it is forced.
                 If String.IsNullOrEmpty(sPrecedentCode) = False Then
                     If NetworkSecurity.UseAzureBlobStorage = True Then
                         oPresentation.Saved = Microsoft.Office.Core.MsoTriState.msoFalse
@@ -587,8 +588,7 @@ Partial Public Class CaseDoc
                         End Try
                         ' The upload runs only when the blob is absent, when the existence check
                         ' failed or threw, or when the old blob was deleted. If the delete fails,
-                        ' oAzureResult stays set and no upload happens. Execution then falls
-                        ' through to the case-document checks below.
+                        ' oAzureResult stays set and no upload happens, and the save fails below.
                         If oAzureResult IsNot Nothing Then
                             If oAzureResult.ErrorCode = AzureResult.AzureResultCode.None Then
                                 oAzureResult = Nothing
@@ -727,6 +727,7 @@ Partial Public Class CaseDoc
                                 Return True
                             End If
                         End If
+                        If Not bForceSaveToEvlavel Then Throw New Exception("The template could not be uploaded to the template store.")
                     End If
                 End If
 

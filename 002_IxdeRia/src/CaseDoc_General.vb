@@ -553,7 +553,8 @@ Partial Public Class CaseDoc
                         End If
                         ' The precedent route runs only when a precedent code was read and blob
                         ' storage is in use. If the upload at the end of this route does not
-                        ' return OK, control falls through to the ordinary save checks below. With
+                        ' return OK, the save fails with an error, unless bForceSaveToKeyhouse is
+                        ' set: then control falls through to the ordinary save checks below. With
                         ' a precedent code the site and track properties were never read, so those
                         ' checks are skipped unless bForceSaveToKeyhouse is set.
                         If Not String.IsNullOrEmpty(sPrecedentCode) AndAlso NetworkSecurity.UseAzureBlobStorage Then
@@ -774,6 +775,7 @@ Partial Public Class CaseDoc
                                     Return True
                                 End If
                             End If
+                            If Not bForceSaveToKeyhouse Then Throw New Exception("The template could not be uploaded to the template store.")
                         End If
                         ' A forced save treats the document as belonging to this site with the
                         ' caller's track reference, so the check at 644 passes whenever that
