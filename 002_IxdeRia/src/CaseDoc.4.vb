@@ -905,10 +905,6 @@ Partial Public Class CaseDoc
                                             oParam.Value = sDocumentPropertyPrecedentReference
                                             oParams(0) = oParam
 
-                                            ' Existing cross references for this template code are
-                                            ' cleared before the fields are re-registered below.
-                                            oData.ExecuteNonQuery("[dbo].[ky_NETSPRemoveSUFDocumentXRefs]", oParams, True)
-
                                             ' The fields are parsed from the recovery copy. With
                                             ' no recovery folder its extension is empty, so no
                                             ' field is processed.
@@ -922,6 +918,12 @@ Partial Public Class CaseDoc
                                                     oDocument.TempFile = sAutoSaveFileNameCurrent
 
                                                     KHNetDocGen.KHNetDocumentGenerator.GetDocumentFields(Nothing, oDocument)
+
+                                                    ' Existing cross references for this template code are
+                                                    ' cleared once the fields are read, before they are
+                                                    ' re-registered below; when they cannot be read the old
+                                                    ' ones stay.
+                                                    oData.ExecuteNonQuery("[dbo].[ky_NETSPRemoveSUFDocumentXRefs]", oParams, True)
 
                                                     ' Each field id is registered on its own. A failing
                                                     ' field is skipped without stopping the rest.

@@ -720,12 +720,6 @@ Partial Public Class CaseDoc
                                             Dim oParam As New OleDb.OleDbParameter("TemplateCode", OleDb.OleDbType.VarChar, 10)
                                             oParam.Value = sPrecedentCode
                                             Dim oParams() As OleDb.OleDbParameter = {oParam}
-                                            ' Existing cross-references for the template code are
-                                            ' removed before being rebuilt from the fields found
-                                            ' in the saved file. Reversing the order would wipe
-                                            ' the fresh links. The code is sent as a VarChar
-                                            ' parameter of size 10.
-                                            oKHData.ExecuteNonQuery("[dbo].[ky_NETSPRemoveSUFDocumentXRefs]", oParams, True)
 
                                             ' Fields are read from the recovery copy made at 466,
                                             ' right after the save at 463, not from the open
@@ -740,6 +734,12 @@ Partial Public Class CaseDoc
 
                                                 '21
                                                 KHNetDocumentGenerator.GetDocumentFields(Nothing, oDoc)
+                                                ' Existing cross-references for the template code are
+                                                ' removed once the fields are read, before being rebuilt
+                                                ' from them; when they cannot be read the old links stay.
+                                                ' Reversing the order would wipe the fresh links. The
+                                                ' code is sent as a VarChar parameter of size 10.
+                                                oKHData.ExecuteNonQuery("[dbo].[ky_NETSPRemoveSUFDocumentXRefs]", oParams, True)
                                                 '22
                                                 For Each oXMLNode As XmlElement In oDoc.Fields.ChildNodes.Item(0).ChildNodes
                                                     Try

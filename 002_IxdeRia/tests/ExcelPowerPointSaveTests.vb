@@ -143,6 +143,16 @@ Public Class ExcelPowerPointSaveTests
         Assert.Contains("Document was not saved", oDialogs.Text)
     End Sub
 
+    <Fact>
+    Public Sub SaveDocument_ExcelPrecedent_KeepsTheFieldLinksItCannotReadAgain()
+        TestCase.Ready()
+        TestCase.Run("INSERT INTO [dbo].[SUFDocumentXRefs] ([TemplateCode], [Prefix], [FullName], [Type], [Aggregate]) VALUES ('XLT', 'sys', 'Name', 'Text', '')")
+        Dim oDialogs As Dialogs = Nothing
+
+        Assert.True(SavePrecedent("XLT", ".xltx", Nothing, oDialogs), oDialogs.Text)
+        Assert.Equal(1L, TestCase.Scalar("SELECT COUNT(1) FROM [dbo].[SUFDocumentXRefs] WHERE [TemplateCode] = 'XLT'"))
+    End Sub
+
 End Class
 
 ''' <summary>
