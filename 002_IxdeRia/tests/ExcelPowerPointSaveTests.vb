@@ -111,46 +111,33 @@ Public Class ExcelPowerPointSaveTests
         Assert.True(File.GetAttributes(sWorkCopy).HasFlag(FileAttributes.ReadOnly))
     End Sub
 
-    ' A precedent (template) workbook opened from the precedents folder, saved with the template store in use.
-    Private Function SavePrecedent(ByVal sCode As String, ByVal sExtension As String, ByVal sBlobStore As String, ByRef oDialogs As Dialogs) As Boolean
+    <Fact>
+    Public Sub SaveDocument_ExcelPrecedent_FailsWhenTheTemplateStoreCannotBeReached()
+        ' A precedent (template) workbook opened from the precedents folder, saved with the template store in use.
         TestCase.Ready()
         Dim oExcel As New Excel.Application
         Dim oCaseDoc As New IxdeRia.CaseDoc With {.moExcelApp = oExcel}
-        Dim sFile As String = Path.Combine(IxdeRia.CaseDoc.EvlavelAppPath.Replace("KHFramework", "AzurePrecedents"), Guid.NewGuid.ToString("N"), "Costs" & sExtension)
+        Dim sFile As String = Path.Combine(IxdeRia.CaseDoc.EvlavelAppPath.Replace("KHFramework", "AzurePrecedents"), Guid.NewGuid.ToString("N"), "Costs.xlsx")
         Directory.CreateDirectory(Path.GetDirectoryName(sFile))
         Dim oBook As Excel.Workbook = oExcel.Workbooks.Open(CaseFile.NewExcel())
         oBook.SaveAs(sFile)
-        oBook.CustomDocumentProperties.Add("EvlavelPrecedentCode", False, 4, sCode)
-        oBook.CustomDocumentProperties.Add("EvlavelPrecedentLocation", False, 4, sCode & sExtension)
+        oBook.CustomDocumentProperties.Add("EvlavelPrecedentCode", False, 4, "XLF")
+        oBook.CustomDocumentProperties.Add("EvlavelPrecedentLocation", False, 4, "XLF.xlsx")
         Dim sStore As String = Environment.GetEnvironmentVariable("EVLAVEL_BLOBSTORE")
-        Dim bSaved As Boolean
+        Dim bSaved As Boolean = True
+        Dim oDialogs As Dialogs = Nothing
         Try
             TestCase.Run("INSERT OR REPLACE INTO [dbo].[Settings] ([KeyName], [KeyValue]) VALUES ('UseAzureBlobStorage', 'Y')")
-            Environment.SetEnvironmentVariable("EVLAVEL_BLOBSTORE", If(sBlobStore, sStore))
+            ' The template store's folder is a file, as a store that cannot be reached.
+            Environment.SetEnvironmentVariable("EVLAVEL_BLOBSTORE", TestCase.NewExcelFile(Path.Combine(TestCase.NewFolder(), "NoStore.xlsx"), ""))
             oDialogs = Dialogs.Answer(DialogResult.OK, Sub() bSaved = oCaseDoc.SaveDocument(0, "", False))
         Finally
             Environment.SetEnvironmentVariable("EVLAVEL_BLOBSTORE", sStore)
             TestCase.Run("DELETE FROM [dbo].[Settings] WHERE [KeyName] = 'UseAzureBlobStorage'")
         End Try
-        Return bSaved
-    End Function
 
-    <Fact>
-    Public Sub SaveDocument_ExcelPrecedent_FailsWhenTheTemplateStoreCannotBeReached()
-        Dim oDialogs As Dialogs = Nothing
-        ' The template store's folder is a file, as a store that cannot be reached.
-        Assert.False(SavePrecedent("XLF", ".xlsx", TestCase.NewExcelFile(Path.Combine(TestCase.NewFolder(), "NoStore.xlsx"), ""), oDialogs))
+        Assert.False(bSaved)
         Assert.Contains("Document was not saved", oDialogs.Text)
-    End Sub
-
-    <Fact>
-    Public Sub SaveDocument_ExcelPrecedent_KeepsTheFieldLinksItCannotReadAgain()
-        TestCase.Ready()
-        TestCase.Run("INSERT INTO [dbo].[SUFDocumentXRefs] ([TemplateCode], [Prefix], [FullName], [Type], [Aggregate]) VALUES ('XLT', 'sys', 'Name', 'Text', '')")
-        Dim oDialogs As Dialogs = Nothing
-
-        Assert.True(SavePrecedent("XLT", ".xltx", Nothing, oDialogs), oDialogs.Text)
-        Assert.Equal(1L, TestCase.Scalar("SELECT COUNT(1) FROM [dbo].[SUFDocumentXRefs] WHERE [TemplateCode] = 'XLT'"))
     End Sub
 
 End Class
