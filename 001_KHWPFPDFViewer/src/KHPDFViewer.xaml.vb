@@ -101,10 +101,10 @@ Public Class KHPDFViewer
     '	**
     '	----------------------------------------------------------------
     Private Sub LoadGrid(ByVal bThreaded As Boolean)
-        ' bPassive stays True only when nothing of this document has been loaded yet (nLastPage <
+        ' bFirstBatch stays True only when nothing of this document has been loaded yet (nLastPage <
         ' 0). Only in that case are the page navigation controls set up, so later batches leave
         ' the current page and buttons alone.
-        Dim bPassive As Boolean = True
+        Dim bFirstBatch As Boolean = True
         Dim sPDF As String = String.Empty
         Dim nLastPage As Integer = 0
 
@@ -169,7 +169,7 @@ Public Class KHPDFViewer
                 If nLastPage < 0 Then
                     ClearGrid()
                 Else
-                    bPassive = False
+                    bFirstBatch = False
                 End If
             Else
                 If Application.Current IsNot Nothing Then
@@ -177,20 +177,20 @@ Public Class KHPDFViewer
                         If nLastPage < 0 Then
                             Application.Current.Dispatcher.Invoke(Sub() ClearGrid(), Windows.Threading.DispatcherPriority.Normal)
                         Else
-                            bPassive = False
+                            bFirstBatch = False
                         End If
                     Else
                         If nLastPage < 0 Then
                             ClearGrid()
                         Else
-                            bPassive = False
+                            bFirstBatch = False
                         End If
                     End If
                 Else
                     If nLastPage < 0 Then
                         ClearGrid()
                     Else
-                        bPassive = False
+                        bFirstBatch = False
                     End If
                 End If
             End If
@@ -382,7 +382,7 @@ Public Class KHPDFViewer
                     Exit Sub
                 Case Else
                     ' An unopenable file counts as zero pages. Terminate then hides the image and
-                    ' LoadRemainingImages hides the navigation.
+                    ' SetUpPageNavigation hides the navigation.
                     mnPages = 0
             End Select
 #End Region
@@ -393,7 +393,7 @@ Public Class KHPDFViewer
                 End If
                 If bThreaded = False Then
                     Try
-                        If bPassive = True Then LoadRemainingImages()
+                        If bFirstBatch = True Then SetUpPageNavigation()
                     Catch
                         Try
                             moThread = Nothing
@@ -405,12 +405,12 @@ Public Class KHPDFViewer
                     If Application.Current IsNot Nothing Then
                         If Application.Current.Dispatcher IsNot Nothing Then
                             ' The navigation is prepared only after the first batch.
-                            If bPassive = True Then
-                                Application.Current.Dispatcher.Invoke(Sub() LoadRemainingImages(), Windows.Threading.DispatcherPriority.Render)
+                            If bFirstBatch = True Then
+                                Application.Current.Dispatcher.Invoke(Sub() SetUpPageNavigation(), Windows.Threading.DispatcherPriority.Render)
                             End If
                         Else
                             Try
-                                If bPassive = True Then LoadRemainingImages()
+                                If bFirstBatch = True Then SetUpPageNavigation()
                             Catch
                                 Try
                                     moThread = Nothing
@@ -421,7 +421,7 @@ Public Class KHPDFViewer
                         End If
                     Else
                         Try
-                            If bPassive = True Then LoadRemainingImages()
+                            If bFirstBatch = True Then SetUpPageNavigation()
                         Catch
                             Try
                                 moThread = Nothing
@@ -792,7 +792,7 @@ Public Class KHPDFViewer
     '
     '	****************************************************************
     '	**
-    '	**	Function/Sub Name:	LoadRemainingImages ()
+    '	**	Function/Sub Name:	SetUpPageNavigation ()
     '	**
     '	**	Inputs:	
     '	**	
@@ -801,7 +801,7 @@ Public Class KHPDFViewer
     '	**	Outputs:	
     '	**
     '	----------------------------------------------------------------
-    Private Sub LoadRemainingImages()
+    Private Sub SetUpPageNavigation()
         ' Sets up the controls after the first batch. One page or zero pages hide all navigation.
         ' Otherwise the view starts on page 1 with Previous disabled.
         If mnPages = 1 Then
