@@ -34,7 +34,7 @@ Public Class KHPDFViewer
     ''' </summary>
     Private mnLastPage As Integer
 
-    Private WithEvents m_oME As Window
+    Private WithEvents m_oOwnerWindow As Window
 
     Private mbFitToWidth As Boolean = True
     Private mdCurrentZoom As Double
@@ -968,7 +968,7 @@ Public Class KHPDFViewer
     '	**	Outputs:	
     '	**
     '	----------------------------------------------------------------
-    Private Sub MainWindow_Closing(ByVal sender As Object, ByVal e As CancelEventArgs) Handles m_oME.Closing
+    Private Sub MainWindow_Closing(ByVal sender As Object, ByVal e As CancelEventArgs) Handles m_oOwnerWindow.Closing
         ' The marker differs from any file name, so the worker stops at its next MustTerminate
         ' check.
         msCurrentPDF = "---exit---"
@@ -992,7 +992,7 @@ Public Class KHPDFViewer
         '
         Dim nImage As Integer = CInt(sbPage.Value)
         ' Shows the page at the scrollbar value. A page that has not been loaded yet leaves the
-        ' view blank, because the failed list lookup is caught and imgZero stays Nothing.
+        ' view blank, because the failed list lookup is caught and imgPage stays Nothing.
         If Not (imgImage Is Nothing) Then
             imgImage.Source = Nothing
         End If
@@ -1004,14 +1004,14 @@ Public Class KHPDFViewer
                 '
                 '   if we have an image ready for us - do it!
                 '
-                Dim imgZero As ImageSource = Nothing
+                Dim imgPage As ImageSource = Nothing
                 Try
-                    imgZero = moImages(nImage)
+                    imgPage = moImages(nImage)
                 Catch
                 End Try
-                If Not (imgZero Is Nothing) Then
+                If Not (imgPage Is Nothing) Then
                     Try
-                        imgImage.Source = imgZero
+                        imgImage.Source = imgPage
                         imgImage.Visibility = Windows.Visibility.Visible
                         If mbFitToWidth = True Then
                             If Not (svInnerContainer Is Nothing) Then
@@ -1022,7 +1022,7 @@ Public Class KHPDFViewer
                                 svInnerContainer.HorizontalScrollBarVisibility = ScrollBarVisibility.Auto
                             End If
                         End If
-                        If Not (imgZero Is Nothing) Then
+                        If Not (imgPage Is Nothing) Then
                             If mbFitToWidth = False Then
                                 gContainer.Width = mdCurrentZoom * imgImage.Source.Width / 100
                             Else
@@ -1054,7 +1054,7 @@ Public Class KHPDFViewer
     Public Sub New()
         InitializeComponent()
         Try
-            AddHandler Loaded, Sub() m_oME = Window.GetWindow(Me)
+            AddHandler Loaded, Sub() m_oOwnerWindow = Window.GetWindow(Me)
         Catch
         End Try
     End Sub
