@@ -484,7 +484,7 @@ ELSE
       ' Clears the sign-extended upper 32 bits so the loop sees the unsigned value. -2147024894
       ' becomes 2147942402 and gives "0x80070002", with sHexDigits holding the digits in hex
       ' order.
-      nAbs = nAbs Xor CLng(&HFFFFFFFF00000000)
+      nAbs = nAbs Xor &HFFFFFFFF00000000
     End If
     Do While nAbs > 0
       Dim m16 As Int64 = nAbs Mod 16
