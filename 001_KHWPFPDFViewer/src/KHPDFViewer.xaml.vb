@@ -1368,51 +1368,51 @@ Public Class KHPDFViewer
                 ' 100. Above 500 each step doubles.
                 Case dWork < 6.25 And dFitToWidth < 6.25 And dWork < dFitToWidth - 0.01
                     dWork = dFitToWidth
-                Case dWork < 6.25 And dWork < 6.25
+                Case dWork < 6.25
                     dWork = 6.25
                 Case dWork < 12.5 And dFitToWidth < 12.5 And dWork < dFitToWidth - 0.01
                     dWork = dFitToWidth
-                Case dWork < 12.5 And dWork < 12.5
+                Case dWork < 12.5
                     dWork = 12.5
                 Case dWork < 25 And dFitToWidth < 25 And dWork < dFitToWidth - 0.01
                     dWork = dFitToWidth
-                Case dWork < 25 And dWork < 25
+                Case dWork < 25
                     dWork = 25
                 Case dWork < 33.33 And dFitToWidth < 33.33 And dWork < dFitToWidth - 0.01
                     dWork = dFitToWidth
-                Case dWork < 33.33 And dWork < 33.33
+                Case dWork < 33.33
                     dWork = 33.33
                 Case dWork < 50 And dFitToWidth < 50 And dWork < dFitToWidth - 0.01
                     dWork = dFitToWidth
-                Case dWork < 50 And dWork < 50
+                Case dWork < 50
                     dWork = 50
                 Case dWork < 75 And dFitToWidth < 75 And dWork < dFitToWidth - 0.01
                     dWork = dFitToWidth
-                Case dWork < 75 And dWork < 75
+                Case dWork < 75
                     dWork = 75
                 Case dWork < 100 And dFitToWidth < 100 And dWork < dFitToWidth - 0.01
                     dWork = dFitToWidth
-                Case dWork < 100 And dWork < 100
+                Case dWork < 100
                     dWork = 100
                 Case dWork < 125 And dFitToWidth < 125 And dWork < dFitToWidth - 0.01
                     dWork = dFitToWidth
-                Case dWork < 125 And dWork < 125
+                Case dWork < 125
                     dWork = 125
                 Case dWork < 150 And dFitToWidth < 150 And dWork < dFitToWidth - 0.01
                     dWork = dFitToWidth
-                Case dWork < 150 And dWork < 150
+                Case dWork < 150
                     dWork = 150
                 Case dWork < 200 And dFitToWidth < 200 And dWork < dFitToWidth - 0.01
                     dWork = dFitToWidth
-                Case dWork < 200 And dWork < 200
+                Case dWork < 200
                     dWork = 200
                 Case dWork < 300 And dFitToWidth < 300 And dWork < dFitToWidth - 0.01
                     dWork = dFitToWidth
-                Case dWork < 300 And dWork < 300
+                Case dWork < 300
                     dWork = 300
                 Case dWork < 500 And dFitToWidth < 500 And dWork < dFitToWidth - 0.01
                     dWork = dFitToWidth
-                Case dWork < 500 And dWork < 500
+                Case dWork < 500
                     dWork = 500
                 Case Else
                     dWork = dWork * 2
@@ -1435,47 +1435,47 @@ Public Class KHPDFViewer
                     dWork = dWork / 2
                 Case dWork > 500 And dFitToWidth > 500 And dWork > dFitToWidth + 0.01
                     dWork = dFitToWidth
-                Case dWork > 500 And dWork > 500
+                Case dWork > 500
                     dWork = 500
                 Case dWork > 300 And dFitToWidth > 300 And dWork > dFitToWidth + 0.01
                     dWork = dFitToWidth
-                Case dWork > 300 And dWork > 300
+                Case dWork > 300
                     dWork = 300
                 Case dWork > 200 And dFitToWidth > 200 And dWork > dFitToWidth + 0.01
                     dWork = dFitToWidth
-                Case dWork > 200 And dWork > 200
+                Case dWork > 200
                     dWork = 200
                 Case dWork > 150 And dFitToWidth > 150 And dWork > dFitToWidth + 0.01
                     dWork = dFitToWidth
-                Case dWork > 150 And dWork > 150
+                Case dWork > 150
                     dWork = 150
                 Case dWork > 125 And dFitToWidth > 125 And dWork > dFitToWidth + 0.01
                     dWork = dFitToWidth
-                Case dWork > 125 And dWork > 125
+                Case dWork > 125
                     dWork = 125
                 Case dWork > 100 And dFitToWidth > 100 And dWork > dFitToWidth + 0.01
                     dWork = dFitToWidth
-                Case dWork > 100 And dWork > 100
+                Case dWork > 100
                     dWork = 100
                 Case dWork > 75 And dFitToWidth > 75 And dWork > dFitToWidth + 0.01
                     dWork = dFitToWidth
-                Case dWork > 75 And dWork > 75
+                Case dWork > 75
                     dWork = 75
                 Case dWork > 50 And dFitToWidth > 50 And dWork > dFitToWidth + 0.01
                     dWork = dFitToWidth
-                Case dWork > 50 And dWork > 50
+                Case dWork > 50
                     dWork = 50
                 Case dWork > 33.33 And dFitToWidth > 33.33 And dWork > dFitToWidth + 0.01
                     dWork = dFitToWidth
-                Case dWork > 33.33 And dWork > 33.33
+                Case dWork > 33.33
                     dWork = 33.33
                 Case dWork > 25 And dFitToWidth > 25 And dWork > dFitToWidth + 0.01
                     dWork = dFitToWidth
-                Case dWork > 25 And dWork > 25
+                Case dWork > 25
                     dWork = 25
                 Case dWork > 12.5 And dFitToWidth > 12.5 And dWork > dFitToWidth + 0.01
                     dWork = dFitToWidth
-                Case dWork > 12.5 And dWork > 12.5
+                Case dWork > 12.5
                     dWork = 12.5
                 Case dWork > 6.25 And dFitToWidth > 6.25 And dWork > dFitToWidth + 0.01
                     dWork = dFitToWidth
