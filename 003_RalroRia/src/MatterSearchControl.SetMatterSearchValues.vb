@@ -17,39 +17,39 @@ Partial Public Class MatterSearchControl
     ''' may be written back.
     ''' </summary>
     Public Shared Function SetMatterSearchValues(ByRef sSearch As String, ByRef sDefaultMaxResult As String, ByVal oMew As Object) As String
-        Dim _SetMatterSearchValues As String = ""
+        Dim sCaseCodeSearch As String = ""
         Dim oHLI As HandlerListItem
         Dim oCD As CodeDesc
         Dim oUCW As UCWinControls = Nothing
 
-        ' Only the two known hosts supply a UCWinControls. Setting oMew or oUCASWPFCase to Nothing
+        ' Only the two known hosts supply a UCWinControls. Setting oMew or oWindow to Nothing
         ' affects only the local copies, because oMew is passed ByVal.
-        Dim oUCAS As MatterSearchControl = TryCast(oMew, MatterSearchControl)
-        If IsNothing(oUCAS) Then
-            Dim oUCASWPFCase As AdvancedMatterSearchWindow = TryCast(oMew, AdvancedMatterSearchWindow)
-            If IsNothing(oUCASWPFCase) Then
+        Dim oControl As MatterSearchControl = TryCast(oMew, MatterSearchControl)
+        If IsNothing(oControl) Then
+            Dim oWindow As AdvancedMatterSearchWindow = TryCast(oMew, AdvancedMatterSearchWindow)
+            If IsNothing(oWindow) Then
                 oMew = Nothing
             Else
-                oUCW = oUCASWPFCase.UCW
+                oUCW = oWindow.UCW
             End If
-            oUCASWPFCase = Nothing
+            oWindow = Nothing
         Else
-            oUCW = oUCAS.UCW
+            oUCW = oControl.UCW
         End If
-        oUCAS = Nothing
+        oControl = Nothing
         sSearch = ""
         If Not IsNothing(oUCW) Then
             ' Any exception while reading or testing the search box is swallowed. The search then
             ' goes ahead with whatever sSearch holds at that point.
             Try
                 sSearch = oUCW.txtSearch.Text
-                ' For a case-code search, the text moves into _SetMatterSearchValues, which holds
-                ' that code until the final EXEC string replaces it. Clearing sSearch keeps the
+                ' For a case-code search, the text moves into sCaseCodeSearch, which holds
+                ' that code for the code filter below. Clearing sSearch keeps the
                 ' code out of the free-text "search" attribute, and the code comes back later as a
                 ' forced AND filter on the code field. This check must run before the XML is
                 ' built.
                 If IsCaseCodeSearch(sSearch) Then
-                    _SetMatterSearchValues = sSearch
+                    sCaseCodeSearch = sSearch
                     sSearch = ""
                 End If
             Catch
@@ -385,7 +385,7 @@ Partial Public Class MatterSearchControl
             AndOrFieldXML = Nothing
             ' The code filter element is created when either its own box has text or the main
             ' search text was taken as a case code.
-            If oUCW.txtAndOrCaseCode.Text.Trim() <> "" Or _SetMatterSearchValues.Trim() <> "" Then
+            If oUCW.txtAndOrCaseCode.Text.Trim() <> "" Or sCaseCodeSearch.Trim() <> "" Then
                 AndOrFieldXML = XMLDoc.CreateElement("andorfield")
                 AndOrXML.AppendChild(AndOrFieldXML)
 
@@ -395,7 +395,7 @@ Partial Public Class MatterSearchControl
             End If
             ' The ordinary code filter applies only when the main search was not a case code. Its
             ' value goes through ParseAndOrCaseCode instead of a plain Trim.
-            If _SetMatterSearchValues.Trim() = "" Then
+            If sCaseCodeSearch.Trim() = "" Then
                 If oUCW.Combo_AndOrCaseCode.SelectedIndex = 0 Then
                     sText = sText.Replace("{pAndOrMatterCode}", "1")
                     If Not IsNothing(AndOrFieldXML) Then
@@ -431,10 +431,10 @@ Partial Public Class MatterSearchControl
                     AndOrFieldXML.Attributes.SetNamedItem(AndOrFieldAtrr)
 
                     AndOrFieldAtrr = XMLDoc.CreateAttribute("search")
-                    AndOrFieldAtrr.Value = ParseAndOrCaseCode(_SetMatterSearchValues)
+                    AndOrFieldAtrr.Value = ParseAndOrCaseCode(sCaseCodeSearch)
                     AndOrFieldXML.Attributes.SetNamedItem(AndOrFieldAtrr)
                 End If
-                sText = sText.Replace("{pSearchAndOrMatterCode}", ParseAndOrCaseCode(_SetMatterSearchValues).Replace("'", "''"))
+                sText = sText.Replace("{pSearchAndOrMatterCode}", ParseAndOrCaseCode(sCaseCodeSearch).Replace("'", "''"))
             End If
 
             AndOrFieldXML = Nothing
@@ -846,9 +846,7 @@ Partial Public Class MatterSearchControl
         ' XmlDocument has already escaped markup characters inside attribute values. For example,
         ' search text O'Brien appears as search="O'Brien" in the XML and as O''Brien inside the
         ' EXEC string.
-        _SetMatterSearchValues = "EXEC [dbo].[ky_NETSPXMLMatterSearch2] '" & Replace(XMLDoc.OuterXml, "'", "''") & "'"
-
-        Return _SetMatterSearchValues
+        Return "EXEC [dbo].[ky_NETSPXMLMatterSearch2] '" & Replace(XMLDoc.OuterXml, "'", "''") & "'"
     End Function
 
 End Class
