@@ -609,9 +609,9 @@ Partial Public Class AdvancedMatterSearchWindow
         'Now attempt to order columns
         Dim sSettings As String = GetMattersViewControlSettings()
         If Not String.IsNullOrEmpty(sSettings) Then
-            Dim x As Xml.XmlDocument = New Xml.XmlDocument
-            x.LoadXml(sSettings)
-            Dim sel As Xml.XmlNode = x.SelectSingleNode("GridViewColumns")
+            Dim xmlDoc As Xml.XmlDocument = New Xml.XmlDocument
+            xmlDoc.LoadXml(sSettings)
+            Dim sel As Xml.XmlNode = xmlDoc.SelectSingleNode("GridViewColumns")
             If Not sel Is Nothing Then
                 Dim att As Xml.XmlAttribute = CType(sel.Attributes.GetNamedItem("version"), Xml.XmlAttribute)
                 If att.Value = mnMatterGridColumnsVersion.ToString Then
@@ -621,11 +621,11 @@ Partial Public Class AdvancedMatterSearchWindow
                     ' carrying OriginalIndex and Width attributes, in the form
                     ' ProcessColumnsChanged writes them.
                     For nIndex As Integer = 0 To nColsCount - 1
-                        Dim sn As Xml.XmlNode = sel.SelectSingleNode("Column[@NewIndex=""" & nIndex.ToString & """]")
-                        att = CType(sn.Attributes.GetNamedItem("OriginalIndex"), Xml.XmlAttribute)
+                        Dim oColumnNode As Xml.XmlNode = sel.SelectSingleNode("Column[@NewIndex=""" & nIndex.ToString & """]")
+                        att = CType(oColumnNode.Attributes.GetNamedItem("OriginalIndex"), Xml.XmlAttribute)
                         Dim nOldIndex As Integer = CType(att.Value, Integer)
                         gMattersView.Columns.Move(gMattersView.Columns.IndexOf(moMatterGridColumnsOriginalOrder.Item(nOldIndex)), nIndex)
-                        att = CType(sn.Attributes.GetNamedItem("Width"), Xml.XmlAttribute)
+                        att = CType(oColumnNode.Attributes.GetNamedItem("Width"), Xml.XmlAttribute)
                         moMatterGridColumnsOriginalOrder.Item(nOldIndex).Width = CType(att.Value, Double)
 
                     Next
@@ -738,30 +738,30 @@ Partial Public Class AdvancedMatterSearchWindow
     ''' this assumes no columns are added or removed at run time. Every call writes to the database.
     ''' </summary>
     Private Sub ProcessColumnsChanged()
-        Dim x As Xml.XmlDocument = New Xml.XmlDocument
-        Dim colsElement As Xml.XmlElement = x.CreateElement("GridViewColumns")
-        x.AppendChild(colsElement)
-        Dim att As Xml.XmlAttribute = x.CreateAttribute("version")
+        Dim xmlDoc As Xml.XmlDocument = New Xml.XmlDocument
+        Dim colsElement As Xml.XmlElement = xmlDoc.CreateElement("GridViewColumns")
+        xmlDoc.AppendChild(colsElement)
+        Dim att As Xml.XmlAttribute = xmlDoc.CreateAttribute("version")
         att.Value = mnMatterGridColumnsVersion.ToString.Trim
         colsElement.Attributes.SetNamedItem(att)
 
         Dim nColsCount As Integer = gMattersView.Columns.Count
         For nIndex As Integer = 0 To nColsCount - 1
             Dim oColumn As GridViewColumn = moMatterGridColumnsOriginalOrder(nIndex)
-            Dim nEl As Xml.XmlElement = x.CreateElement("Column")
-            colsElement.AppendChild(nEl)
-            att = x.CreateAttribute("OriginalIndex")
+            Dim colElement As Xml.XmlElement = xmlDoc.CreateElement("Column")
+            colsElement.AppendChild(colElement)
+            att = xmlDoc.CreateAttribute("OriginalIndex")
             att.Value = nIndex.ToString.Trim
-            nEl.Attributes.SetNamedItem(att)
-            att = x.CreateAttribute("NewIndex")
+            colElement.Attributes.SetNamedItem(att)
+            att = xmlDoc.CreateAttribute("NewIndex")
             att.Value = gMattersView.Columns.IndexOf(oColumn).ToString.Trim
-            nEl.Attributes.SetNamedItem(att)
-            att = x.CreateAttribute("Width")
+            colElement.Attributes.SetNamedItem(att)
+            att = xmlDoc.CreateAttribute("Width")
             ' ActualWidth is stored because a GridViewColumn's Width is NaN while it is
             ' auto-sized. Restoring then fixes the column at this width. The number is written,
             ' and later parsed, with the current culture's number format.
             att.Value = oColumn.ActualWidth.ToString.Trim
-            nEl.Attributes.SetNamedItem(att)
+            colElement.Attributes.SetNamedItem(att)
 
         Next
 
@@ -776,7 +776,7 @@ Partial Public Class AdvancedMatterSearchWindow
             Dim oownName As New OleDbParameter("@ownername", OleDbType.VarChar)
             oownName.Value = "AdvancedMatterSearchWindow"
             Dim osetName As New OleDbParameter("@settings", OleDbType.VarChar)
-            osetName.Value = x.OuterXml
+            osetName.Value = xmlDoc.OuterXml
             Dim oApp() As OleDbParameter = {oHandler, oconName, oownName, osetName}
             Dim oHData As EvlavelData.KHData = Nothing
             oHData = New EvlavelData.KHData
@@ -1847,34 +1847,34 @@ Partial Public Class AdvancedMatterSearchWindow
     ''' creating any missing level. Returns Nothing if any level cannot be opened or created.
     ''' </summary>
     Private Function GetRalroRiaRegistryKey() As Microsoft.Win32.RegistryKey
-        Dim oLM As Microsoft.Win32.RegistryKey = Nothing
+        Dim oSoftware As Microsoft.Win32.RegistryKey = Nothing
         Try
-            oLM = Microsoft.Win32.Registry.CurrentUser.OpenSubKey("Software", Microsoft.Win32.RegistryKeyPermissionCheck.ReadWriteSubTree)
+            oSoftware = Microsoft.Win32.Registry.CurrentUser.OpenSubKey("Software", Microsoft.Win32.RegistryKeyPermissionCheck.ReadWriteSubTree)
         Catch ex As Exception
 
         End Try
 
-        If oLM Is Nothing Then
+        If oSoftware Is Nothing Then
             Try
-                oLM = Microsoft.Win32.Registry.CurrentUser.CreateSubKey("Software", Microsoft.Win32.RegistryKeyPermissionCheck.ReadWriteSubTree)
+                oSoftware = Microsoft.Win32.Registry.CurrentUser.CreateSubKey("Software", Microsoft.Win32.RegistryKeyPermissionCheck.ReadWriteSubTree)
             Catch ex As Exception
 
                 Return Nothing
             End Try
         End If
 
-        If oLM Is Nothing Then
+        If oSoftware Is Nothing Then
             Return Nothing
         Else
             Dim cms As Microsoft.Win32.RegistryKey = Nothing
             Try
-                cms = oLM.OpenSubKey("Evlavel", Microsoft.Win32.RegistryKeyPermissionCheck.ReadWriteSubTree)
+                cms = oSoftware.OpenSubKey("Evlavel", Microsoft.Win32.RegistryKeyPermissionCheck.ReadWriteSubTree)
             Catch ex As Exception
 
             End Try
             If cms Is Nothing Then
                 Try
-                    cms = oLM.CreateSubKey("Evlavel", Microsoft.Win32.RegistryKeyPermissionCheck.ReadWriteSubTree)
+                    cms = oSoftware.CreateSubKey("Evlavel", Microsoft.Win32.RegistryKeyPermissionCheck.ReadWriteSubTree)
                 Catch ex As Exception
 
                     Return Nothing
@@ -1882,7 +1882,7 @@ Partial Public Class AdvancedMatterSearchWindow
                 End Try
 
             End If
-            oLM.Close()
+            oSoftware.Close()
             If cms Is Nothing Then
                 Return Nothing
             Else

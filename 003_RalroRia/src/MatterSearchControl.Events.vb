@@ -684,12 +684,12 @@ Partial Public Class MatterSearchControl
             Dim oGridViewColumnsNode As Xml.XmlNode = oControlXML.SelectSingleNode("GridViewColumns")
 
             If oGridViewColumnsNode IsNot Nothing Then
-                Dim oVersion As Xml.XmlAttribute = oGridViewColumnsNode.Attributes.GetNamedItem("version")
+                Dim oAttribute As Xml.XmlAttribute = oGridViewColumnsNode.Attributes.GetNamedItem("version")
 
                 ' The saved layout is used only when its version is "1" and it has one Column node
                 ' per design-time column. Any other count means the column set has changed, and
                 ' the design-time order and widths stay as they are.
-                If oVersion.Value = 1.ToString AndAlso oGridViewColumnsNode.SelectNodes("Column").Count = moMatterGridColumnsOriginalOrder.Count Then
+                If oAttribute.Value = 1.ToString AndAlso oGridViewColumnsNode.SelectNodes("Column").Count = moMatterGridColumnsOriginalOrder.Count Then
                     nColumnCount = moMatterGridColumnsOriginalOrder.Count
 
                     nColumn = 0
@@ -700,16 +700,16 @@ Partial Public Class MatterSearchControl
                     Do While nColumn < nColumnCount
                         Dim oColsXMLColumnNode As Xml.XmlNode = oGridViewColumnsNode.SelectSingleNode("Column[@NewIndex=""" & nColumn.ToString & """]")
 
-                        oVersion = oColsXMLColumnNode.Attributes.GetNamedItem("OriginalIndex")
-                        Dim nOrginalIndex As Integer = oVersion.Value
+                        oAttribute = oColsXMLColumnNode.Attributes.GetNamedItem("OriginalIndex")
+                        Dim nOrginalIndex As Integer = oAttribute.Value
 
                         ' IndexOf finds the column where earlier moves have left it, not at its
                         ' design-time position.
                         gMattersView.Columns.Move(gMattersView.Columns.IndexOf(moMatterGridColumnsOriginalOrder.Item(nOrginalIndex)),
                                                       nColumn)
 
-                        oVersion = oColsXMLColumnNode.Attributes.GetNamedItem("Width")
-                        moMatterGridColumnsOriginalOrder.Item(nOrginalIndex).Width = oVersion.Value
+                        oAttribute = oColsXMLColumnNode.Attributes.GetNamedItem("Width")
+                        moMatterGridColumnsOriginalOrder.Item(nOrginalIndex).Width = oAttribute.Value
 
                         nColumn += 1
                     Loop

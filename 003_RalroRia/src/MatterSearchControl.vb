@@ -383,13 +383,13 @@ ExitRoutine:
     Public Shared Sub LoadControlData(bImmediateLoad As Boolean)
         ' Make sure that there is a saved search for this Case/Matter list
 
-        Dim sSelectedCode As String = ""
-        Dim sSelectedDesc As String = ""
+        Dim sSearch As String = ""
+        Dim sMaxResult As String = ""
 
         ' The default search is built only once; a stored msMatterListSQL is kept.
         If String.IsNullOrEmpty(msMatterListSQL) Then
 
-            msMatterListSQL = SetDefaultMatterSearchValues(sSelectedCode, sSelectedDesc)
+            msMatterListSQL = SetDefaultMatterSearchValues(sSearch, sMaxResult)
 
         End If
 
@@ -442,12 +442,12 @@ ExitRoutine:
         ' Only an empty box is filled, so a value already entered survives a reload. A registry
         ' MaxResult, when the key exists, replaces the default of 100.
         If Me.txtMaxResult.Text = "" Then
-            Dim nKey As Microsoft.Win32.RegistryKey = GetAdvancedMatterSearchRegistryKey()
+            Dim oKey As Microsoft.Win32.RegistryKey = GetAdvancedMatterSearchRegistryKey()
             Dim sMaxResult As String = "100"
 
-            If nKey IsNot Nothing Then
-                sMaxResult = CStr(nKey.GetValue("MaxResult", sMaxResult))
-                nKey.Close()
+            If oKey IsNot Nothing Then
+                sMaxResult = CStr(oKey.GetValue("MaxResult", sMaxResult))
+                oKey.Close()
 
             End If
             'set Max number of Matters returned
