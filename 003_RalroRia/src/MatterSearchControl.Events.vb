@@ -689,7 +689,7 @@ Partial Public Class MatterSearchControl
                 ' The saved layout is used only when its version is "1" and it has one Column node
                 ' per design-time column. Any other count means the column set has changed, and
                 ' the design-time order and widths stay as they are.
-                If oAttribute.Value = 1.ToString AndAlso oGridViewColumnsNode.SelectNodes("Column").Count = moMatterGridColumnsOriginalOrder.Count Then
+                If oAttribute.Value = mnMatterGridColumnsVersion.ToString AndAlso oGridViewColumnsNode.SelectNodes("Column").Count = moMatterGridColumnsOriginalOrder.Count Then
                     nColumnCount = moMatterGridColumnsOriginalOrder.Count
 
                     nColumn = 0

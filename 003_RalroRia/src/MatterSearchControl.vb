@@ -152,7 +152,7 @@ ExitRoutine:
         Dim xColumns As XmlElement = xmlDoc.CreateElement("GridViewColumns")
         xmlDoc.AppendChild(xColumns)
         Dim xAttribute As XmlAttribute = xmlDoc.CreateAttribute("version")
-        xAttribute.Value = 1.ToString().Trim()
+        xAttribute.Value = mnMatterGridColumnsVersion.ToString().Trim()
         xColumns.Attributes.SetNamedItem(xAttribute)
 
         Dim nColumns As Integer = gMattersView.Columns.Count
