@@ -923,7 +923,7 @@ Partial Public Class AdvancedMatterSearch
 
     Private Sub ChoiceMade(ByVal sender As Object, ByVal e As System.Windows.Controls.SelectionChangedEventArgs)
         Dim oChoice As MatterSearchChoice =
-            CType(oChoices(cboChoice.SelectedIndex), MatterSearchChoice)
+            oChoices(cboChoice.SelectedIndex)
         oChoice.Selected = True
         ProcessSelectedItem()
     End Sub

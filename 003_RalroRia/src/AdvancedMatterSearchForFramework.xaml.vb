@@ -977,7 +977,7 @@ Partial Public Class AdvancedMatterSearchWindow
 
                         End Try
                         If oItem IsNot Nothing Then
-                            If oItem.Matter.ToString.Trim.ToUpper = gsMatterFoundInSubject.Trim.ToUpper Then
+                            If oItem.Matter.Trim.ToUpper = gsMatterFoundInSubject.Trim.ToUpper Then
                                 lvMatters.SelectedIndex = nIndex
                                 lvMatters.ScrollIntoView(lvMatters.Items(nIndex))
                                 Return
