@@ -281,33 +281,33 @@ Public Class Globals
         End Try
         oData = Nothing
 
-        Dim oimg1 As New Windows.Media.Imaging.BitmapImage
-        Dim oms1 As New IO.MemoryStream(oImg)
-        oimg1.BeginInit()
+        Dim oBitmap As New Windows.Media.Imaging.BitmapImage
+        Dim oStream As New IO.MemoryStream(oImg)
+        oBitmap.BeginInit()
         ' OnLoad decodes the image during EndInit, which lets the stream be closed right after.
         ' Freezing makes the bitmap readable from threads other than the one that created it.
-        oimg1.CacheOption = Windows.Media.Imaging.BitmapCacheOption.OnLoad
-        oimg1.StreamSource = oms1
-        oimg1.EndInit()
+        oBitmap.CacheOption = Windows.Media.Imaging.BitmapCacheOption.OnLoad
+        oBitmap.StreamSource = oStream
+        oBitmap.EndInit()
         Try
-            If oimg1.CanFreeze = True Then
-                oimg1.Freeze()
+            If oBitmap.CanFreeze = True Then
+                oBitmap.Freeze()
             End If
         Catch
         End Try
         Try
-            oms1.Close()
+            oStream.Close()
         Catch
         End Try
         Try
-            oms1.Dispose()
+            oStream.Dispose()
         Catch
         End Try
-        oms1 = Nothing
+        oStream = Nothing
 
         ' Dictionary.Add throws if this id is already cached. NewId is then left unchanged even
         ' though the row was stored.
-        moDocFolderIcons.Add(iNewId, oimg1)
+        moDocFolderIcons.Add(iNewId, oBitmap)
         NewId = iNewId
     End Sub
     Public Shared Sub GetFolderIcon(ByVal nID As Integer, ByRef oImg() As Byte)
