@@ -97,7 +97,7 @@ Public Class MatterSearchSelectDocWindow
 
     End Sub
 
-    Private Sub MatterSearchForCaseDocFmw_Activated(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Activated
+    Private Sub Window_Activated(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Activated
         ' Runs only on the first activation; the Render-priority call waits for queued work at
         ' that priority or higher before going on.
         If mbInitialising Then
@@ -148,10 +148,10 @@ Public Class MatterSearchSelectDocWindow
 
     Private Sub lvDocs_MouseDoubleClick(ByVal sender As Object, ByVal e As System.Windows.Input.MouseButtonEventArgs) Handles lvDocs.MouseDoubleClick
 
-        Dim oVEF As DocumentListItem = Nothing
+        Dim oDocument As DocumentListItem = Nothing
 
         Try
-            oVEF = TryCast(e.OriginalSource.DataContext, DocumentListItem)
+            oDocument = TryCast(e.OriginalSource.DataContext, DocumentListItem)
         Catch
         End Try
 
