@@ -18,13 +18,13 @@ Public Class MatSearch
   ''' Set only while the advanced search window is open, so its RequestAction events are passed on
   ''' to the caller.
   ''' </summary>
-  Private WithEvents moWhat As RalroRia.AdvancedMatterSearchWindow
+  Private WithEvents moAdvancedSearchWindow As RalroRia.AdvancedMatterSearchWindow
   ''' <summary>
   ''' Event to make request for action back to calling application.
   ''' </summary>
   Public Event RequestAction(ByVal sActionRequest As String)
 
-  Public Sub DoRequestAction(ByVal sActionRequest As String) Handles moWhat.RequestAction
+  Public Sub DoRequestAction(ByVal sActionRequest As String) Handles moAdvancedSearchWindow.RequestAction
     RaiseEvent RequestAction(sActionRequest)
   End Sub
 
@@ -165,11 +165,11 @@ Public Class MatSearch
 
     ' Must be set before ShowDialog so that events raised while the dialog is open are
     ' forwarded. It is cleared afterwards so a closed window no longer forwards anything.
-    moWhat = oWFSelect
+    moAdvancedSearchWindow = oWFSelect
 
     oWFSelect.ShowDialog()
 
-    moWhat = Nothing
+    moAdvancedSearchWindow = Nothing
 
     bCancelled = oWFSelect.Cancelled
     If bCancelled Then
