@@ -62,32 +62,32 @@ Public Class DocumentListItem
                 DocList = New List(Of DocumentListItem)
 
                 Dim oXmlDoc As New XmlDocument
-                Dim oDocuments0 As XmlElement
+                Dim oDocumentsElement As XmlElement
                 Dim oFilters As XmlElement, oTypes As XmlElement, oType As XmlElement
                 Dim oAttribute As XmlAttribute
                 ' The request is <Documents matter pagenumber="1" pagesize="500" currenthandler>.
                 ' Only the first page is asked for, so at most 500 rows come from this query.
-                oDocuments0 = oXmlDoc.CreateElement("Documents")
-                oXmlDoc.AppendChild(oDocuments0)
+                oDocumentsElement = oXmlDoc.CreateElement("Documents")
+                oXmlDoc.AppendChild(oDocumentsElement)
                 oAttribute = oXmlDoc.CreateAttribute("matter")
                 oAttribute.Value = sMatter
-                oDocuments0.Attributes.SetNamedItem(oAttribute)
+                oDocumentsElement.Attributes.SetNamedItem(oAttribute)
                 oAttribute = oXmlDoc.CreateAttribute("pagenumber")
                 oAttribute.Value = "1"
-                oDocuments0.Attributes.SetNamedItem(oAttribute)
+                oDocumentsElement.Attributes.SetNamedItem(oAttribute)
                 oAttribute = oXmlDoc.CreateAttribute("pagesize")
                 oAttribute.Value = "500"
-                oDocuments0.Attributes.SetNamedItem(oAttribute)
+                oDocumentsElement.Attributes.SetNamedItem(oAttribute)
                 oAttribute = oXmlDoc.CreateAttribute("currenthandler")
                 oAttribute.Value = MatterSearchControl.msCurrentHandler
-                oDocuments0.Attributes.SetNamedItem(oAttribute)
+                oDocumentsElement.Attributes.SetNamedItem(oAttribute)
 
                 ' Only the grouped word-processing and spreadsheet formats send a Type filter.
                 ' Every other extension is filtered only by the loop below.
                 Select Case sExtension
                     Case "DOC", "DOCX", "DOCM", "RTF", "ODT", "XLS", "XLSX", "XLSM", "ODS", "CSV"
                         oFilters = oXmlDoc.CreateElement("Filters")
-                        oDocuments0.AppendChild(oFilters)
+                        oDocumentsElement.AppendChild(oFilters)
                         oTypes = oXmlDoc.CreateElement("Types")
                         oFilters.AppendChild(oTypes)
                         oType = oXmlDoc.CreateElement("Type")
