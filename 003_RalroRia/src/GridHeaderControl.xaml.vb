@@ -134,16 +134,16 @@ Partial Public Class GridHeaderControl
     Private Sub GridHeaderControl_MouseEnter(sender As Object, e As Windows.Input.MouseEventArgs) Handles Me.MouseEnter
         ' The enclosing column header is looked up again on each enter, as the direct parent or
         ' the grandparent; assigning the WithEvents field moves the Click handler to it.
-        Dim sHdr As GridHeaderControl = TryCast(sender, GridHeaderControl)
-        If sHdr Is Nothing Then
+        Dim oHdr As GridHeaderControl = TryCast(sender, GridHeaderControl)
+        If oHdr Is Nothing Then
             gcolHeader = Nothing
             Exit Sub
         End If
         Dim oParent As Object = Nothing
 
-        gcolHeader = TryCast(sHdr.Parent, System.Windows.Controls.GridViewColumnHeader)
+        gcolHeader = TryCast(oHdr.Parent, System.Windows.Controls.GridViewColumnHeader)
         If gcolHeader Is Nothing Then
-            oParent = sHdr.Parent
+            oParent = oHdr.Parent
             If oParent IsNot Nothing Then
                 gcolHeader = TryCast(oParent.Parent, System.Windows.Controls.GridViewColumnHeader)
             End If
