@@ -59,11 +59,11 @@ Public Class FormHandler
             End If
             ' 2000000 ticks is 0.2 sec. A second press 1500000 ticks after the previous one counts
             ' as a double click and skips the drag.
-            Dim gbDoubleClicked As Boolean = (nCurTicks - mnLastHeaderLeftButtonUp < 2000000) '1000000 ticks equals a 0.1 sec, 4000000 = 2/5 sec
+            Dim bDoubleClicked As Boolean = (nCurTicks - mnLastHeaderLeftButtonUp < 2000000) '1000000 ticks equals a 0.1 sec, 4000000 = 2/5 sec
             ' The time of every left press is kept here. The caption, header and sub-header share
             ' it, so quick presses on two of them also count as a double click.
             mnLastHeaderLeftButtonUp = nCurTicks
-            If Not gbDoubleClicked Then
+            If Not bDoubleClicked Then
                 ' DragMove only works while the left button is down, hence the check above.
                 m_oME.DragMove()
             Else
@@ -92,9 +92,9 @@ Public Class FormHandler
                 mnLastHeaderLeftButtonUp = nCurTicks
                 Exit Sub
             End If
-            Dim gbDoubleClicked As Boolean = (nCurTicks - mnLastHeaderLeftButtonUp < 2000000) '1000000 ticks equals a 0.1 sec, 4000000 = 2/5 sec
+            Dim bDoubleClicked As Boolean = (nCurTicks - mnLastHeaderLeftButtonUp < 2000000) '1000000 ticks equals a 0.1 sec, 4000000 = 2/5 sec
             mnLastHeaderLeftButtonUp = nCurTicks
-            If Not gbDoubleClicked Then
+            If Not bDoubleClicked Then
                 m_oME.DragMove()
             Else
                 gbHeaderDoubleClicked = True
@@ -131,9 +131,9 @@ Public Class FormHandler
                 mnLastHeaderLeftButtonUp = nCurTicks
                 Exit Sub
             End If
-            Dim gbDoubleClicked As Boolean = (nCurTicks - mnLastHeaderLeftButtonUp < 2000000) '1000000 ticks equals a 0.1 sec, 4000000 = 2/5 sec
+            Dim bDoubleClicked As Boolean = (nCurTicks - mnLastHeaderLeftButtonUp < 2000000) '1000000 ticks equals a 0.1 sec, 4000000 = 2/5 sec
             mnLastHeaderLeftButtonUp = nCurTicks
-            If Not gbDoubleClicked Then
+            If Not bDoubleClicked Then
                 m_oME.DragMove()
             Else
                 gbHeaderDoubleClicked = True
