@@ -73,14 +73,14 @@ Partial Public Class MatterSearchForCaseDocuments
             bOK = oConn.ReadFirst()
             Do While bOK = True
                 oCD = New CodeDesc
-                oCD.Code = CType(oConn.RowItemString("ClassCode"), String)
-                oCD.Description = CType(oConn.RowItemString("ClassDescription"), String)
+                oCD.Code = oConn.RowItemString("ClassCode")
+                oCD.Description = oConn.RowItemString("ClassDescription")
                 Me.Combo_DocumentClasses.Items.Add(oCD)
                 If oCD.Code = "GEN" Then
                     ' After Add, the new item's index is Count - 1.
                     mnPresetGen = Me.Combo_DocumentClasses.Items.Count - 1
                 End If
-                bOK = CType(oConn.ReadNext(), Boolean)
+                bOK = oConn.ReadNext()
             Loop
         End If
 
@@ -90,13 +90,13 @@ Partial Public Class MatterSearchForCaseDocuments
             bOK = oConn.ReadFirst()
             Do While bOK = True
                 oCD = New CodeDesc
-                oCD.Code = CType(oConn.RowItemString("WKCODE"), String)
-                oCD.Description = CType(oConn.RowItemString("WKDESC"), String)
+                oCD.Code = oConn.RowItemString("WKCODE")
+                oCD.Description = oConn.RowItemString("WKDESC")
                 Me.Combo_WorkTypes.Items.Add(oCD)
                 If oCD.Code = "SYS" Then
                     mnPresetWKT = Me.Combo_WorkTypes.Items.Count - 1
                 End If
-                bOK = CType(oConn.ReadNext(), Boolean)
+                bOK = oConn.ReadNext()
             Loop
         End If
 
@@ -371,7 +371,7 @@ Partial Public Class MatterSearchForCaseDocuments
                 oATN.Highlighted = Me.oConn.RowItemString("Highlighted")
                 oATN.Billable = Me.oConn.RowItemString("Billable")
                 Me.Combo_Actions.Items.Add(oATN)
-                bOK = CType(Me.oConn.ReadNext(), Boolean)
+                bOK = Me.oConn.ReadNext()
             Loop
         End If
 
