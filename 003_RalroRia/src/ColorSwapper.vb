@@ -65,12 +65,12 @@ Public Class ColorSwapper
             End Try
         End If
 
-        Dim c1 As Decimal = oColour.R
-        Dim c2 As Decimal = oColour.G
-        Dim c3 As Decimal = oColour.B
+        Dim nRed As Decimal = oColour.R
+        Dim nGreen As Decimal = oColour.G
+        Dim nBlue As Decimal = oColour.B
         ' Perceived brightness from 0 to 255. Pure red gives sqrt(0.299 × 255²) ≈ 139, which is
         ' below 167, so it gets white text.
-        Dim val As Decimal = Math.Sqrt(0.299 * c1 * c1 + 0.587 * c2 * c2 + 0.114 * c3 * c3)
+        Dim val As Decimal = Math.Sqrt(0.299 * nRed * nRed + 0.587 * nGreen * nGreen + 0.114 * nBlue * nBlue)
         If val < 167 Then
             moColors.Add(sTemp, "white")
             Return "white"
