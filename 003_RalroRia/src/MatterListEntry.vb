@@ -227,13 +227,13 @@ Public Class MatterListEntry
       mcolBackgroundColours.Add(sKey, colour)
       Return colour
     End If
-    Dim l As Single = colour.GetBrightness
+    Dim brightness As Single = colour.GetBrightness
     ' Lightens the colour in steps of 0.2 until its brightness reaches at least 0.8, so black text
     ' stays readable on it.
-    Do While l < 0.8
+    Do While brightness < 0.8
 
       colour = System.Windows.Forms.ControlPaint.Light(colour, 0.2)
-      l = colour.GetBrightness
+      brightness = colour.GetBrightness
     Loop
     mcolBackgroundColours.Add(sKey, colour)
     Return colour
