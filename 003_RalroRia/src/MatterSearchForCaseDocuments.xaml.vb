@@ -129,7 +129,7 @@ Partial Public Class MatterSearchForCaseDocuments
 
 
     Private Sub ListMatters()
-        Dim bOK As String
+        Dim bOK As Boolean
         Dim oML As MatterListEntry
         Dim sSearchTerm As String = ""
         Dim oRM As ResourceManager
