@@ -6,7 +6,7 @@ Partial Public Class AdvancedMatterSearch
     Property Cancelled As Boolean
     Property SelectedItem As MatterListEntry
 
-    Private mnLastHeaderLeftButtonUp As Long
+    Private mnLastHeaderLeftButtonDown As Long
     Private gbHeaderDoubleClicked As Boolean
     Private oConn As EvlavelData.KHData
     Private msHandler As String
@@ -100,7 +100,7 @@ Partial Public Class AdvancedMatterSearch
                 oConn.RunSQLCommand(sSQL)
             End If
         End If
-        mnLastHeaderLeftButtonUp = Now().Ticks
+        mnLastHeaderLeftButtonDown = Now().Ticks
 
         ' User prompts
         sSQL = rm.GetString("UserPrompts")
@@ -494,14 +494,14 @@ Partial Public Class AdvancedMatterSearch
         gbHeaderDoubleClicked = False
         If e.LeftButton = Input.MouseButtonState.Pressed Then
             Dim lnNow As Long = Now.Ticks
-            If lnNow < mnLastHeaderLeftButtonUp Then
-                mnLastHeaderLeftButtonUp = lnNow
+            If lnNow < mnLastHeaderLeftButtonDown Then
+                mnLastHeaderLeftButtonDown = lnNow
                 Exit Sub
             End If
-            If lnNow - mnLastHeaderLeftButtonUp < 2000000 Then
+            If lnNow - mnLastHeaderLeftButtonDown < 2000000 Then
                 gbHeaderDoubleClicked = True
             End If
-            mnLastHeaderLeftButtonUp = lnNow
+            mnLastHeaderLeftButtonDown = lnNow
             If Not gbHeaderDoubleClicked Then
                 Me.DragMove()
             Else

@@ -9,7 +9,7 @@ Public Class FormHandler
 	Private WithEvents FormHeaderCaption As Label
 	Private SizeButtonImg As Image
 	Private gbHeaderDoubleClicked As Boolean
-	Private mnLastHeaderLeftButtonUp As Long
+	Private mnLastHeaderLeftButtonDown As Long
 	Private WithEvents FormHeader As Image
 	Private WithEvents FormSubHeaderCaption As Label
 	Private WithEvents FormTopLeft As Image
@@ -53,16 +53,16 @@ Public Class FormHandler
             nCurTicks = Now.Ticks
             ' Now can step back when the system clock changes. The stored time is then reset, and
             ' this press neither drags nor counts as a double click.
-            If nCurTicks < mnLastHeaderLeftButtonUp Then
-                mnLastHeaderLeftButtonUp = nCurTicks
+            If nCurTicks < mnLastHeaderLeftButtonDown Then
+                mnLastHeaderLeftButtonDown = nCurTicks
                 Exit Sub
             End If
             ' 2000000 ticks is 0.2 sec. A second press 1500000 ticks after the previous one counts
             ' as a double click and skips the drag.
-            Dim bDoubleClicked As Boolean = (nCurTicks - mnLastHeaderLeftButtonUp < 2000000) '1000000 ticks equals a 0.1 sec, 4000000 = 2/5 sec
+            Dim bDoubleClicked As Boolean = (nCurTicks - mnLastHeaderLeftButtonDown < 2000000) '1000000 ticks equals a 0.1 sec, 4000000 = 2/5 sec
             ' The time of every left press is kept here. The caption, header and sub-header share
             ' it, so quick presses on two of them also count as a double click.
-            mnLastHeaderLeftButtonUp = nCurTicks
+            mnLastHeaderLeftButtonDown = nCurTicks
             If Not bDoubleClicked Then
                 ' DragMove only works while the left button is down, hence the check above.
                 m_oME.DragMove()
@@ -88,12 +88,12 @@ Public Class FormHandler
         '***** Code to resize form ******
         If e.LeftButton = System.Windows.Input.MouseButtonState.Pressed Then
             nCurTicks = Now.Ticks
-            If nCurTicks < mnLastHeaderLeftButtonUp Then
-                mnLastHeaderLeftButtonUp = nCurTicks
+            If nCurTicks < mnLastHeaderLeftButtonDown Then
+                mnLastHeaderLeftButtonDown = nCurTicks
                 Exit Sub
             End If
-            Dim bDoubleClicked As Boolean = (nCurTicks - mnLastHeaderLeftButtonUp < 2000000) '1000000 ticks equals a 0.1 sec, 4000000 = 2/5 sec
-            mnLastHeaderLeftButtonUp = nCurTicks
+            Dim bDoubleClicked As Boolean = (nCurTicks - mnLastHeaderLeftButtonDown < 2000000) '1000000 ticks equals a 0.1 sec, 4000000 = 2/5 sec
+            mnLastHeaderLeftButtonDown = nCurTicks
             If Not bDoubleClicked Then
                 m_oME.DragMove()
             Else
@@ -127,12 +127,12 @@ Public Class FormHandler
         '***** Code to resize form ******
         If e.LeftButton = System.Windows.Input.MouseButtonState.Pressed Then
             nCurTicks = Now.Ticks
-            If nCurTicks < mnLastHeaderLeftButtonUp Then
-                mnLastHeaderLeftButtonUp = nCurTicks
+            If nCurTicks < mnLastHeaderLeftButtonDown Then
+                mnLastHeaderLeftButtonDown = nCurTicks
                 Exit Sub
             End If
-            Dim bDoubleClicked As Boolean = (nCurTicks - mnLastHeaderLeftButtonUp < 2000000) '1000000 ticks equals a 0.1 sec, 4000000 = 2/5 sec
-            mnLastHeaderLeftButtonUp = nCurTicks
+            Dim bDoubleClicked As Boolean = (nCurTicks - mnLastHeaderLeftButtonDown < 2000000) '1000000 ticks equals a 0.1 sec, 4000000 = 2/5 sec
+            mnLastHeaderLeftButtonDown = nCurTicks
             If Not bDoubleClicked Then
                 m_oME.DragMove()
             Else

@@ -6,10 +6,10 @@ Imports System.Windows.Controls
 
 Partial Public Class MatterSearchForCaseDocuments
     ''' <summary>
-    ''' Holds the Ticks of the last left press on FormHeader, despite its name. It is the baseline
+    ''' Holds the Ticks of the last left press on FormHeader. It is the baseline
     ''' for the double-click test.
     ''' </summary>
-    Private mnLastHeaderLeftButtonUp As Long
+    Private mnLastHeaderLeftButtonDown As Long
     Private gbHeaderDoubleClicked As Boolean
     Private oConn As EvlavelData.KHData
     Private mbInitialising As Boolean
@@ -65,7 +65,7 @@ Partial Public Class MatterSearchForCaseDocuments
 
         ' Seeds the double-click baseline, so a header press within 0.2 seconds of construction
         ' counts as a double click.
-        Me.mnLastHeaderLeftButtonUp = Now.Ticks
+        Me.mnLastHeaderLeftButtonDown = Now.Ticks
 
         ' -1 means no GEN class was found. Without an Exit, the last GEN row wins.
         Me.mnPresetGen = -1
@@ -185,15 +185,15 @@ Partial Public Class MatterSearchForCaseDocuments
             nNow = Now.Ticks
             ' If the clock moved backwards, this press only resets the baseline. It neither drags
             ' nor counts as a double click.
-            If nNow < Me.mnLastHeaderLeftButtonUp Then
-                Me.mnLastHeaderLeftButtonUp = nNow
+            If nNow < Me.mnLastHeaderLeftButtonDown Then
+                Me.mnLastHeaderLeftButtonDown = nNow
             Else
                 ' Ticks are 100 ns each, so 2,000,000 ticks is 0.2 seconds. A second press within
                 ' that time counts as a double click and does not start a drag.
-                If nNow - Me.mnLastHeaderLeftButtonUp < 2000000 Then
+                If nNow - Me.mnLastHeaderLeftButtonDown < 2000000 Then
                     bDoubleClick = True
                 End If
-                Me.mnLastHeaderLeftButtonUp = nNow
+                Me.mnLastHeaderLeftButtonDown = nNow
                 If Not bDoubleClick Then
                     Me.DragMove()
                 Else
