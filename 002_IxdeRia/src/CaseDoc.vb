@@ -257,7 +257,7 @@ Partial Public Class CaseDoc
     ''' <summary>
     ''' The add-in's local work folder, %LOCALAPPDATA%\Evlavel\KHFramework. Callers derive the other
     ''' Office work folders from it by replacing "KHFramework" (WINWORD, EXCEL, POWERPOINT,
-    ''' AzurePrecedents) and use its Temp\MoveActionTemp subfolder (as CaseDoc.9 does).
+    ''' AzurePrecedents) and use its Temp\MoveActionTemp subfolder (as SaveToRecoveryBackupAndWarn does).
     ''' </summary>
     Public Shared ReadOnly Property EvlavelAppPath() As String
         Get

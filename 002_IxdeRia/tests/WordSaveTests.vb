@@ -1,8 +1,8 @@
 Imports KHNetworkSecurity
 Imports Word = Microsoft.Office.Interop.Word
 
-' Saving a case document back from Word (CaseDoc.SaveDocument -> SaveWordDocument, CaseDoc.4.vb) cannot run under Mono:
-' SaveWordDocument names System.Windows.Clipboard (CaseDoc.4.vb:1604), so Mono cannot compile the method (PresentationCore
+' Saving a case document back from Word (CaseDoc.SaveDocument -> SaveWordDocument, CaseDoc.SaveWordDocument.vb) cannot run under Mono:
+' SaveWordDocument names System.Windows.Clipboard (in CaseDoc.SaveWordDocument.vb), so Mono cannot compile the method (PresentationCore
 ' is not there) and SaveDocument throws FileNotFoundException before any of it runs. The parts of its path that run are
 ' tested where they belong: VersionTrackingTests (the opened/saved version tracking it checks), CheckoutTests (UndoCheckout),
 ' SaveToCaseTests (StoreVersionInCase). The case document those tests work on is made here.
