@@ -37,7 +37,7 @@ Partial Public Class CaseDoc
             If Not Directory.Exists(sRecoveryFolder) Then
                 Directory.CreateDirectory(sRecoveryFolder)
             End If
-            ' An empty folder path switches off the matching backup step at 86 or 92.
+            ' An empty folder path switches off the matching backup file name below.
             If Not Directory.Exists(sRecoveryFolder) Then
                 sRecoveryFolder = String.Empty
             End If
@@ -73,19 +73,16 @@ Partial Public Class CaseDoc
         'Get the path of the document
         '''''''''''''''''''''''''''''''''
 
-        '01
         Try
             oWorkbook = moExcelApp.ActiveWorkbook
         Catch ex As Exception
             Return False
         End Try
-        '02
         Try
             ' Workbook.Path is empty for a workbook that has never been saved to disk.
             sFolder = oWorkbook.Path
         Catch
         End Try
-        '03
         If String.IsNullOrEmpty(sFolder) Then
             ' A never-saved workbook is passed to SaveToCase, and a return of 0 counts as success.
             Return SaveToCase(False, nNewAzureTrackReference) = 0
@@ -110,13 +107,11 @@ Partial Public Class CaseDoc
                 End If
             Catch
 
-                '04
                 MsgBox("The system was unable to establish the document name. Please use the Save To button instead.", MsgBoxStyle.Information, "Cannot save this document")
                 RaiseEvent CheckConnection()
                 Return False
             End Try
 
-            '05
             '
             'Check to see if the document in Excel is open from within Keyhouse
             '
@@ -170,7 +165,6 @@ Partial Public Class CaseDoc
                 bIsNewDoc = True
             End If
 
-            '10
             Dim x As Exception = Nothing
             ' A workbook opened from a web address is saved by Excel straight to that location. No
             ' Keyhouse version, checkout or text step runs, and the method reports success even if
@@ -198,9 +192,7 @@ Partial Public Class CaseDoc
                 Return True
             Else
 
-                '08
                 If NetworkSecurity.FileExists(sActiveDocumentPath) Then
-                    '09
                     Try
                         ' Folder access is granted before any save into the location and revoked
                         ' in the Finally of the save block below.
@@ -208,7 +200,6 @@ Partial Public Class CaseDoc
                     Catch
                     End Try
 
-                    '11
                     Try
                         ' For documents outside the SCWP folder, the Saved flag is captured here,
                         ' just before the first local save.
@@ -224,7 +215,6 @@ Partial Public Class CaseDoc
                         Catch
                         End Try
 
-                        '13
                         Dim sDocuSignSiteID As String = String.Empty
                         Dim nDocuSignTrackReference As Integer = 0
                         Dim sNewFileLocation As String = String.Empty
@@ -234,7 +224,6 @@ Partial Public Class CaseDoc
                         ' and is caught, and each property is treated as absent.
                         Dim oCustDocProps As Microsoft.Office.Core.DocumentProperties = Nothing
                         Try
-                            '15
                             oCustDocProps = oWorkbook.CustomDocumentProperties
                         Catch
                         End Try
@@ -250,14 +239,12 @@ Partial Public Class CaseDoc
                         If oCustProp IsNot Nothing AndAlso Not bIsNewDoc Then
                             Try
                                 If sActiveDocumentPath.IndexOf(EvlavelAppPath.Replace("KHFramework", "AzurePrecedents"), 0, StringComparison.CurrentCultureIgnoreCase) = 0 Then
-                                    '16
                                     sPrecedentCode = CStr(oCustProp.Value)
                                 End If
                             Catch
                             End Try
                         End If
                         If oCustProp IsNot Nothing Then
-                            '165A
                             If bIsNewDoc Then
                                 Try
                                     ' A new document drops the Keyhouse properties copied from its
@@ -283,14 +270,12 @@ Partial Public Class CaseDoc
                         If oCustProp IsNot Nothing AndAlso Not bIsNewDoc Then
                             Try
                                 If sActiveDocumentPath.IndexOf(EvlavelAppPath.Replace("KHFramework", "AzurePrecedents"), 0, StringComparison.CurrentCultureIgnoreCase) = 0 Then
-                                    '16
                                     sPrecedentLocation = CStr(oCustProp.Value)
                                 End If
                             Catch
                             End Try
                         End If
                         If oCustProp IsNot Nothing Then
-                            '165B
                             If bIsNewDoc Then
                                 Try
                                     oCustProp.Delete()
@@ -305,7 +290,6 @@ Partial Public Class CaseDoc
                             oCustProp = Nothing
                         End If
 
-                        '166
                         If String.IsNullOrEmpty(sPrecedentCode) Then
                             ' Site, track, matter, version and file-location properties are
                             ' handled only when no precedent code was found.
@@ -314,7 +298,6 @@ Partial Public Class CaseDoc
                             Catch
                             End Try
                             If oCustProp IsNot Nothing Then
-                                '17
                                 If Not bIsNewDoc Then
                                     Try
                                         sDocuSignSiteID = CStr(oCustProp.Value)
@@ -324,7 +307,6 @@ Partial Public Class CaseDoc
                                         ' 644 passes for it. A non-numeric value is kept as read
                                         ' and passes only if it already equals the site GUID.
                                         If Integer.TryParse(sDocuSignSiteID, nTemp) Then
-                                            '18
                                             sDocuSignSiteID = NetworkSecurity.SiteGuid
                                             oCustProp.Value = sDocuSignSiteID
                                         End If
@@ -350,11 +332,10 @@ Partial Public Class CaseDoc
                             Catch
                             End Try
                             If oCustProp IsNot Nothing Then
-                                '17
                                 If Not bIsNewDoc Then
                                     Try
                                         ' If the property cannot be converted to an Integer, the
-                                        ' track reference stays 0 and the Keyhouse save at 644 is
+                                        ' track reference stays 0 and the Keyhouse save below is
                                         ' skipped.
                                         nDocuSignTrackReference = CInt(oCustProp.Value)
                                     Catch
@@ -383,7 +364,6 @@ Partial Public Class CaseDoc
 
                                 End Try
                                 If oCustProp IsNot Nothing Then
-                                    '165C
                                     If bIsNewDoc Then
                                         Try
                                             oCustProp.Delete()
@@ -399,7 +379,6 @@ Partial Public Class CaseDoc
                                 End If
                                 oCustProp = Nothing
                             End If
-                            '165C
                             If bIsNewDoc Then
                                 Try
                                     oCustProp = oCustDocProps("EvlavelVersionNumber")
@@ -407,7 +386,6 @@ Partial Public Class CaseDoc
 
                                 End Try
                                 If oCustProp IsNot Nothing Then
-                                    '165C
                                     If bIsNewDoc Then
                                         Try
                                             oCustProp.Delete()
@@ -428,7 +406,6 @@ Partial Public Class CaseDoc
                             Catch
                             End Try
                             If oCustProp IsNot Nothing Then
-                                '17
                                 If Not bIsNewDoc Then
                                     Try
                                         sNewFileLocation = CStr(oCustProp.Value)
@@ -500,7 +477,6 @@ Partial Public Class CaseDoc
                                             ' against a stored .xlsx, the save is refused
                                             ' outright.
                                             If Not String.IsNullOrEmpty(sActiveDocumentPath) Then
-                                                '17A
                                                 If GetUnversionedFilename(sActiveDocumentPath) = sUnversionedFilename Then
                                                     If Path.GetFileName(sActiveDocumentPath) <> sUnversionedFilename Then
                                                         sNewFileToOpen = Path.GetFileName(sActiveDocumentPath)
@@ -558,9 +534,7 @@ Partial Public Class CaseDoc
                         ' a precedent code the site and track properties were never read, so those
                         ' checks are skipped unless bForceSaveToKeyhouse is set.
                         If Not String.IsNullOrEmpty(sPrecedentCode) AndAlso NetworkSecurity.UseAzureBlobStorage Then
-                            '19
                             oWorkbook.Save()
-                            '19A
                             Try
                                 ' The recovery copy is refreshed right after this save because
                                 ' field relinking reads from it.
@@ -574,7 +548,7 @@ Partial Public Class CaseDoc
                             End Try
                             ' The blob is replaced in two steps: delete it if it exists, then
                             ' upload. A delete that does not return OK leaves oResult set, which
-                            ' skips the upload and so the early return at 636. An existence check
+                            ' skips the upload and so the early return below. An existence check
                             ' that fails or throws is treated as "absent" and goes straight to the
                             ' upload.
                             If oResult IsNot Nothing Then
@@ -607,7 +581,6 @@ Partial Public Class CaseDoc
                             ' return True.
                             If oResult IsNot Nothing Then
                                 If oResult.ErrorCode = KHAzureFunctions.AzureResult.AzureResultCode.None Then
-                                    '19D
                                     '
                                     'Save a mirror copy of the file in the Azure Storage Blob
                                     '
@@ -716,13 +689,12 @@ Partial Public Class CaseDoc
                                     Try
                                         If Not String.IsNullOrEmpty(sPrecedentCode) Then
                                             oKHData = GetEvlavelDataObject()
-                                            '20
                                             Dim oParam As New OleDb.OleDbParameter("TemplateCode", OleDb.OleDbType.VarChar, 10)
                                             oParam.Value = sPrecedentCode
                                             Dim oParams() As OleDb.OleDbParameter = {oParam}
 
-                                            ' Fields are read from the recovery copy made at 466,
-                                            ' right after the save at 463, not from the open
+                                            ' Fields are read from the recovery copy made just
+                                            ' after the precedent save above, not from the open
                                             ' workbook. Only .xlsx and .docx extensions are
                                             ' scanned. An empty recovery path gives an empty
                                             ' extension, so no fields are relinked.
@@ -732,7 +704,6 @@ Partial Public Class CaseDoc
                                                 oDoc.Document = sBackupFilename
                                                 oDoc.TempFile = sBackupFilename
 
-                                                '21
                                                 KHNetDocumentGenerator.GetDocumentFields(Nothing, oDoc)
                                                 ' Existing cross-references for the template code are
                                                 ' removed once the fields are read, before being rebuilt
@@ -740,14 +711,12 @@ Partial Public Class CaseDoc
                                                 ' Reversing the order would wipe the fresh links. The
                                                 ' code is sent as a VarChar parameter of size 10.
                                                 oKHData.ExecuteNonQuery("[dbo].[ky_NETSPRemoveSUFDocumentXRefs]", oParams, True)
-                                                '22
                                                 For Each oXMLNode As XmlElement In oDoc.Fields.ChildNodes.Item(0).ChildNodes
                                                     Try
                                                         ' Each field element under the first child of Fields
                                                         ' supplies its "id". A field that fails is skipped
                                                         ' so the rest are still processed.
                                                         Dim sFieldID As String = oXMLNode.GetAttribute("id")
-                                                        '23
                                                         ProcessDocumentField(oKHData, sPrecedentCode, sFieldID)
                                                     Catch
                                                     End Try
@@ -778,7 +747,7 @@ Partial Public Class CaseDoc
                             If Not bForceSaveToKeyhouse Then Throw New Exception("The template could not be uploaded to the template store.")
                         End If
                         ' A forced save treats the document as belonging to this site with the
-                        ' caller's track reference, so the check at 644 passes whenever that
+                        ' caller's track reference, so the site check below passes whenever that
                         ' reference is non-zero.
                         If bForceSaveToKeyhouse Then
                             sDocuSignSiteID = NetworkSecurity.SiteGuid
@@ -786,9 +755,8 @@ Partial Public Class CaseDoc
                         End If
                         ' Only a document whose site ID equals this site's GUID and whose track
                         ' reference is non-zero goes through the Keyhouse save. Any other document
-                        ' skips to the final cleanup and returns True after the local Save at 177.
+                        ' skips to the final cleanup and returns True after the local Save above.
                         If sDocuSignSiteID = NetworkSecurity.SiteGuid AndAlso nDocuSignTrackReference <> 0 Then
-                            '24
                             If NetworkSecurity.FileMustBeReadOnly(nDocuSignTrackReference) Then
                                 ' The read-only message is shown before the checkout checks, so a
                                 ' read-only document is never checked out here.
@@ -826,10 +794,9 @@ Partial Public Class CaseDoc
                                     End If
                                 Catch
                                 End Try
-                                '25
                                 Try
                                     ' Checkout is passed the workbook's current FullName, which
-                                    ' for SCWP documents is the temp copy from 125. Any exception
+                                    ' for SCWP documents is the temp copy made above. Any exception
                                     ' message is appended to the text shown to the user.
                                     oCheckoutStatus = NetworkSecurity.Checkout(nDocuSignTrackReference, oWorkbook.FullName, ComponentLogon.LogonHandler.sHandler)
                                 Catch ex As Exception
@@ -886,7 +853,6 @@ Partial Public Class CaseDoc
                             ' sNewFileLocation). The Else branch saves by track reference and
                             ' reads text from a CSV export.
                             If NetworkSecurity.UseClientDocumentFolderSecurity Then
-                                '19E
 
                                 If NetworkSecurity.AlwaysSaveNewVersion Or Not String.IsNullOrEmpty(sNewVersionComment) Then
                                     ' A new version is written when AlwaysSaveNewVersion is on or
@@ -927,7 +893,6 @@ Partial Public Class CaseDoc
                                         End Try
                                         Return False
                                     End If
-                                    '26
                                     '
                                     ' Save the spreadsheet to its existing folder in a new version
                                     '
@@ -957,7 +922,6 @@ Partial Public Class CaseDoc
                                         NetworkSecurity.FileSaveNewVersion(nDocuSignTrackReference, sNewFileLocation, sActiveDocumentPath, True, ComponentLogon.LogonHandler.sHandler, sNewVersionComment, False, bPassIsNewVersion)
                                     End If
 
-                                    '27
                                     If bPassIsNewVersion = False Then
 
                                         ' Runs only when the first attempt did not set
@@ -972,7 +936,6 @@ Partial Public Class CaseDoc
                                             ' sNewFileLocation reassignment inside it affects only
                                             ' the later text extraction.
                                             If sPassiveFileDirectory <> sNewFileLocation Then
-                                                '15E
                                                 If bForceSaveToKeyhouse Then
                                                     NetworkSecurity.FileSaveNewVersion(nDocuSignTrackReference, sPassiveFileDirectory, sPreferredFile, True, ComponentLogon.LogonHandler.sHandler, sNewVersionComment, False, bPassIsNewVersion)
                                                 Else
@@ -991,9 +954,7 @@ Partial Public Class CaseDoc
                                         Catch
                                         End Try
                                     End If
-                                    '28
                                     If bPassIsNewVersion = False Then
-                                        '29
                                         MsgBox("Document could not be saved at this time (06)." & vbCrLf & "Please try again." & vbCrLf & vbCrLf & "If this issue persists, save the document to your local machine and check your connections to your network and/or the Internet", MsgBoxStyle.Information, "Cannot save document to Keyhouse")
                                         ' bPassIsNewVersion is read as the success flag for
                                         ' FileSaveNewVersion. If it is still False after both
@@ -1009,9 +970,7 @@ Partial Public Class CaseDoc
                                         End Try
                                         Return False
                                     End If
-                                    '295
                                     DocumentVersionData(nDocuSignTrackReference)
-                                    '30
                                     oWorkbook.Save()
                                     ' After the version is stored, the workbook is saved locally
                                     ' and the recovery copy is refreshed. That keeps the local
@@ -1032,9 +991,7 @@ Partial Public Class CaseDoc
                                 ' locally to the unversioned name, and the KeyhouseFileLocation
                                 ' property is pointed at it.
                                 If Not String.IsNullOrEmpty(sNewFileToOpen) Then
-                                    '24
                                     If sNewFileToOpen <> sUnversionedFilename Then
-                                        '24A
                                         If MsgBox("You have made changes to an earlier version of this document" & vbCrLf & vbCrLf & "If you save these changes now your updates will be applied to the current version of this document" & vbCrLf & vbCrLf & "If this is what you want to do, proceed. Otherwise, click ""No"" and then choose ""Save as new version"" after clicking on the ""Save to Keyhouse"" button" & vbCrLf & vbCrLf & "Proceed?", MsgBoxStyle.Question + MsgBoxStyle.YesNo + MsgBoxStyle.DefaultButton2, "Save to current version?") = vbNo Then
                                             RaiseEvent CheckConnection()
                                             If bDocIsCheckedOutToThis Then oWorkbook.Saved = bLocalDocIsChanged
@@ -1047,7 +1004,6 @@ Partial Public Class CaseDoc
                                             End Try
                                             Return False
                                         End If
-                                        '24B
                                         RaiseEvent CheckConnection()
                                         oWorkbook.SaveAs(Path.Combine(Path.GetDirectoryName(oWorkbook.FullName), GetUnversionedFilename(oWorkbook.FullName)))
                                         Try
@@ -1058,7 +1014,6 @@ Partial Public Class CaseDoc
                                             ' the property may keep its old value while the
                                             ' workbook has been renamed.
                                             oCustProp.Value = Path.Combine(Path.GetDirectoryName(CStr(oCustProp.Value)), GetUnversionedFilename(oWorkbook.FullName))
-                                            '24D
                                         Catch ex As Exception
 
                                         Finally
@@ -1072,10 +1027,8 @@ Partial Public Class CaseDoc
                                             oCustDocProps = Nothing
                                         End Try
 
-                                        '24C
 
                                     ElseIf moTrackReferenceLastWriteTimeList.ContainsKey(nDocuSignTrackReference) Then
-                                        '31
                                         Try
                                             ' If the stored file was written after the time
                                             ' recorded when it was opened, and someone else was
@@ -1110,15 +1063,15 @@ Partial Public Class CaseDoc
                                     End If
                                 End If
                                 ' With bForceSaveToKeyhouse the source is the workbook path
-                                ' captured at 722. Otherwise it is sActiveDocumentPath, which for
-                                ' SCWP documents is the temp copy from 125.
+                                ' captured above. Otherwise it is sActiveDocumentPath, which for
+                                ' SCWP documents is the temp copy made at the start.
                                 If bForceSaveToKeyhouse Then
                                     NetworkSecurity.FileCopy(sPreferredFile, sNewFileLocation)
                                 Else
                                     NetworkSecurity.FileCopy(sActiveDocumentPath, sNewFileLocation)
                                 End If
                                 ' Records the new last write time. The next save compares against
-                                ' this value at 878 and 1113, so its own write does not count as a
+                                ' this value in its last-write-time checks, so its own write does not count as a
                                 ' conflicting change.
                                 SetUpdated(nDocuSignTrackReference, NetworkSecurity.FileGetLastWriteTime(nDocuSignTrackReference, 0, sNewFileLocation))
 ExtractText:
@@ -1138,7 +1091,6 @@ ExtractText:
                                 End If
                             Else
                                 If NetworkSecurity.AlwaysSaveNewVersion Or Not String.IsNullOrEmpty(sNewVersionComment) Then
-                                    '19E1
                                     If Not CheckVersions(nDocuSignTrackReference) Then
                                         '
                                         'The file version is different to the latest file version in Keyhouse - do not save it
@@ -1156,7 +1108,6 @@ ExtractText:
 
                                         Return False
                                     End If
-                                    '20E2
                                     If String.IsNullOrEmpty(sNewFileLocation) Then
                                         ' Without a KeyhouseFileLocation the local path itself is
                                         ' used as the target.
@@ -1177,7 +1128,6 @@ ExtractText:
                                         End Try
                                         Return False
                                     End If
-                                    '20E3
                                     Dim bPassIsNewVersion As Boolean = False
                                     If String.IsNullOrEmpty(sNewVersionComment) Then
                                         sNewVersionComment = "Document modified by " & ComponentLogon.LogonHandler.sHandler & " (9)"
@@ -1196,7 +1146,6 @@ ExtractText:
                                         End Try
                                         NetworkSecurity.FileSaveNewVersion(nDocuSignTrackReference, sNewFileLocation, sActiveDocumentPath, True, ComponentLogon.LogonHandler.sHandler, sNewVersionComment, False, bPassIsNewVersion)
                                     End If
-                                    '20E26
                                     If Not bPassIsNewVersion Then
                                         ' Same retry under the MakeFilePathEvenSafer name as in
                                         ' the branch above.
@@ -1223,10 +1172,8 @@ ExtractText:
                                         Catch
                                         End Try
                                     End If
-                                    '20E4
 
                                     If bPassIsNewVersion Then
-                                        '30
                                         DocumentVersionData(nDocuSignTrackReference)
                                         ' The local save and recovery copy happen only after the
                                         ' version is stored.
@@ -1270,7 +1217,6 @@ ExtractText:
                                             Catch
                                                 sExtractTextFilename = String.Empty
                                             End Try
-                                            '30A
                                             '
                                             ' If a secondary csv was created then pick up the text from that file
                                             ' Read in the text from the csv
@@ -1285,7 +1231,6 @@ ExtractText:
                                                 Catch
                                                 End Try
                                             Else
-                                                '30B
                                                 sClientDocumentText = NetworkSecurity.FileText(sNewFileLocation)
                                             End If
                                         Catch
@@ -1382,7 +1327,7 @@ ExtractText:
                                 Dim sCurrentUpdater As String = String.Empty
                                 Dim sCurrentOpened As String = String.Empty
                                 LastUpdater(nDocuSignTrackReference, sCurrentUpdater, sCurrentOpened)
-                                ' Unlike 878, this last-updater check does not depend on the
+                                ' Unlike the one above, this last-updater check does not depend on the
                                 ' stored time. Any other handler recorded as last updater blocks
                                 ' the overwrite.
                                 If Not String.IsNullOrEmpty(sCurrentUpdater) AndAlso sCurrentUpdater <> ComponentLogon.LogonHandler.sHandler Then
@@ -1403,7 +1348,7 @@ ExtractText:
                                     NetworkSecurity.FileCopy(sActiveDocumentPath, nDocuSignTrackReference, 0, bFileCopied, oCopyException)
                                 End If
                                 ' FileCopy reports failure through oCopyException instead of
-                                ' throwing. A reported exception is kept in x and shown at 1246,
+                                ' throwing. A reported exception is kept in x and shown after the save block,
                                 ' and text and timestamps are then left untouched.
                                 If oCopyException IsNot Nothing Then
                                     x = oCopyException
@@ -1472,7 +1417,7 @@ ExtractText:
                                 End If
                             End If
                         End If
-' Target of the jumps at 1058 and 1064.
+' Target of the two jumps in the new-version branch.
 ProcessDocxFromTempLocation:
                     Catch ex As Exception
                         ' Any exception escaping the save block is kept in x. It is reported after
@@ -1506,7 +1451,6 @@ ProcessDocxFromTempLocation:
                 ' A stored exception overrides success; its message is shown and the method
                 ' returns False.
                 If Not x Is Nothing Then
-                    '46
 
                     MsgBox("An error occurred trying to save this document." & vbCrLf & vbCrLf & x.Message, MsgBoxStyle.Information, "Document was not saved")
                     RaiseEvent CheckConnection()
