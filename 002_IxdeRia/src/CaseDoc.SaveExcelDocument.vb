@@ -58,8 +58,8 @@ Partial Public Class CaseDoc
         Dim sUnversionedFilename As String = String.Empty
         Dim sSCWPFolder As String = NetworkSecurity.SCWPFolder
         Dim bLocalDocIsInKeyhouse As Boolean = False
-        Dim bDocIsCheckedOutToThis As Boolean = False
-        Dim bLocalDocIsChanged As Boolean = False
+        Dim bSavedStateRecorded As Boolean = False
+        Dim bOriginalSavedState As Boolean = False
 
         Try
             ' No open workbook, or a COM failure reaching Excel, means nothing to save.
@@ -123,11 +123,11 @@ Partial Public Class CaseDoc
                 End If
             End If
             If bLocalDocIsInKeyhouse Then
-                bDocIsCheckedOutToThis = True
+                bSavedStateRecorded = True
                 ' Holds Excel's Saved flag as it was before this method saves anything. Every
-                ' failure path that tests bDocIsCheckedOutToThis writes it back, so a failed save
+                ' failure path that tests bSavedStateRecorded writes it back, so a failed save
                 ' leaves the workbook's dirty state as the user had it.
-                bLocalDocIsChanged = oWorkbook.Saved
+                bOriginalSavedState = oWorkbook.Saved
                 ' The GUID without dashes gives each save its own temp folder, so repeated saves
                 ' never collide.
                 Dim sTempFolder As String = Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData), "Evlavel", "EXCEL", "Temp", Guid.NewGuid.ToString.Replace("-", ""))
@@ -165,7 +165,7 @@ Partial Public Class CaseDoc
                 bIsNewDoc = True
             End If
 
-            Dim x As Exception = Nothing
+            Dim oSaveException As Exception = Nothing
             ' A workbook opened from a web address is saved by Excel straight to that location. No
             ' Keyhouse version, checkout or text step runs, and the method reports success even if
             ' Save threw.
@@ -203,9 +203,9 @@ Partial Public Class CaseDoc
                     Try
                         ' For documents outside the SCWP folder, the Saved flag is captured here,
                         ' just before the first local save.
-                        If Not bDocIsCheckedOutToThis Then
-                            bDocIsCheckedOutToThis = True
-                            bLocalDocIsChanged = oWorkbook.Saved
+                        If Not bSavedStateRecorded Then
+                            bSavedStateRecorded = True
+                            bOriginalSavedState = oWorkbook.Saved
                         End If
                         ' The local save always happens before any Keyhouse step, so the recovery
                         ' copy and uploads read the current content.
@@ -215,8 +215,8 @@ Partial Public Class CaseDoc
                         Catch
                         End Try
 
-                        Dim sDocuSignSiteID As String = String.Empty
-                        Dim nDocuSignTrackReference As Integer = 0
+                        Dim sDocSiteID As String = String.Empty
+                        Dim nDocTrackReference As Integer = 0
                         Dim sNewFileLocation As String = String.Empty
                         Dim sPrecedentCode As String = String.Empty
                         Dim sPrecedentLocation As String = String.Empty
@@ -300,15 +300,15 @@ Partial Public Class CaseDoc
                             If oCustProp IsNot Nothing Then
                                 If Not bIsNewDoc Then
                                     Try
-                                        sDocuSignSiteID = CStr(oCustProp.Value)
+                                        sDocSiteID = CStr(oCustProp.Value)
                                         Dim nTemp As Integer
                                         ' A numeric KeyhouseSiteID is replaced by this site's GUID
                                         ' and written back to the property, so the site check at
                                         ' 644 passes for it. A non-numeric value is kept as read
                                         ' and passes only if it already equals the site GUID.
-                                        If Integer.TryParse(sDocuSignSiteID, nTemp) Then
-                                            sDocuSignSiteID = NetworkSecurity.SiteGuid
-                                            oCustProp.Value = sDocuSignSiteID
+                                        If Integer.TryParse(sDocSiteID, nTemp) Then
+                                            sDocSiteID = NetworkSecurity.SiteGuid
+                                            oCustProp.Value = sDocSiteID
                                         End If
                                     Catch
                                     End Try
@@ -337,7 +337,7 @@ Partial Public Class CaseDoc
                                         ' If the property cannot be converted to an Integer, the
                                         ' track reference stays 0 and the Keyhouse save below is
                                         ' skipped.
-                                        nDocuSignTrackReference = CInt(oCustProp.Value)
+                                        nDocTrackReference = CInt(oCustProp.Value)
                                     Catch
                                     End Try
                                 Else
@@ -422,7 +422,7 @@ Partial Public Class CaseDoc
                                                 ' KeyhouseFileLocation. If the query returns no row
                                                 ' or throws, the property-derived name is kept.
                                                 If Not NetworkSecurity.UseAzureBlobStorage Then
-                                                    If nDocuSignTrackReference <> 0 Then
+                                                    If nDocTrackReference <> 0 Then
                                                         Dim oResources As New ResourceManager("IxdeRia.SQL", Assembly.GetExecutingAssembly())
                                                         Dim sSQLStmt As String
                                                         Dim oDS As DataSet = Nothing
@@ -431,7 +431,7 @@ Partial Public Class CaseDoc
                                                         ' statement is replaced by the track reference's
                                                         ' decimal digits.
                                                         sSQLStmt = oResources.GetString("GetExistingCaseDoc")
-                                                        sSQLStmt = sSQLStmt.Replace("{pTrackRef}", nDocuSignTrackReference.ToString)
+                                                        sSQLStmt = sSQLStmt.Replace("{pTrackRef}", nDocTrackReference.ToString)
                                                         Try
                                                             oData = GetEvlavelDataObject()
                                                             oDS = oData.FillDataSetFromStatementWithoutTransaction(sSQLStmt)
@@ -487,7 +487,7 @@ Partial Public Class CaseDoc
                                                     If Path.GetExtension(sActiveDocumentPath).ToLower <> Path.GetExtension(sUnversionedFilename).ToLower Then
                                                         ' The Saved flag is restored before the message so
                                                         ' the refusal leaves the workbook's state unchanged.
-                                                        If bDocIsCheckedOutToThis Then oWorkbook.Saved = bLocalDocIsChanged
+                                                        If bSavedStateRecorded Then oWorkbook.Saved = bOriginalSavedState
                                                         MsgBox("The current version of this workbook has a """ & Path.GetExtension(sUnversionedFilename).Replace(".", "") & """ extension" & vbCrLf & vbCrLf & "You cannot overwrite the workbook in Keyhouse" & vbCrLf & vbCrLf & "You will need to use ""Save to Keyhouse"" and pick the ""Save As"" option to save it to Keyhouse as a NEW workbook" & vbCrLf & vbCrLf & "Alternatively, you can save your workbook locally and then right-click on any file in Keyhouse and take the ""Import New Version"" option", MsgBoxStyle.Information, "Cannot proceed")
                                                         RaiseEvent CheckConnection()
                                                         Try
@@ -750,34 +750,34 @@ Partial Public Class CaseDoc
                         ' caller's track reference, so the site check below passes whenever that
                         ' reference is non-zero.
                         If bForceSaveToKeyhouse Then
-                            sDocuSignSiteID = NetworkSecurity.SiteGuid
-                            nDocuSignTrackReference = nNewAzureTrackReference
+                            sDocSiteID = NetworkSecurity.SiteGuid
+                            nDocTrackReference = nNewAzureTrackReference
                         End If
                         ' Only a document whose site ID equals this site's GUID and whose track
                         ' reference is non-zero goes through the Keyhouse save. Any other document
                         ' skips to the final cleanup and returns True after the local Save above.
-                        If sDocuSignSiteID = NetworkSecurity.SiteGuid AndAlso nDocuSignTrackReference <> 0 Then
-                            If NetworkSecurity.FileMustBeReadOnly(nDocuSignTrackReference) Then
+                        If sDocSiteID = NetworkSecurity.SiteGuid AndAlso nDocTrackReference <> 0 Then
+                            If NetworkSecurity.FileMustBeReadOnly(nDocTrackReference) Then
                                 ' The read-only message is shown before the checkout checks, so a
                                 ' read-only document is never checked out here.
                                 MsgBox("This file was made Read Only since you opened it" & vbCrLf & vbCrLf & "This can happen when the Action to which this file belongs was Completed or if the " & CaseLabel & " to which this document belongs was closed while you were working on it", MsgBoxStyle.Exclamation, "Cannot save to Keyhouse")
                                 RaiseEvent CheckConnection()
-                                If bDocIsCheckedOutToThis Then oWorkbook.Saved = bLocalDocIsChanged
+                                If bSavedStateRecorded Then oWorkbook.Saved = bOriginalSavedState
                                 Return False
                             ElseIf NetworkSecurity.UseCheckoutFunctionality Then
                                 Dim oCheckoutStatus As CheckoutStatus = Nothing
                                 Dim sCheckoutResponse As String = String.Empty
                                 Dim sLastUpdater As String = String.Empty
-                                Dim sLastOpened As String = String.Empty
+                                Dim sLastUpdaterName As String = String.Empty
                                 Try
                                     '
                                     'Check if the file has been opened a second time
                                     '
-                                    LastUpdater(nDocuSignTrackReference, sLastUpdater, sLastOpened)
+                                    LastUpdater(nDocTrackReference, sLastUpdater, sLastUpdaterName)
                                     ' The save stops when another handler is recorded as last
                                     ' updater.
                                     If Not String.IsNullOrEmpty(sLastUpdater) AndAlso (String.IsNullOrEmpty(ComponentLogon.LogonHandler.sHandler) Or ComponentLogon.LogonHandler.sHandler <> sLastUpdater) Then
-                                        LastOpenedMessage(nDocuSignTrackReference, sLastOpened)
+                                        LastOpenedMessage(nDocTrackReference, sLastUpdaterName)
 
                                         ' Saved is set to False rather than restored, so closing
                                         ' the workbook still prompts to keep the local changes.
@@ -798,7 +798,7 @@ Partial Public Class CaseDoc
                                     ' Checkout is passed the workbook's current FullName, which
                                     ' for SCWP documents is the temp copy made above. Any exception
                                     ' message is appended to the text shown to the user.
-                                    oCheckoutStatus = NetworkSecurity.Checkout(nDocuSignTrackReference, oWorkbook.FullName, ComponentLogon.LogonHandler.sHandler)
+                                    oCheckoutStatus = NetworkSecurity.Checkout(nDocTrackReference, oWorkbook.FullName, ComponentLogon.LogonHandler.sHandler)
                                 Catch ex As Exception
                                     sCheckoutResponse = ex.Message
                                 End Try
@@ -811,7 +811,7 @@ Partial Public Class CaseDoc
                                     End If
                                     MsgBox(sCheckoutResponse, MsgBoxStyle.Exclamation, "Cannot save to Keyhouse")
                                     RaiseEvent CheckConnection()
-                                    If bDocIsCheckedOutToThis Then oWorkbook.Saved = bLocalDocIsChanged
+                                    If bSavedStateRecorded Then oWorkbook.Saved = bOriginalSavedState
                                     Return False
                                 End If
                                 ' A checkout now held by another handler blocks the save.
@@ -824,7 +824,7 @@ Partial Public Class CaseDoc
                                     sCheckoutResponse = "The spreadsheet was Checked Out by " & oCheckoutStatus.sCheckedOutBy & " on " & oCheckoutStatus.sCheckedOutLocalHost & " after you opened it for editing" & vbCrLf & vbCrLf & "Please save your document locally and liaise with " & oCheckoutStatus.sCheckedOutBy & " to prevent loss of work"
                                     MsgBox(sCheckoutResponse, MsgBoxStyle.Exclamation, "Cannot save to Keyhouse")
                                     RaiseEvent CheckConnection()
-                                    If bDocIsCheckedOutToThis Then oWorkbook.Saved = bLocalDocIsChanged
+                                    If bSavedStateRecorded Then oWorkbook.Saved = bOriginalSavedState
                                     Return False
                                 End If
                                 ' A checkout held by this handler on another computer also blocks
@@ -838,7 +838,7 @@ Partial Public Class CaseDoc
                                     sCheckoutResponse = "You Checked Out this spreadsheet on " & oCheckoutStatus.sCheckedOutLocalHost & " after you opened it for editing here" & vbCrLf & vbCrLf & "Please save your document locally and check your changes on " & oCheckoutStatus.sCheckedOutLocalHost & " to prevent loss of work"
                                     MsgBox(sCheckoutResponse, MsgBoxStyle.Exclamation, "Cannot save to Keyhouse")
                                     RaiseEvent CheckConnection()
-                                    If bDocIsCheckedOutToThis Then oWorkbook.Saved = bLocalDocIsChanged
+                                    If bSavedStateRecorded Then oWorkbook.Saved = bOriginalSavedState
                                     Return False
                                 End If
                             End If
@@ -860,7 +860,7 @@ Partial Public Class CaseDoc
                                     ' overwritten further down. CheckVersions returning False
                                     ' aborts with Saved left False, so closing the workbook still
                                     ' prompts to keep the changes.
-                                    If Not CheckVersions(nDocuSignTrackReference) Then
+                                    If Not CheckVersions(nDocTrackReference) Then
                                         '
                                         'The file version is different to the latest file version in Keyhouse - do not save it
                                         '
@@ -883,7 +883,7 @@ Partial Public Class CaseDoc
                                     If Not UpdateDocFields(True) Then
                                         MsgBox("Document could not be saved at this time (05)." & vbCrLf & "Please try again." & vbCrLf & vbCrLf & "If this issue persists, save the document to your local machine and check your connections to your network and/or the Internet", MsgBoxStyle.Information, "Cannot save document to Keyhouse")
                                         RaiseEvent CheckConnection()
-                                        If bDocIsCheckedOutToThis Then oWorkbook.Saved = bLocalDocIsChanged
+                                        If bSavedStateRecorded Then oWorkbook.Saved = bOriginalSavedState
                                         Try
                                             If System.IO.File.Exists(sBackupFilename) AndAlso Not String.IsNullOrEmpty(sNewPartialBackupFilename) Then
                                                 System.IO.File.Copy(sBackupFilename, sNewPartialBackupFilename, True)
@@ -896,7 +896,7 @@ Partial Public Class CaseDoc
                                     '
                                     ' Save the spreadsheet to its existing folder in a new version
                                     '
-                                    Dim bPassIsNewVersion As Boolean = False
+                                    Dim bNewVersion As Boolean = False
                                     ' The bracketed number in the default comment tells which
                                     ' branch wrote the version: (8) for this one, (9) for the Else
                                     ' branch.
@@ -904,63 +904,63 @@ Partial Public Class CaseDoc
                                         sNewVersionComment = "Document modified by " & ComponentLogon.LogonHandler.sHandler & " (8)"
                                     End If
                                     If bForceSaveToKeyhouse Then
-                                        NetworkSecurity.FileSaveNewVersion(nDocuSignTrackReference, sNewFileLocation, sPreferredFile, True, ComponentLogon.LogonHandler.sHandler, sNewVersionComment, False, bPassIsNewVersion)
+                                        NetworkSecurity.FileSaveNewVersion(nDocTrackReference, sNewFileLocation, sPreferredFile, True, ComponentLogon.LogonHandler.sHandler, sNewVersionComment, False, bNewVersion)
                                     Else
                                         Try
                                             ' If the stored location under its unversioned name
                                             ' does not exist for this track reference, but a file
                                             ' with the open document's name exists in the same
                                             ' folder, that file becomes the target.
-                                            If Not NetworkSecurity.FileExists(nDocuSignTrackReference, 0, sNewFileLocation) Then
-                                                If NetworkSecurity.FileExists(nDocuSignTrackReference, 0, Path.Combine(Path.GetDirectoryName(sNewFileLocation), Path.GetFileName(sActiveDocumentPath))) Then
+                                            If Not NetworkSecurity.FileExists(nDocTrackReference, 0, sNewFileLocation) Then
+                                                If NetworkSecurity.FileExists(nDocTrackReference, 0, Path.Combine(Path.GetDirectoryName(sNewFileLocation), Path.GetFileName(sActiveDocumentPath))) Then
                                                     sNewFileLocation = Path.Combine(Path.GetDirectoryName(sNewFileLocation), Path.GetFileName(sActiveDocumentPath))
 
                                                 End If
                                             End If
                                         Catch
                                         End Try
-                                        NetworkSecurity.FileSaveNewVersion(nDocuSignTrackReference, sNewFileLocation, sActiveDocumentPath, True, ComponentLogon.LogonHandler.sHandler, sNewVersionComment, False, bPassIsNewVersion)
+                                        NetworkSecurity.FileSaveNewVersion(nDocTrackReference, sNewFileLocation, sActiveDocumentPath, True, ComponentLogon.LogonHandler.sHandler, sNewVersionComment, False, bNewVersion)
                                     End If
 
-                                    If bPassIsNewVersion = False Then
+                                    If bNewVersion = False Then
 
                                         ' Runs only when the first attempt did not set
-                                        ' bPassIsNewVersion. It retries under the
+                                        ' bNewVersion. It retries under the
                                         ' MakeFilePathEvenSafer form of the file name, and only
                                         ' when that form differs from the current location.
-                                        Dim sPassiveFileDirectory As String = String.Empty
+                                        Dim sSaferFileLocation As String = String.Empty
 
                                         Try
-                                            sPassiveFileDirectory = Path.Combine(Path.GetDirectoryName(sNewFileLocation), MakeFilePathEvenSafer(Path.GetFileNameWithoutExtension(sNewFileLocation)) & Path.GetExtension(sNewFileLocation))
-                                            ' The retry writes to sPassiveFileDirectory. The
+                                            sSaferFileLocation = Path.Combine(Path.GetDirectoryName(sNewFileLocation), MakeFilePathEvenSafer(Path.GetFileNameWithoutExtension(sNewFileLocation)) & Path.GetExtension(sNewFileLocation))
+                                            ' The retry writes to sSaferFileLocation. The
                                             ' sNewFileLocation reassignment inside it affects only
                                             ' the later text extraction.
-                                            If sPassiveFileDirectory <> sNewFileLocation Then
+                                            If sSaferFileLocation <> sNewFileLocation Then
                                                 If bForceSaveToKeyhouse Then
-                                                    NetworkSecurity.FileSaveNewVersion(nDocuSignTrackReference, sPassiveFileDirectory, sPreferredFile, True, ComponentLogon.LogonHandler.sHandler, sNewVersionComment, False, bPassIsNewVersion)
+                                                    NetworkSecurity.FileSaveNewVersion(nDocTrackReference, sSaferFileLocation, sPreferredFile, True, ComponentLogon.LogonHandler.sHandler, sNewVersionComment, False, bNewVersion)
                                                 Else
                                                     Try
-                                                        If Not NetworkSecurity.FileExists(nDocuSignTrackReference, 0, sNewFileLocation) Then
-                                                            If NetworkSecurity.FileExists(nDocuSignTrackReference, 0, Path.Combine(Path.GetDirectoryName(sNewFileLocation), Path.GetFileName(sActiveDocumentPath))) Then
+                                                        If Not NetworkSecurity.FileExists(nDocTrackReference, 0, sNewFileLocation) Then
+                                                            If NetworkSecurity.FileExists(nDocTrackReference, 0, Path.Combine(Path.GetDirectoryName(sNewFileLocation), Path.GetFileName(sActiveDocumentPath))) Then
                                                                 sNewFileLocation = Path.Combine(Path.GetDirectoryName(sNewFileLocation), Path.GetFileName(sActiveDocumentPath))
                                                             End If
                                                         End If
                                                     Catch
                                                     End Try
-                                                    NetworkSecurity.FileSaveNewVersion(nDocuSignTrackReference, sPassiveFileDirectory, sActiveDocumentPath, True, ComponentLogon.LogonHandler.sHandler, sNewVersionComment, False, bPassIsNewVersion)
+                                                    NetworkSecurity.FileSaveNewVersion(nDocTrackReference, sSaferFileLocation, sActiveDocumentPath, True, ComponentLogon.LogonHandler.sHandler, sNewVersionComment, False, bNewVersion)
                                                 End If
 
                                             End If
                                         Catch
                                         End Try
                                     End If
-                                    If bPassIsNewVersion = False Then
+                                    If bNewVersion = False Then
                                         MsgBox("Document could not be saved at this time (06)." & vbCrLf & "Please try again." & vbCrLf & vbCrLf & "If this issue persists, save the document to your local machine and check your connections to your network and/or the Internet", MsgBoxStyle.Information, "Cannot save document to Keyhouse")
-                                        ' bPassIsNewVersion is read as the success flag for
+                                        ' bNewVersion is read as the success flag for
                                         ' FileSaveNewVersion. If it is still False after both
                                         ' attempts, the save is reported as failed (06).
                                         RaiseEvent CheckConnection()
-                                        If bDocIsCheckedOutToThis Then oWorkbook.Saved = bLocalDocIsChanged
+                                        If bSavedStateRecorded Then oWorkbook.Saved = bOriginalSavedState
                                         Try
                                             If System.IO.File.Exists(sBackupFilename) AndAlso Not String.IsNullOrEmpty(sNewPartialBackupFilename) Then
                                                 System.IO.File.Copy(sBackupFilename, sNewPartialBackupFilename, True)
@@ -970,7 +970,7 @@ Partial Public Class CaseDoc
                                         End Try
                                         Return False
                                     End If
-                                    DocumentVersionData(nDocuSignTrackReference)
+                                    DocumentVersionData(nDocTrackReference)
                                     oWorkbook.Save()
                                     ' After the version is stored, the workbook is saved locally
                                     ' and the recovery copy is refreshed. That keeps the local
@@ -994,7 +994,7 @@ Partial Public Class CaseDoc
                                     If sNewFileToOpen <> sUnversionedFilename Then
                                         If MsgBox("You have made changes to an earlier version of this document" & vbCrLf & vbCrLf & "If you save these changes now your updates will be applied to the current version of this document" & vbCrLf & vbCrLf & "If this is what you want to do, proceed. Otherwise, click ""No"" and then choose ""Save as new version"" after clicking on the ""Save to Keyhouse"" button" & vbCrLf & vbCrLf & "Proceed?", MsgBoxStyle.Question + MsgBoxStyle.YesNo + MsgBoxStyle.DefaultButton2, "Save to current version?") = vbNo Then
                                             RaiseEvent CheckConnection()
-                                            If bDocIsCheckedOutToThis Then oWorkbook.Saved = bLocalDocIsChanged
+                                            If bSavedStateRecorded Then oWorkbook.Saved = bOriginalSavedState
                                             Try
                                                 If System.IO.File.Exists(sBackupFilename) AndAlso Not String.IsNullOrEmpty(sNewPartialBackupFilename) Then
                                                     System.IO.File.Copy(sBackupFilename, sNewPartialBackupFilename, True)
@@ -1028,22 +1028,22 @@ Partial Public Class CaseDoc
                                         End Try
 
 
-                                    ElseIf moTrackReferenceLastWriteTimeList.ContainsKey(nDocuSignTrackReference) Then
+                                    ElseIf moTrackReferenceLastWriteTimeList.ContainsKey(nDocTrackReference) Then
                                         Try
                                             ' If the stored file was written after the time
                                             ' recorded when it was opened, and someone else was
                                             ' the last updater, the overwrite is abandoned. With
                                             ' no recorded time for this track reference, no check
                                             ' is made.
-                                            If NetworkSecurity.FileGetLastWriteTime(nDocuSignTrackReference, 0, sNewFileLocation) > moTrackReferenceLastWriteTimeList.Item(nDocuSignTrackReference).LastWriteDate Then
+                                            If NetworkSecurity.FileGetLastWriteTime(nDocTrackReference, 0, sNewFileLocation) > moTrackReferenceLastWriteTimeList.Item(nDocTrackReference).LastWriteDate Then
                                                 Dim sLastUpdater As String = String.Empty
-                                                Dim sLastOpened As String = String.Empty
+                                                Dim sLastUpdaterName As String = String.Empty
                                                 Try
-                                                    LastUpdater(nDocuSignTrackReference, sLastUpdater, sLastOpened)
+                                                    LastUpdater(nDocTrackReference, sLastUpdater, sLastUpdaterName)
                                                 Catch
                                                 End Try
                                                 If Not String.IsNullOrEmpty(sLastUpdater) AndAlso (String.IsNullOrEmpty(ComponentLogon.LogonHandler.sHandler) Or ComponentLogon.LogonHandler.sHandler <> sLastUpdater) Then
-                                                    LastOpenedMessage(nDocuSignTrackReference, sLastOpened)
+                                                    LastOpenedMessage(nDocTrackReference, sLastUpdaterName)
 
                                                     oWorkbook.Saved = False
 
@@ -1073,7 +1073,7 @@ Partial Public Class CaseDoc
                                 ' Records the new last write time. The next save compares against
                                 ' this value in its last-write-time checks, so its own write does not count as a
                                 ' conflicting change.
-                                SetUpdated(nDocuSignTrackReference, NetworkSecurity.FileGetLastWriteTime(nDocuSignTrackReference, 0, sNewFileLocation))
+                                SetUpdated(nDocTrackReference, NetworkSecurity.FileGetLastWriteTime(nDocTrackReference, 0, sNewFileLocation))
 ExtractText:
                                 Try
                                     sClientDocumentText = NetworkSecurity.FileText(sNewFileLocation)
@@ -1087,11 +1087,11 @@ ExtractText:
                                     If Not String.IsNullOrEmpty(sClientDocumentText) AndAlso sClientDocumentText.Length > 50000 Then
                                         sClientDocumentText = sClientDocumentText.Substring(0, 50000)
                                     End If
-                                    SetDocumentText(nDocuSignTrackReference, sClientDocumentText)
+                                    SetDocumentText(nDocTrackReference, sClientDocumentText)
                                 End If
                             Else
                                 If NetworkSecurity.AlwaysSaveNewVersion Or Not String.IsNullOrEmpty(sNewVersionComment) Then
-                                    If Not CheckVersions(nDocuSignTrackReference) Then
+                                    If Not CheckVersions(nDocTrackReference) Then
                                         '
                                         'The file version is different to the latest file version in Keyhouse - do not save it
                                         '
@@ -1118,7 +1118,7 @@ ExtractText:
                                     If Not UpdateDocFields(True) Then
                                         MsgBox("Document could not be saved at this time (07)." & vbCrLf & "Please try again." & vbCrLf & vbCrLf & "If this issue persists, save the document to your local machine and check your connections to your network and/or the Internet", MsgBoxStyle.Information, "Cannot save document to Keyhouse")
                                         RaiseEvent CheckConnection()
-                                        If bDocIsCheckedOutToThis Then oWorkbook.Saved = bLocalDocIsChanged
+                                        If bSavedStateRecorded Then oWorkbook.Saved = bOriginalSavedState
                                         Try
                                             If System.IO.File.Exists(sBackupFilename) AndAlso Not String.IsNullOrEmpty(sNewPartialBackupFilename) Then
                                                 System.IO.File.Copy(sBackupFilename, sNewPartialBackupFilename, True)
@@ -1128,53 +1128,53 @@ ExtractText:
                                         End Try
                                         Return False
                                     End If
-                                    Dim bPassIsNewVersion As Boolean = False
+                                    Dim bNewVersion As Boolean = False
                                     If String.IsNullOrEmpty(sNewVersionComment) Then
                                         sNewVersionComment = "Document modified by " & ComponentLogon.LogonHandler.sHandler & " (9)"
                                     End If
                                     If bForceSaveToKeyhouse Then
-                                        NetworkSecurity.FileSaveNewVersion(nDocuSignTrackReference, sNewFileLocation, sPreferredFile, True, ComponentLogon.LogonHandler.sHandler, sNewVersionComment, False, bPassIsNewVersion)
+                                        NetworkSecurity.FileSaveNewVersion(nDocTrackReference, sNewFileLocation, sPreferredFile, True, ComponentLogon.LogonHandler.sHandler, sNewVersionComment, False, bNewVersion)
                                     Else
                                         Try
-                                            If Not NetworkSecurity.FileExists(nDocuSignTrackReference, 0, sNewFileLocation) Then
-                                                If NetworkSecurity.FileExists(nDocuSignTrackReference, 0, Path.Combine(Path.GetDirectoryName(sNewFileLocation), Path.GetFileName(sActiveDocumentPath))) Then
+                                            If Not NetworkSecurity.FileExists(nDocTrackReference, 0, sNewFileLocation) Then
+                                                If NetworkSecurity.FileExists(nDocTrackReference, 0, Path.Combine(Path.GetDirectoryName(sNewFileLocation), Path.GetFileName(sActiveDocumentPath))) Then
                                                     sNewFileLocation = Path.Combine(Path.GetDirectoryName(sNewFileLocation), Path.GetFileName(sActiveDocumentPath))
 
                                                 End If
                                             End If
                                         Catch
                                         End Try
-                                        NetworkSecurity.FileSaveNewVersion(nDocuSignTrackReference, sNewFileLocation, sActiveDocumentPath, True, ComponentLogon.LogonHandler.sHandler, sNewVersionComment, False, bPassIsNewVersion)
+                                        NetworkSecurity.FileSaveNewVersion(nDocTrackReference, sNewFileLocation, sActiveDocumentPath, True, ComponentLogon.LogonHandler.sHandler, sNewVersionComment, False, bNewVersion)
                                     End If
-                                    If Not bPassIsNewVersion Then
+                                    If Not bNewVersion Then
                                         ' Same retry under the MakeFilePathEvenSafer name as in
                                         ' the branch above.
-                                        Dim sPassiveFileDirectory As String = String.Empty
+                                        Dim sSaferFileLocation As String = String.Empty
 
                                         Try
-                                            sPassiveFileDirectory = Path.Combine(Path.GetDirectoryName(sNewFileLocation), MakeFilePathEvenSafer(Path.GetFileNameWithoutExtension(sNewFileLocation)) & Path.GetExtension(sNewFileLocation))
-                                            If sPassiveFileDirectory <> sNewFileLocation Then
+                                            sSaferFileLocation = Path.Combine(Path.GetDirectoryName(sNewFileLocation), MakeFilePathEvenSafer(Path.GetFileNameWithoutExtension(sNewFileLocation)) & Path.GetExtension(sNewFileLocation))
+                                            If sSaferFileLocation <> sNewFileLocation Then
                                                 If bForceSaveToKeyhouse Then
-                                                    NetworkSecurity.FileSaveNewVersion(nDocuSignTrackReference, sPassiveFileDirectory, sPreferredFile, True, ComponentLogon.LogonHandler.sHandler, sNewVersionComment, False, bPassIsNewVersion)
+                                                    NetworkSecurity.FileSaveNewVersion(nDocTrackReference, sSaferFileLocation, sPreferredFile, True, ComponentLogon.LogonHandler.sHandler, sNewVersionComment, False, bNewVersion)
                                                 Else
                                                     Try
-                                                        If Not NetworkSecurity.FileExists(nDocuSignTrackReference, 0, sNewFileLocation) Then
-                                                            If NetworkSecurity.FileExists(nDocuSignTrackReference, 0, Path.Combine(Path.GetDirectoryName(sNewFileLocation), Path.GetFileName(sActiveDocumentPath))) Then
+                                                        If Not NetworkSecurity.FileExists(nDocTrackReference, 0, sNewFileLocation) Then
+                                                            If NetworkSecurity.FileExists(nDocTrackReference, 0, Path.Combine(Path.GetDirectoryName(sNewFileLocation), Path.GetFileName(sActiveDocumentPath))) Then
                                                                 sNewFileLocation = Path.Combine(Path.GetDirectoryName(sNewFileLocation), Path.GetFileName(sActiveDocumentPath))
 
                                                             End If
                                                         End If
                                                     Catch
                                                     End Try
-                                                    NetworkSecurity.FileSaveNewVersion(nDocuSignTrackReference, sPassiveFileDirectory, sActiveDocumentPath, True, ComponentLogon.LogonHandler.sHandler, sNewVersionComment, False, bPassIsNewVersion)
+                                                    NetworkSecurity.FileSaveNewVersion(nDocTrackReference, sSaferFileLocation, sActiveDocumentPath, True, ComponentLogon.LogonHandler.sHandler, sNewVersionComment, False, bNewVersion)
                                                 End If
                                             End If
                                         Catch
                                         End Try
                                     End If
 
-                                    If bPassIsNewVersion Then
-                                        DocumentVersionData(nDocuSignTrackReference)
+                                    If bNewVersion Then
+                                        DocumentVersionData(nDocTrackReference)
                                         ' The local save and recovery copy happen only after the
                                         ' version is stored.
                                         oWorkbook.Save()
@@ -1245,12 +1245,12 @@ ExtractText:
                                         If Not String.IsNullOrEmpty(sClientDocumentText) AndAlso sClientDocumentText.Length > 50000 Then
                                             sClientDocumentText = sClientDocumentText.Substring(0, 50000)
                                         End If
-                                        SetDocumentText(nDocuSignTrackReference, sClientDocumentText)
+                                        SetDocumentText(nDocTrackReference, sClientDocumentText)
                                         GoTo ProcessDocxFromTempLocation
                                     Else
                                         MsgBox("Document could not be saved at this time (08)." & vbCrLf & "Please try again." & vbCrLf & vbCrLf & "If this issue persists, save the document to your local machine and check your connections to your network and/or the Internet", MsgBoxStyle.Information, "Cannot save document to Keyhouse")
                                         RaiseEvent CheckConnection()
-                                        If bDocIsCheckedOutToThis Then oWorkbook.Saved = bLocalDocIsChanged
+                                        If bSavedStateRecorded Then oWorkbook.Saved = bOriginalSavedState
                                         Try
                                             If System.IO.File.Exists(sBackupFilename) AndAlso Not String.IsNullOrEmpty(sNewPartialBackupFilename) Then
                                                 System.IO.File.Copy(sBackupFilename, sNewPartialBackupFilename, True)
@@ -1266,7 +1266,7 @@ ExtractText:
                                     If sNewFileToOpen <> sUnversionedFilename Then
                                         If MsgBox("You have made changes to an earlier version of this document" & vbCrLf & vbCrLf & "If you save these changes now your updates will be applied to the current version of this document" & vbCrLf & vbCrLf & "If this is what you want to do, proceed. Otherwise, click ""No"" and then choose ""Save as new version"" after clicking on the ""Save to Keyhouse"" button" & vbCrLf & vbCrLf & "Proceed?", MsgBoxStyle.Question + MsgBoxStyle.YesNo + MsgBoxStyle.DefaultButton2, "Save to current version?") = vbNo Then
                                             RaiseEvent CheckConnection()
-                                            If bDocIsCheckedOutToThis Then oWorkbook.Saved = bLocalDocIsChanged
+                                            If bSavedStateRecorded Then oWorkbook.Saved = bOriginalSavedState
                                             Try
                                                 If System.IO.File.Exists(sBackupFilename) AndAlso Not String.IsNullOrEmpty(sNewPartialBackupFilename) Then
                                                     System.IO.File.Copy(sBackupFilename, sNewPartialBackupFilename, True)
@@ -1293,17 +1293,17 @@ ExtractText:
                                             End If
                                             oCustDocProps = Nothing
                                         End Try
-                                    ElseIf moTrackReferenceLastWriteTimeList.ContainsKey(nDocuSignTrackReference) Then
+                                    ElseIf moTrackReferenceLastWriteTimeList.ContainsKey(nDocTrackReference) Then
                                         Try
-                                            If NetworkSecurity.FileGetLastWriteTime(nDocuSignTrackReference, 0, sNewFileLocation) > moTrackReferenceLastWriteTimeList.Item(nDocuSignTrackReference).LastWriteDate Then
+                                            If NetworkSecurity.FileGetLastWriteTime(nDocTrackReference, 0, sNewFileLocation) > moTrackReferenceLastWriteTimeList.Item(nDocTrackReference).LastWriteDate Then
                                                 Dim sLastUpdater As String = String.Empty
-                                                Dim sLastOpened As String = String.Empty
+                                                Dim sLastUpdaterName As String = String.Empty
                                                 Try
-                                                    LastUpdater(nDocuSignTrackReference, sLastUpdater, sLastOpened)
+                                                    LastUpdater(nDocTrackReference, sLastUpdater, sLastUpdaterName)
                                                 Catch
                                                 End Try
                                                 If Not String.IsNullOrEmpty(sLastUpdater) AndAlso (String.IsNullOrEmpty(ComponentLogon.LogonHandler.sHandler) Or ComponentLogon.LogonHandler.sHandler <> sLastUpdater) Then
-                                                    LastOpenedMessage(nDocuSignTrackReference, sLastOpened)
+                                                    LastOpenedMessage(nDocTrackReference, sLastUpdaterName)
 
                                                     oWorkbook.Saved = False
 
@@ -1325,14 +1325,14 @@ ExtractText:
                                 Dim bFileCopied As Boolean = False
                                 Dim oCopyException As Exception = Nothing
                                 Dim sCurrentUpdater As String = String.Empty
-                                Dim sCurrentOpened As String = String.Empty
-                                LastUpdater(nDocuSignTrackReference, sCurrentUpdater, sCurrentOpened)
+                                Dim sCurrentUpdaterName As String = String.Empty
+                                LastUpdater(nDocTrackReference, sCurrentUpdater, sCurrentUpdaterName)
                                 ' Unlike the one above, this last-updater check does not depend on the
                                 ' stored time. Any other handler recorded as last updater blocks
                                 ' the overwrite.
                                 If Not String.IsNullOrEmpty(sCurrentUpdater) AndAlso sCurrentUpdater <> ComponentLogon.LogonHandler.sHandler Then
-                                    LastOpenedMessage(nDocuSignTrackReference, sCurrentOpened)
-                                    If bDocIsCheckedOutToThis Then oWorkbook.Saved = bLocalDocIsChanged
+                                    LastOpenedMessage(nDocTrackReference, sCurrentUpdaterName)
+                                    If bSavedStateRecorded Then oWorkbook.Saved = bOriginalSavedState
                                     Try
                                         If System.IO.File.Exists(sBackupFilename) AndAlso Not String.IsNullOrEmpty(sNewPartialBackupFilename) Then
                                             System.IO.File.Copy(sBackupFilename, sNewPartialBackupFilename, True)
@@ -1343,32 +1343,32 @@ ExtractText:
                                     Return False
                                 End If
                                 If bForceSaveToKeyhouse Then
-                                    NetworkSecurity.FileCopy(sPreferredFile, nDocuSignTrackReference, 0, bFileCopied, oCopyException)
+                                    NetworkSecurity.FileCopy(sPreferredFile, nDocTrackReference, 0, bFileCopied, oCopyException)
                                 Else
-                                    NetworkSecurity.FileCopy(sActiveDocumentPath, nDocuSignTrackReference, 0, bFileCopied, oCopyException)
+                                    NetworkSecurity.FileCopy(sActiveDocumentPath, nDocTrackReference, 0, bFileCopied, oCopyException)
                                 End If
                                 ' FileCopy reports failure through oCopyException instead of
-                                ' throwing. A reported exception is kept in x and shown after the save block,
+                                ' throwing. A reported exception is kept in oSaveException and shown after the save block,
                                 ' and text and timestamps are then left untouched.
                                 If oCopyException IsNot Nothing Then
-                                    x = oCopyException
+                                    oSaveException = oCopyException
                                 Else
                                     Dim dLastWriteTime As DateTime
                                     If NetworkSecurity.UseAzureBlobStorage Then
-                                        dLastWriteTime = NetworkSecurity.FileGetLastWriteTime(nDocuSignTrackReference, 0, sNewFileLocation, True)
+                                        dLastWriteTime = NetworkSecurity.FileGetLastWriteTime(nDocTrackReference, 0, sNewFileLocation, True)
                                     Else
-                                        dLastWriteTime = NetworkSecurity.FileGetLastWriteTime(nDocuSignTrackReference, 0, sNewFileLocation, False)
+                                        dLastWriteTime = NetworkSecurity.FileGetLastWriteTime(nDocTrackReference, 0, sNewFileLocation, False)
                                         ' DateTime.MinValue is read as "not found", and the
                                         ' MakeFilePathEvenSafer form of the name is tried before
                                         ' recording the time.
                                         If dLastWriteTime = DateTime.MinValue Then
                                             Dim sSaferFileLocation As String = Path.Combine(Path.GetDirectoryName(sNewFileLocation), MakeFilePathEvenSafer(Path.GetFileNameWithoutExtension(sNewFileLocation)) & Path.GetExtension(sNewFileLocation))
                                             If sSaferFileLocation <> sNewFileLocation Then
-                                                dLastWriteTime = NetworkSecurity.FileGetLastWriteTime(nDocuSignTrackReference, 0, sSaferFileLocation, False)
+                                                dLastWriteTime = NetworkSecurity.FileGetLastWriteTime(nDocTrackReference, 0, sSaferFileLocation, False)
                                             End If
                                         End If
                                     End If
-                                    SetUpdated(nDocuSignTrackReference, dLastWriteTime)
+                                    SetUpdated(nDocTrackReference, dLastWriteTime)
                                     Try
                                         Dim sSavedDocument As String = String.Empty
                                         Dim sExtractTextFilename As String = String.Empty
@@ -1412,7 +1412,7 @@ ExtractText:
                                         If Not String.IsNullOrEmpty(sClientDocumentText) AndAlso sClientDocumentText.Length > 50000 Then
                                             sClientDocumentText = sClientDocumentText.Substring(0, 50000)
                                         End If
-                                        SetDocumentText(nDocuSignTrackReference, sClientDocumentText)
+                                        SetDocumentText(nDocTrackReference, sClientDocumentText)
                                     End If
                                 End If
                             End If
@@ -1420,9 +1420,9 @@ ExtractText:
 ' Target of the two jumps in the new-version branch.
 ProcessDocxFromTempLocation:
                     Catch ex As Exception
-                        ' Any exception escaping the save block is kept in x. It is reported after
+                        ' Any exception escaping the save block is kept in oSaveException. It is reported after
                         ' folder access is revoked and it turns the result into False.
-                        x = ex
+                        oSaveException = ex
                     Finally
                         Try
                             ' Revokes the access granted above, also on the paths that Return
@@ -1436,7 +1436,7 @@ ProcessDocxFromTempLocation:
                     ' NetworkSecurity.FileExists, so nothing is saved.
                     MsgBox("The system was unable to find the document at its location.", MsgBoxStyle.Information, "Cannot save this document")
                     RaiseEvent CheckConnection()
-                    If bDocIsCheckedOutToThis Then oWorkbook.Saved = bLocalDocIsChanged
+                    If bSavedStateRecorded Then oWorkbook.Saved = bOriginalSavedState
                     Try
                         If System.IO.File.Exists(sBackupFilename) AndAlso Not String.IsNullOrEmpty(sNewPartialBackupFilename) Then
                             System.IO.File.Copy(sBackupFilename, sNewPartialBackupFilename, True)
@@ -1450,11 +1450,11 @@ ProcessDocxFromTempLocation:
 
                 ' A stored exception overrides success; its message is shown and the method
                 ' returns False.
-                If Not x Is Nothing Then
+                If Not oSaveException Is Nothing Then
 
-                    MsgBox("An error occurred trying to save this document." & vbCrLf & vbCrLf & x.Message, MsgBoxStyle.Information, "Document was not saved")
+                    MsgBox("An error occurred trying to save this document." & vbCrLf & vbCrLf & oSaveException.Message, MsgBoxStyle.Information, "Document was not saved")
                     RaiseEvent CheckConnection()
-                    If bDocIsCheckedOutToThis Then oWorkbook.Saved = bLocalDocIsChanged
+                    If bSavedStateRecorded Then oWorkbook.Saved = bOriginalSavedState
                     Try
                         If System.IO.File.Exists(sBackupFilename) AndAlso Not String.IsNullOrEmpty(sNewPartialBackupFilename) Then
                             System.IO.File.Copy(sBackupFilename, sNewPartialBackupFilename, True)
