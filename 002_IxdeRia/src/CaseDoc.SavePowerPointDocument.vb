@@ -18,7 +18,7 @@ Partial Public Class CaseDoc
                                                     ByVal sNewVersionComment As String,
                                                     ByVal bForceSaveToEvlavel As Boolean) As Boolean
         Dim sRecoveryFolder As String = String.Empty
-        Dim sRetrievalFolder As String = String.Empty
+        Dim sBackupFolder As String = String.Empty
 
         Dim sAutoSavePath As String = String.Empty
         Dim sNamedSavePath As String = String.Empty
@@ -31,7 +31,7 @@ Partial Public Class CaseDoc
         sRecoveryFolder = System.IO.Path.Combine(sRecoveryFolder, "Evlavel", "Recovery")
         ' This is concatenation, not Path.Combine. A folder ending in \Evlavel\Recovery becomes
         ' \Evlavel\RecoveryBackup, a sibling of Recovery rather than a child of it.
-        sRetrievalFolder = sRecoveryFolder & "Backup"
+        sBackupFolder = sRecoveryFolder & "Backup"
         Try
 
             If System.IO.Directory.Exists(sRecoveryFolder) = False Then
@@ -43,11 +43,11 @@ Partial Public Class CaseDoc
                 sRecoveryFolder = String.Empty
             End If
 
-            If System.IO.Directory.Exists(sRetrievalFolder) = False Then
-                System.IO.Directory.CreateDirectory(sRetrievalFolder)
+            If System.IO.Directory.Exists(sBackupFolder) = False Then
+                System.IO.Directory.CreateDirectory(sBackupFolder)
             End If
-            If System.IO.Directory.Exists(sRetrievalFolder) = False Then
-                sRetrievalFolder = String.Empty
+            If System.IO.Directory.Exists(sBackupFolder) = False Then
+                sBackupFolder = String.Empty
             End If
         Catch
         End Try
@@ -103,13 +103,13 @@ Partial Public Class CaseDoc
                 Catch
                 End Try
             End If
-            If Not String.IsNullOrEmpty(sRetrievalFolder) Then
+            If Not String.IsNullOrEmpty(sBackupFolder) Then
                 Try
                     ' The backup name is the file name, a 14-digit yyyyMMddHHmmss stamp and the
                     ' original extension, e.g. Brief.pptx becomes Brief, then 14 digits, then
                     ' .pptx. Two saves in the same second share a name, and the later copy
                     ' replaces the earlier one.
-                    sNamedSavePath = System.IO.Path.Combine(sRetrievalFolder, System.IO.Path.GetFileNameWithoutExtension(sFileName) & Date.Now.ToString("yyyyMMddHHmmss") & System.IO.Path.GetExtension(sFileName))
+                    sNamedSavePath = System.IO.Path.Combine(sBackupFolder, System.IO.Path.GetFileNameWithoutExtension(sFileName) & Date.Now.ToString("yyyyMMddHHmmss") & System.IO.Path.GetExtension(sFileName))
                 Catch ex As Exception
 
                 End Try
@@ -153,7 +153,7 @@ Partial Public Class CaseDoc
             End Try
         End If
 
-        Dim bIsFromTemporaryFolder As Boolean = False
+        Dim bIsNotFromTemporaryFolder As Boolean = False
         ' The flag ends up True only when the path starts with none of the five folders tested
         ' here. IndexOf returning 0 is a prefix test, so a match further into the path does not
         ' count. The product folders come from replacing "KHFramework" in EvlavelAppPath: a path
@@ -166,7 +166,7 @@ Partial Public Class CaseDoc
                 If sFileName.IndexOf(System.IO.Path.Combine(EvlavelAppPath.Replace("KHFramework", "POWERPOINT"), "Temp"), 0, StringComparison.CurrentCultureIgnoreCase) <> 0 Then
                     If sFileName.IndexOf(EvlavelAppPath.Replace("KHFramework", "AzurePrecedents"), 0, StringComparison.CurrentCultureIgnoreCase) <> 0 Then
                         If sFileName.IndexOf(System.IO.Path.Combine(EvlavelAppPath, "Temp", "MoveActionTemp"), 0, StringComparison.CurrentCultureIgnoreCase) <> 0 Then
-                            bIsFromTemporaryFolder = True
+                            bIsNotFromTemporaryFolder = True
                         End If
                     End If
                 End If
@@ -215,13 +215,13 @@ Partial Public Class CaseDoc
                     oSaveState = oPresentation.Saved
                 End If
 
-                Dim bPresentationIsOpenedInSafeMode As Boolean = False
+                Dim bIsAutoSave As Boolean = False
                 Try
                     ' A window caption containing "(autosaved)" switches the save to SaveAs over
                     ' the same full name instead of Save. Only the active window's caption is
                     ' checked.
                     If oPresentation.Application.ActiveWindow.Caption.IndexOf("(autosaved)", 0, StringComparison.CurrentCultureIgnoreCase) > -1 Then
-                        bPresentationIsOpenedInSafeMode = True
+                        bIsAutoSave = True
                     End If
                 Catch ex As Exception
 
@@ -232,7 +232,7 @@ Partial Public Class CaseDoc
                     bSaveRequired = True
                     oSaveState = oPresentation.Saved
                 End If
-                If bPresentationIsOpenedInSafeMode = True Then
+                If bIsAutoSave = True Then
                     oPresentation.SaveAs(oPresentation.FullName)
                     Try
                         ' Refreshes the recovery copy from the file just written. Any copy
@@ -271,7 +271,7 @@ Partial Public Class CaseDoc
                 Catch
                 End Try
                 If oDocProperty IsNot Nothing Then
-                    If bIsFromTemporaryFolder = False Then
+                    If bIsNotFromTemporaryFolder = False Then
                         Try
                             ' The precedent code is kept only for files under the AzurePrecedents
                             ' folder. Elsewhere the property is ignored and the file is treated as
@@ -284,7 +284,7 @@ Partial Public Class CaseDoc
                     End If
                 End If
                 If oDocProperty IsNot Nothing Then
-                    If bIsFromTemporaryFolder = True Then
+                    If bIsNotFromTemporaryFolder = True Then
                         Try
                             ' Deleting detaches the file from its case record. Saved is set to
                             ' msoFalse so the save further down writes the deletion.
@@ -304,7 +304,7 @@ Partial Public Class CaseDoc
                 Catch
                 End Try
                 If oDocProperty IsNot Nothing Then
-                    If bIsFromTemporaryFolder = False Then
+                    If bIsNotFromTemporaryFolder = False Then
                         Try
                             If sFileName.IndexOf(EvlavelAppPath.Replace("KHFramework", "AzurePrecedents"), 0, StringComparison.CurrentCultureIgnoreCase) = 0 Then
                                 sPrecedentLocation = oDocProperty.Value
@@ -314,7 +314,7 @@ Partial Public Class CaseDoc
                     End If
                 End If
                 If oDocProperty IsNot Nothing Then
-                    If bIsFromTemporaryFolder = True Then
+                    If bIsNotFromTemporaryFolder = True Then
                         Try
                             oDocProperty.Delete()
                             oPresentation.Saved = Microsoft.Office.Core.MsoTriState.msoFalse
@@ -335,7 +335,7 @@ Partial Public Class CaseDoc
                     Catch
                     End Try
                     If oDocProperty IsNot Nothing Then
-                        If bIsFromTemporaryFolder = False Then
+                        If bIsNotFromTemporaryFolder = False Then
                             Try
                                 sExistingDocSiteID = oDocProperty.Value
                                 Dim nTemp As Integer = 0
@@ -368,7 +368,7 @@ Partial Public Class CaseDoc
                     Catch
                     End Try
                     If oDocProperty IsNot Nothing Then
-                        If bIsFromTemporaryFolder = False Then
+                        If bIsNotFromTemporaryFolder = False Then
                             Try
                                 ' A value that does not convert leaves the track reference at 0.
                                 ' That skips both the database lookup and the Evlavel save below.
@@ -392,13 +392,13 @@ Partial Public Class CaseDoc
                     End If
                     ' Matter reference and version number are never read here. They are only
                     ' deleted, and only when the temporary-folder flag is set.
-                    If bIsFromTemporaryFolder = True Then
+                    If bIsNotFromTemporaryFolder = True Then
                         Try
                             oDocProperty = oDocProperties("EvlavelMatterReference")
                         Catch ex As Exception
                         End Try
                         If oDocProperty IsNot Nothing Then
-                            If bIsFromTemporaryFolder = True Then
+                            If bIsNotFromTemporaryFolder = True Then
                                 Try
                                     oDocProperty.Delete()
                                     oPresentation.Saved = Microsoft.Office.Core.MsoTriState.msoFalse
@@ -416,7 +416,7 @@ Partial Public Class CaseDoc
                         Catch ex As Exception
                         End Try
                         If oDocProperty IsNot Nothing Then
-                            If bIsFromTemporaryFolder = True Then
+                            If bIsNotFromTemporaryFolder = True Then
                                 Try
                                     oDocProperty.Delete()
                                     oPresentation.Saved = Microsoft.Office.Core.MsoTriState.msoFalse
@@ -435,7 +435,7 @@ Partial Public Class CaseDoc
                     Catch
                     End Try
                     If oDocProperty IsNot Nothing Then
-                        If bIsFromTemporaryFolder = False Then
+                        If bIsNotFromTemporaryFolder = False Then
                             Try
                                 sExistingDocLocation = oDocProperty.Value
                                 Try
@@ -529,7 +529,7 @@ Partial Public Class CaseDoc
                             Catch
                             End Try
                         Else
-                            If bIsFromTemporaryFolder = True Then
+                            If bIsNotFromTemporaryFolder = True Then
                                 Try
                                     oDocProperty.Delete()
                                     oPresentation.Saved = Microsoft.Office.Core.MsoTriState.msoFalse
@@ -995,14 +995,14 @@ Partial Public Class CaseDoc
                                         Try
                                             If NetworkSecurity.FileGetLastWriteTime(nExistingDocTrackRef, 0, sExistingDocLocation) > moTrackReferenceLastWriteTimeList(nExistingDocTrackRef).LastWriteDate Then
                                                 Dim sUpdater As String = String.Empty
-                                                Dim sUpdaterMachine As String = String.Empty
+                                                Dim sUpdaterName As String = String.Empty
                                                 Try
-                                                    LastUpdater(nExistingDocTrackRef, sUpdater, sUpdaterMachine)
+                                                    LastUpdater(nExistingDocTrackRef, sUpdater, sUpdaterName)
                                                 Catch
                                                 End Try
                                                 If String.IsNullOrEmpty(sUpdater) = False Then
                                                     If String.IsNullOrEmpty(LogonHandler.sHandler) = True Or LogonHandler.sHandler <> sUpdater Then
-                                                        LastOpenedMessage(nExistingDocTrackRef, sUpdaterMachine)
+                                                        LastOpenedMessage(nExistingDocTrackRef, sUpdaterName)
                                                         oPresentation.Saved = Microsoft.Office.Core.MsoTriState.msoFalse
                                                         Try
                                                             If System.IO.File.Exists(sAutoSavePath) = True Then
@@ -1025,11 +1025,11 @@ Partial Public Class CaseDoc
                                 ' This check runs even when the timestamps agree. Any last updater
                                 ' other than this handler blocks the overwrite.
                                 Dim sLastUpdater As String = String.Empty
-                                Dim sLastUpdaterMachine As String = String.Empty
-                                LastUpdater(nExistingDocTrackRef, sLastUpdater, sLastUpdaterMachine)
+                                Dim sLastUpdaterName As String = String.Empty
+                                LastUpdater(nExistingDocTrackRef, sLastUpdater, sLastUpdaterName)
                                 If String.IsNullOrEmpty(sLastUpdater) = False Then
                                     If sLastUpdater <> LogonHandler.sHandler Then
-                                        LastOpenedMessage(nExistingDocTrackRef, sLastUpdaterMachine)
+                                        LastOpenedMessage(nExistingDocTrackRef, sLastUpdaterName)
                                         If bSaveRequired = True Then
                                             oPresentation.Saved = oSaveState
                                         End If
@@ -1244,15 +1244,15 @@ Partial Public Class CaseDoc
                                         Try
                                             If NetworkSecurity.FileGetLastWriteTime(nExistingDocTrackRef, 0, sExistingDocLocation) > moTrackReferenceLastWriteTimeList(nExistingDocTrackRef).LastWriteDate Then
                                                 Dim sUpdater As String = String.Empty
-                                                Dim sUpdaterMachine As String = String.Empty
+                                                Dim sUpdaterName As String = String.Empty
                                                 Try
-                                                    LastUpdater(nExistingDocTrackRef, sUpdater, sUpdaterMachine)
+                                                    LastUpdater(nExistingDocTrackRef, sUpdater, sUpdaterName)
                                                 Catch ex As Exception
 
                                                 End Try
                                                 If String.IsNullOrEmpty(sUpdater) = False Then
                                                     If String.IsNullOrEmpty(LogonHandler.sHandler) = True Or LogonHandler.sHandler <> sUpdater Then
-                                                        LastOpenedMessage(nExistingDocTrackRef, sUpdaterMachine)
+                                                        LastOpenedMessage(nExistingDocTrackRef, sUpdaterName)
                                                         oPresentation.Saved = Microsoft.Office.Core.MsoTriState.msoFalse
 
                                                         Try
@@ -1274,14 +1274,14 @@ Partial Public Class CaseDoc
                                     End If
                                 End If
 
-                                Dim bSaveException As Boolean = False
+                                Dim bFileCopied As Boolean = False
                                 Dim oSaveException As Exception = Nothing
                                 Dim sTempLastUpdater As String = String.Empty
-                                Dim sTempLastUpdaterMachine As String = String.Empty
-                                LastUpdater(nExistingDocTrackRef, sTempLastUpdater, sTempLastUpdaterMachine)
+                                Dim sTempLastUpdaterName As String = String.Empty
+                                LastUpdater(nExistingDocTrackRef, sTempLastUpdater, sTempLastUpdaterName)
                                 If String.IsNullOrEmpty(sTempLastUpdater) = False Then
                                     If sTempLastUpdater <> LogonHandler.sHandler Then
-                                        LastOpenedMessage(nExistingDocTrackRef, sTempLastUpdaterMachine)
+                                        LastOpenedMessage(nExistingDocTrackRef, sTempLastUpdaterName)
                                         If bSaveRequired = True Then
                                             oPresentation.Saved = oSaveState
                                         End If
@@ -1299,9 +1299,9 @@ Partial Public Class CaseDoc
                                 End If
 
                                 If bForceSaveToEvlavel = True Then
-                                    NetworkSecurity.FileCopy(sFilePathToUse, nExistingDocTrackRef, 0, bSaveException, oSaveException)
+                                    NetworkSecurity.FileCopy(sFilePathToUse, nExistingDocTrackRef, 0, bFileCopied, oSaveException)
                                 Else
-                                    NetworkSecurity.FileCopy(sFileName, nExistingDocTrackRef, 0, bSaveException, oSaveException)
+                                    NetworkSecurity.FileCopy(sFileName, nExistingDocTrackRef, 0, bFileCopied, oSaveException)
                                 End If
 
                                 ' FileCopy reports failure through oSaveException rather than
