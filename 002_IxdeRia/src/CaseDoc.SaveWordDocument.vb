@@ -726,42 +726,42 @@ Partial Public Class CaseDoc
                             Catch
                             End Try
 
-                            Dim oTemplateExists As KHAzureFunctions.AzureResult = Nothing
+                            Dim oAzureResult As KHAzureFunctions.AzureResult = Nothing
                             Try
-                                oTemplateExists = KHAzureFunctions.AzureFunctions.DocumentExistsInAzure(sDocumentPropertyFileLocationReference, NetworkSecurity.AzureBlobStorageTemplatesFolder)
+                                oAzureResult = KHAzureFunctions.AzureFunctions.DocumentExistsInAzure(sDocumentPropertyFileLocationReference, NetworkSecurity.AzureBlobStorageTemplatesFolder)
                             Catch
                             End Try
 
-                            If oTemplateExists IsNot Nothing Then
-                                If oTemplateExists.ErrorCode = KHAzureFunctions.AzureResult.AzureResultCode.None Then
+                            If oAzureResult IsNot Nothing Then
+                                If oAzureResult.ErrorCode = KHAzureFunctions.AzureResult.AzureResultCode.None Then
                                     'Delete the existing copy in the Templates folder
-                                    oTemplateExists = Nothing
+                                    oAzureResult = Nothing
                                     Try
-                                        oTemplateExists = KHAzureFunctions.AzureFunctions.DeleteAzureDocument(sDocumentPropertyFileLocationReference, NetworkSecurity.AzureBlobStorageTemplatesFolder)
+                                        oAzureResult = KHAzureFunctions.AzureFunctions.DeleteAzureDocument(sDocumentPropertyFileLocationReference, NetworkSecurity.AzureBlobStorageTemplatesFolder)
                                     Catch
                                     End Try
-                                    If oTemplateExists IsNot Nothing Then
-                                        If oTemplateExists.ErrorCode = KHAzureFunctions.AzureResult.AzureResultCode.None Then
-                                            oTemplateExists = Nothing
+                                    If oAzureResult IsNot Nothing Then
+                                        If oAzureResult.ErrorCode = KHAzureFunctions.AzureResult.AzureResultCode.None Then
+                                            oAzureResult = Nothing
                                         End If
                                     End If
                                 Else
-                                    oTemplateExists = Nothing
+                                    oAzureResult = Nothing
                                 End If
                             End If
 
-                            If oTemplateExists Is Nothing Then
+                            If oAzureResult Is Nothing Then
                                 Try
-                                    oTemplateExists = KHAzureFunctions.AzureFunctions.UploadDocumentToAzure(sActiveDocumentFileName, sDocumentPropertyFileLocationReference, NetworkSecurity.AzureBlobStorageTemplatesFolder)
+                                    oAzureResult = KHAzureFunctions.AzureFunctions.UploadDocumentToAzure(sActiveDocumentFileName, sDocumentPropertyFileLocationReference, NetworkSecurity.AzureBlobStorageTemplatesFolder)
                                 Catch
                                 End Try
                             Else
-                                oTemplateExists = Nothing
+                                oAzureResult = Nothing
                             End If
 
                             ' The mirror is built only after the template upload succeeded.
-                            If oTemplateExists IsNot Nothing Then
-                                If oTemplateExists.ErrorCode = KHAzureFunctions.AzureResult.AzureResultCode.None Then
+                            If oAzureResult IsNot Nothing Then
+                                If oAzureResult.ErrorCode = KHAzureFunctions.AzureResult.AzureResultCode.None Then
                                     Try
                                         Dim sPath As String
                                         Dim sExt As String
@@ -853,39 +853,39 @@ Partial Public Class CaseDoc
                                         End If
 
                                         'Now upload the Mirror version if it exists
-                                        oTemplateExists = Nothing
+                                        oAzureResult = Nothing
                                         Try
                                             ' The mirror is uploaded with the same exists, delete,
                                             ' then upload sequence, under the template reference
                                             ' plus ".mirror".
-                                            oTemplateExists = KHAzureFunctions.AzureFunctions.DocumentExistsInAzure(sDocumentPropertyFileLocationReference & ".mirror", NetworkSecurity.AzureBlobStorageTemplatesFolder)
+                                            oAzureResult = KHAzureFunctions.AzureFunctions.DocumentExistsInAzure(sDocumentPropertyFileLocationReference & ".mirror", NetworkSecurity.AzureBlobStorageTemplatesFolder)
                                         Catch
                                         End Try
-                                        If oTemplateExists IsNot Nothing Then
-                                            If oTemplateExists.ErrorCode = KHAzureFunctions.AzureResult.AzureResultCode.None Then
+                                        If oAzureResult IsNot Nothing Then
+                                            If oAzureResult.ErrorCode = KHAzureFunctions.AzureResult.AzureResultCode.None Then
                                                 'Delete the existing copy in the Templates folder
-                                                oTemplateExists = Nothing
+                                                oAzureResult = Nothing
                                                 Try
-                                                    oTemplateExists = KHAzureFunctions.AzureFunctions.DeleteAzureDocument(sDocumentPropertyFileLocationReference & ".mirror", NetworkSecurity.AzureBlobStorageTemplatesFolder)
+                                                    oAzureResult = KHAzureFunctions.AzureFunctions.DeleteAzureDocument(sDocumentPropertyFileLocationReference & ".mirror", NetworkSecurity.AzureBlobStorageTemplatesFolder)
                                                 Catch
                                                 End Try
-                                                If oTemplateExists IsNot Nothing Then
-                                                    If oTemplateExists.ErrorCode = KHAzureFunctions.AzureResult.AzureResultCode.None Then
-                                                        oTemplateExists = Nothing
+                                                If oAzureResult IsNot Nothing Then
+                                                    If oAzureResult.ErrorCode = KHAzureFunctions.AzureResult.AzureResultCode.None Then
+                                                        oAzureResult = Nothing
                                                     End If
                                                 End If
                                             Else
-                                                oTemplateExists = Nothing
+                                                oAzureResult = Nothing
                                             End If
                                         End If
 
-                                        If oTemplateExists Is Nothing Then
+                                        If oAzureResult Is Nothing Then
                                             Try
-                                                oTemplateExists = KHAzureFunctions.AzureFunctions.UploadDocumentToAzure(sActiveDocumentFileName & ".mirror", sDocumentPropertyFileLocationReference & ".mirror", NetworkSecurity.AzureBlobStorageTemplatesFolder)
+                                                oAzureResult = KHAzureFunctions.AzureFunctions.UploadDocumentToAzure(sActiveDocumentFileName & ".mirror", sDocumentPropertyFileLocationReference & ".mirror", NetworkSecurity.AzureBlobStorageTemplatesFolder)
                                             Catch
                                             End Try
                                         Else
-                                            oTemplateExists = Nothing
+                                            oAzureResult = Nothing
                                         End If
 
                                     Catch ex As Exception
@@ -1014,7 +1014,7 @@ Partial Public Class CaseDoc
                             'We can Checkout the document
                             'Check to see if we can do the Checkout
 
-                            Dim oComponentLogon As KHNetworkSecurity.CheckoutStatus = Nothing
+                            Dim oCheckoutStatus As KHNetworkSecurity.CheckoutStatus = Nothing
                             Dim sCheckoutError As String = String.Empty
 
                             Dim sLastUpdaterHandler As String = String.Empty
@@ -1046,13 +1046,13 @@ Partial Public Class CaseDoc
                             End Try
 
                             Try
-                                oComponentLogon = NetworkSecurity.Checkout(nDocumentPropertyTrackReference, oActiveDocument.FullName, ComponentLogon.LogonHandler.sHandler)
+                                oCheckoutStatus = NetworkSecurity.Checkout(nDocumentPropertyTrackReference, oActiveDocument.FullName, ComponentLogon.LogonHandler.sHandler)
                             Catch ex As Exception
                                 ' The exception text is kept so the message below can show it.
                                 sCheckoutError = ex.Message
                             End Try
 
-                            If oComponentLogon Is Nothing Then
+                            If oCheckoutStatus Is Nothing Then
                                 If String.IsNullOrEmpty(sCheckoutError) Then
                                     sCheckoutError = "Unable to check your document's Checked Out status"
                                 Else
@@ -1070,7 +1070,7 @@ Partial Public Class CaseDoc
 
                             ' A different handler holding the checkout blocks both overwrite and
                             ' new-version saves.
-                            If oComponentLogon.sCheckedOutToHandler <> ComponentLogon.LogonHandler.sHandler Then
+                            If oCheckoutStatus.sCheckedOutToHandler <> ComponentLogon.LogonHandler.sHandler Then
                                 '
                                 'Somehow, another user has now Checked Out this file ! 
                                 'They've done this after the current user opened it for editing
@@ -1078,8 +1078,8 @@ Partial Public Class CaseDoc
                                 '
                                 'We will not be able to Save to Evlavel OR Save As
 
-                                sCheckoutError = "The document was Checked Out by " & oComponentLogon.sCheckedOutBy & " on " & oComponentLogon.sCheckedOutLocalHost & " after you opened it for editing" & vbCrLf & vbCrLf &
-                                                 "Please save your document locally and liaise with " & oComponentLogon.sCheckedOutBy & " to prevent loss of work"
+                                sCheckoutError = "The document was Checked Out by " & oCheckoutStatus.sCheckedOutBy & " on " & oCheckoutStatus.sCheckedOutLocalHost & " after you opened it for editing" & vbCrLf & vbCrLf &
+                                                 "Please save your document locally and liaise with " & oCheckoutStatus.sCheckedOutBy & " to prevent loss of work"
                                 MsgBox(sCheckoutError, vbExclamation, "Cannot save to Evlavel")
                                 RaiseEvent CheckConnection()
                                 If bSaveAsNeeded Then
@@ -1087,10 +1087,10 @@ Partial Public Class CaseDoc
                                 End If
                                 Return False
 
-                            ElseIf oComponentLogon.sCheckedOutLocalHost <> CKName() Then
+                            ElseIf oCheckoutStatus.sCheckedOutLocalHost <> CKName() Then
 
-                                sCheckoutError = "You Checked Out this document on " & oComponentLogon.sCheckedOutLocalHost & " after you opened it for editing here" & vbCrLf & vbCrLf &
-                                                    "Please save your document locally and check your changes on " & oComponentLogon.sCheckedOutLocalHost & " to prevent loss of work"
+                                sCheckoutError = "You Checked Out this document on " & oCheckoutStatus.sCheckedOutLocalHost & " after you opened it for editing here" & vbCrLf & vbCrLf &
+                                                    "Please save your document locally and check your changes on " & oCheckoutStatus.sCheckedOutLocalHost & " to prevent loss of work"
                                 MsgBox(sCheckoutError, vbExclamation, "Cannot save to Evlavel")
                                 RaiseEvent CheckConnection()
                                 If bSaveAsNeeded Then
@@ -1201,15 +1201,15 @@ Partial Public Class CaseDoc
                                 ' form of the name, and only if that form differs.
                                 If Not bNewVersion Then
 
-                                    Dim sSurnameFirst As String = String.Empty
+                                    Dim sSaferFileLocation As String = String.Empty
                                     Try
-                                        sSurnameFirst = Path.Combine(Path.GetDirectoryName(sDocumentPropertyFileLocation), MakeFilePathEvenSafer(Path.GetFileNameWithoutExtension(sDocumentPropertyFileLocation)) & Path.GetExtension(sDocumentPropertyFileLocation))
-                                        If sSurnameFirst <> sDocumentPropertyFileLocation Then
+                                        sSaferFileLocation = Path.Combine(Path.GetDirectoryName(sDocumentPropertyFileLocation), MakeFilePathEvenSafer(Path.GetFileNameWithoutExtension(sDocumentPropertyFileLocation)) & Path.GetExtension(sDocumentPropertyFileLocation))
+                                        If sSaferFileLocation <> sDocumentPropertyFileLocation Then
                                             If bForceSaveToEvlavel Then
                                                 If bDefaultNewVersionComment Then
                                                     sNewVersionComment = "Document modified by " & ComponentLogon.LogonHandler.sHandler & " (6c)"
                                                 End If
-                                                NetworkSecurity.FileSaveNewVersion(nDocumentPropertyTrackReference, sSurnameFirst, sFileName, True, ComponentLogon.LogonHandler.sHandler, sNewVersionComment, False, bNewVersion)
+                                                NetworkSecurity.FileSaveNewVersion(nDocumentPropertyTrackReference, sSaferFileLocation, sFileName, True, ComponentLogon.LogonHandler.sHandler, sNewVersionComment, False, bNewVersion)
                                             Else
                                                 Try
                                                     If Not NetworkSecurity.FileExists(nDocumentPropertyTrackReference, 0, sDocumentPropertyFileLocation) Then
@@ -1222,7 +1222,7 @@ Partial Public Class CaseDoc
                                                 If bDefaultNewVersionComment Then
                                                     sNewVersionComment = "Document modified by " & ComponentLogon.LogonHandler.sHandler & " (6d)"
                                                 End If
-                                                NetworkSecurity.FileSaveNewVersion(nDocumentPropertyTrackReference, sSurnameFirst, sActiveDocumentFileName, True, ComponentLogon.LogonHandler.sHandler, sNewVersionComment, False, bNewVersion)
+                                                NetworkSecurity.FileSaveNewVersion(nDocumentPropertyTrackReference, sSaferFileLocation, sActiveDocumentFileName, True, ComponentLogon.LogonHandler.sHandler, sNewVersionComment, False, bNewVersion)
                                             End If
                                         End If
                                     Catch
@@ -1465,9 +1465,9 @@ Partial Public Class CaseDoc
                                     bDefaultNewVersionComment = True
                                 End If
 
-                                ' oE receives the failure details from FileSaveNewVersion for the
+                                ' oNewVersionException receives the failure details from FileSaveNewVersion for the
                                 ' message below.
-                                Dim oE As Exception = Nothing
+                                Dim oNewVersionException As Exception = Nothing
 
                                 'Try to copy it to the Hypervault work area
                                 If bForceSaveToEvlavel Then
@@ -1475,7 +1475,7 @@ Partial Public Class CaseDoc
                                     If bDefaultNewVersionComment Then
                                         sNewVersionComment = "Document modified by " & ComponentLogon.LogonHandler.sHandler & " (7a)"
                                     End If
-                                    NetworkSecurity.FileSaveNewVersion(nDocumentPropertyTrackReference, sDocumentPropertyFileLocation, sFileName, True, ComponentLogon.LogonHandler.sHandler, sNewVersionComment, bNewVersion, oE)
+                                    NetworkSecurity.FileSaveNewVersion(nDocumentPropertyTrackReference, sDocumentPropertyFileLocation, sFileName, True, ComponentLogon.LogonHandler.sHandler, sNewVersionComment, bNewVersion, oNewVersionException)
 
                                 Else
 
@@ -1560,20 +1560,20 @@ Partial Public Class CaseDoc
 
                                     ' This call uses nDocumentPropertyTrackReference, which the
                                     ' step above may have switched to the action reference.
-                                    NetworkSecurity.FileSaveNewVersion(nDocumentPropertyTrackReference, sDocumentPropertyFileLocation, sActiveDocumentFileName, True, ComponentLogon.LogonHandler.sHandler, sNewVersionComment, bNewVersion, oE)
+                                    NetworkSecurity.FileSaveNewVersion(nDocumentPropertyTrackReference, sDocumentPropertyFileLocation, sActiveDocumentFileName, True, ComponentLogon.LogonHandler.sHandler, sNewVersionComment, bNewVersion, oNewVersionException)
                                 End If
 
                                 If Not bNewVersion Then
 
-                                    Dim sSurnameFirst As String = String.Empty
+                                    Dim sSaferFileLocation As String = String.Empty
                                     Try
-                                        sSurnameFirst = Path.Combine(Path.GetDirectoryName(sDocumentPropertyFileLocation), MakeFilePathEvenSafer(Path.GetFileNameWithoutExtension(sDocumentPropertyFileLocation)) & Path.GetExtension(sDocumentPropertyFileLocation))
-                                        If sSurnameFirst <> sDocumentPropertyFileLocation Then
+                                        sSaferFileLocation = Path.Combine(Path.GetDirectoryName(sDocumentPropertyFileLocation), MakeFilePathEvenSafer(Path.GetFileNameWithoutExtension(sDocumentPropertyFileLocation)) & Path.GetExtension(sDocumentPropertyFileLocation))
+                                        If sSaferFileLocation <> sDocumentPropertyFileLocation Then
                                             If bForceSaveToEvlavel Then
                                                 If bDefaultNewVersionComment Then
                                                     sNewVersionComment = "Document modified by " & ComponentLogon.LogonHandler.sHandler & " (7c)"
                                                 End If
-                                                NetworkSecurity.FileSaveNewVersion(nDocumentPropertyTrackReference, sSurnameFirst, sFileName, True, ComponentLogon.LogonHandler.sHandler, sNewVersionComment, bNewVersion, oE)
+                                                NetworkSecurity.FileSaveNewVersion(nDocumentPropertyTrackReference, sSaferFileLocation, sFileName, True, ComponentLogon.LogonHandler.sHandler, sNewVersionComment, bNewVersion, oNewVersionException)
                                             Else
                                                 Try
                                                     If Not NetworkSecurity.FileExists(nDocumentPropertyTrackReference, 0, sDocumentPropertyFileLocation) Then
@@ -1586,7 +1586,7 @@ Partial Public Class CaseDoc
                                                 If bDefaultNewVersionComment Then
                                                     sNewVersionComment = "Document modified by " & ComponentLogon.LogonHandler.sHandler & " (7d)"
                                                 End If
-                                                NetworkSecurity.FileSaveNewVersion(nDocumentPropertyTrackReference, sSurnameFirst, sActiveDocumentFileName, True, ComponentLogon.LogonHandler.sHandler, sNewVersionComment, bNewVersion, oE)
+                                                NetworkSecurity.FileSaveNewVersion(nDocumentPropertyTrackReference, sSaferFileLocation, sActiveDocumentFileName, True, ComponentLogon.LogonHandler.sHandler, sNewVersionComment, bNewVersion, oNewVersionException)
                                             End If
                                         End If
                                     Catch
@@ -1598,9 +1598,9 @@ Partial Public Class CaseDoc
                                         RaiseEvent CheckConnection()
                                     Catch
                                     End Try
-                                    Dim sErrorMessage As String = oE.Message
-                                    If oE.InnerException IsNot Nothing Then
-                                        sErrorMessage += vbCrLf & vbCrLf & oE.InnerException.Message
+                                    Dim sErrorMessage As String = oNewVersionException.Message
+                                    If oNewVersionException.InnerException IsNot Nothing Then
+                                        sErrorMessage += vbCrLf & vbCrLf & oNewVersionException.InnerException.Message
                                     End If
                                     ' The full error text is put on the clipboard so the user can
                                     ' pass it on.
@@ -1735,8 +1735,8 @@ Partial Public Class CaseDoc
 
                                 End If
 
-                                Dim bLastSaveJob As Boolean = False
-                                Dim oLastSaveJobException As Exception = Nothing
+                                Dim bFileCopied As Boolean = False
+                                Dim oCopyException As Exception = Nothing
 
                                 Dim sLastUpdater As String = String.Empty
                                 Dim sLastUpdaterNameCurrent As String = String.Empty
@@ -1766,17 +1766,17 @@ Partial Public Class CaseDoc
 
                                 If bForceSaveToEvlavel Then
                                     NetworkSecurity.FileCopy(sFileName, nDocumentPropertyTrackReference,
-                                                             0, bLastSaveJob, oLastSaveJobException)
+                                                             0, bFileCopied, oCopyException)
                                 Else
                                     NetworkSecurity.FileCopy(sActiveDocumentFileName, nDocumentPropertyTrackReference,
-                                                             0, bLastSaveJob, oLastSaveJobException)
+                                                             0, bFileCopied, oCopyException)
                                 End If
 
                                 ' A copy failure is reported by the common exit below with the
                                 ' generic message.
-                                If Not oLastSaveJobException Is Nothing Then
+                                If Not oCopyException Is Nothing Then
 
-                                    oSaveException = oLastSaveJobException
+                                    oSaveException = oCopyException
 
                                 Else
 
@@ -1790,9 +1790,9 @@ Partial Public Class CaseDoc
                                         ' name, so the MakeFilePathEvenSafer form of the name is
                                         ' tried next.
                                         If dDocumentUpdatedDate = Date.MinValue Then
-                                            Dim sSurnameFirst As String = Path.Combine(Path.GetDirectoryName(sDocumentPropertyFileLocation), MakeFilePathEvenSafer(Path.GetFileNameWithoutExtension(sDocumentPropertyFileLocation)) & Path.GetExtension(sDocumentPropertyFileLocation))
-                                            If sSurnameFirst <> sDocumentPropertyFileLocation Then
-                                                dDocumentUpdatedDate = NetworkSecurity.FileGetLastWriteTime(nDocumentPropertyTrackReference, 0, sSurnameFirst, False)
+                                            Dim sSaferFileLocation As String = Path.Combine(Path.GetDirectoryName(sDocumentPropertyFileLocation), MakeFilePathEvenSafer(Path.GetFileNameWithoutExtension(sDocumentPropertyFileLocation)) & Path.GetExtension(sDocumentPropertyFileLocation))
+                                            If sSaferFileLocation <> sDocumentPropertyFileLocation Then
+                                                dDocumentUpdatedDate = NetworkSecurity.FileGetLastWriteTime(nDocumentPropertyTrackReference, 0, sSaferFileLocation, False)
                                             End If
                                         End If
 
