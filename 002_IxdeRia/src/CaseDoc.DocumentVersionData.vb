@@ -160,24 +160,24 @@ Partial Public Class CaseDoc
                     Catch
                     End Try
 
-                    Dim nDeskTop As Integer
-                    Dim sDMSName As String
+                    Dim nStorageError As Integer
+                    Dim sStorageError As String
                     Dim sWorkNetRoot As String
                     Dim sCaseDocsRoot As String
                     Dim sWorkingNetwork As String
                     Dim sWorkingDrive As String
 
-                    nDeskTop = 0
-                    sDMSName = ""
+                    nStorageError = 0
+                    sStorageError = ""
                     sWorkNetRoot = ""
                     sCaseDocsRoot = ""
                     sWorkingNetwork = ""
                     sWorkingDrive = ""
-                    GetStorageValues(oKeyhouse, nDeskTop, sDMSName, sWorkNetRoot, sCaseDocsRoot, sWorkingNetwork, sWorkingDrive, False)
+                    GetStorageValues(oKeyhouse, nStorageError, sStorageError, sWorkNetRoot, sCaseDocsRoot, sWorkingNetwork, sWorkingDrive, False)
 
-                    ' The document is only looked up when GetStorageValues leaves nDeskTop at 0.
+                    ' The document is only looked up when GetStorageValues leaves nStorageError at 0.
                     ' Otherwise the outputs stay zero.
-                    If nDeskTop = 0 Then
+                    If nStorageError = 0 Then
                         oKeyhouse.CurrentHandlerCode = ComponentLogon.LogonHandler.sHandler
                         Dim sFullPath As String = ""
                         Dim nDocTrackReference As Integer = 0
@@ -544,19 +544,19 @@ Partial Public Class CaseDoc
                             nTrackReference = nDocTrackReference
                             nVersionNumber = nDocVersionNumber
 
-                            Dim nLastWriteTime As LastChangedInfo = Nothing
+                            Dim oLastWriteTime As LastChangedInfo = Nothing
 
                             ' Item throws when the key is absent, or when the list has not been
-                            ' created. Either way the Catch leaves nLastWriteTime as Nothing.
+                            ' created. Either way the Catch leaves oLastWriteTime as Nothing.
                             Try
-                                nLastWriteTime = moTrackReferenceLastWriteTimeList.Item(nTrackReference)
+                                oLastWriteTime = moTrackReferenceLastWriteTimeList.Item(nTrackReference)
                             Catch
 
                             End Try
 
                             ' A new entry is stored only for a nonzero reference and only when the
                             ' file time can be read.
-                            If nLastWriteTime Is Nothing Then
+                            If oLastWriteTime Is Nothing Then
                                 Dim dWriteTime As Date
                                 Try
                                     dWriteTime = KHNetworkSecurity.NetworkSecurity.FileGetLastWriteTime(nTrackReference, 0, sKHDFilePath)
@@ -570,11 +570,11 @@ Partial Public Class CaseDoc
                             Else
                                 ' An existing entry always gets the new version number. Its write
                                 ' date changes only if the file time can be read.
-                                nLastWriteTime.VersionNumber = nVersionNumber
+                                oLastWriteTime.VersionNumber = nVersionNumber
                                 Dim dWriteTime As Date
                                 Try
                                     dWriteTime = KHNetworkSecurity.NetworkSecurity.FileGetLastWriteTime(nTrackReference, 0, sKHDFilePath)
-                                    nLastWriteTime.LastWriteDate = dWriteTime
+                                    oLastWriteTime.LastWriteDate = dWriteTime
 
                                 Catch
 

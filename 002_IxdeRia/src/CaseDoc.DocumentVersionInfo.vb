@@ -23,11 +23,11 @@ Partial Public Class CaseDoc
         Dim oResultData As DataSet = Nothing
         Dim sCode As String
         Dim sTeam As String
-        Dim sLogon As String
+        Dim sWorkNetRoot As String
         Dim sClientCode As String
         Dim lInternalVersionNumber As Integer
         Dim iTrackReference As Integer
-        Dim iVersionNumber As Integer
+        Dim iTestTrackReference As Integer
         Dim iRowCount As Integer
         Dim oDR As DataRow
         Dim bOriginallySaved As Boolean
@@ -39,7 +39,7 @@ Partial Public Class CaseDoc
         Dim oDP As DocumentProperty
 
         Dim sDocumentPath As String = ""
-        Dim sStoredFilePath As String
+        Dim sWorkingNetwork As String
         Dim sDriveLetter As String
         Dim sDocFullPath As String
         Dim sDebug As String
@@ -166,13 +166,13 @@ Partial Public Class CaseDoc
                     '---------------------------------------------------------------------------------------
                     lError = 0
                     sError = ""
-                    sLogon = ""
+                    sWorkNetRoot = ""
                     sClientCode = ""
-                    sStoredFilePath = ""
+                    sWorkingNetwork = ""
                     sDriveLetter = ""
-                    ' The path checks below depend on sLogon, sStoredFilePath and sDriveLetter as
+                    ' The path checks below depend on sWorkNetRoot, sWorkingNetwork and sDriveLetter as
                     ' set here. A nonzero lError skips straight to cleanup.
-                    GetStorageValues(oHandlerData, lError, sError, sLogon, sClientCode, sStoredFilePath, sDriveLetter, False)
+                    GetStorageValues(oHandlerData, lError, sError, sWorkNetRoot, sClientCode, sWorkingNetwork, sDriveLetter, False)
 
                     If lError = 0 Then
                         oHandlerData.CurrentHandlerCode = LogonHandler.sHandler
@@ -195,7 +195,7 @@ Partial Public Class CaseDoc
                                         ' path "\\host\share", "W:\Cases\A_12.docx" becomes
                                         ' "\\host\share\Cases\A_12.docx".
                                         If sDocFullPath.Substring(0, 2).ToLower = sDriveLetter.ToLower & ":" Then
-                                            sDocFullPath = sStoredFilePath & sDocFullPath.Substring(2)
+                                            sDocFullPath = sWorkingNetwork & sDocFullPath.Substring(2)
                                         End If
                                     Else
                                         sDocFullPath = ""
@@ -207,14 +207,14 @@ Partial Public Class CaseDoc
                                 If Not String.IsNullOrEmpty(sDocFullPath) Then
                                     ' The length check must come first, or the Substring below
                                     ' would throw on a short path.
-                                    If sDocFullPath.Length < sLogon.Length Then
+                                    If sDocFullPath.Length < sWorkNetRoot.Length Then
                                         sDocFullPath = ""
                                     End If
                                 End If
                                 If Not String.IsNullOrEmpty(sDocFullPath) Then
-                                    ' Any path not starting with sLogon (ignoring case) is
+                                    ' Any path not starting with sWorkNetRoot (ignoring case) is
                                     ' cleared, so no version number is parsed from its name.
-                                    If Not sDocFullPath.Substring(0, sLogon.Length).ToLower = sLogon.ToLower Then
+                                    If Not sDocFullPath.Substring(0, sWorkNetRoot.Length).ToLower = sWorkNetRoot.ToLower Then
                                         sDocFullPath = ""
                                     End If
                                 End If
@@ -312,12 +312,12 @@ Partial Public Class CaseDoc
                                         ' "012" and "12a" do not. A value too large for Integer
                                         ' throws here and is caught below.
                                         If CInt(Val(sDocFullPath)).ToString = sDocFullPath Then
-                                            iVersionNumber = CInt(Val(sDocFullPath))
+                                            iTestTrackReference = CInt(Val(sDocFullPath))
                                         End If
                                     End If
                                 Else
                                     If CInt(Val(sDocFullPath)).ToString = sDocFullPath Then
-                                        iVersionNumber = CInt(Val(sDocFullPath))
+                                        iTestTrackReference = CInt(Val(sDocFullPath))
                                     End If
                                 End If
 
@@ -325,7 +325,7 @@ Partial Public Class CaseDoc
 
                         Catch ex As System.Exception
                             ' On any parse or property error the properties object is released.
-                            ' iVersionNumber keeps whatever it had reached.
+                            ' iTestTrackReference keeps whatever it had reached.
                             If Not oDPs Is Nothing Then
                                 Marshal.ReleaseComObject(oDPs)
                                 oDPs = Nothing
@@ -361,8 +361,8 @@ Partial Public Class CaseDoc
                         ' overwritten even if this lookup then finds no match, and that value goes
                         ' to CheckVersions.
                         If iRowCount = 0 Then
-                            If Not iVersionNumber = 0 Then
-                                iTrackReference = iVersionNumber
+                            If Not iTestTrackReference = 0 Then
+                                iTrackReference = iTestTrackReference
                                 sSQL = oStrings.GetString("GetExistingCaseDoc")
                                 sSQL = sSQL.Replace("{pTrackRef}", iTrackReference.ToString)
                                 Try
@@ -447,32 +447,32 @@ Partial Public Class CaseDoc
 
                                 If Not bWithVersionNumber Then
                                     Dim oFields As Fields
-                                    Dim arg1 As Microsoft.Office.Interop.Word.Range
-                                    Dim arg3, arg2 As Object
+                                    Dim oFieldRange As Microsoft.Office.Interop.Word.Range
+                                    Dim oFieldType, oFieldText As Object
                                     ' Fields go in at the current selection. Each field code
                                     ' carries the reference found, or 0 when nothing matched.
                                     oFields = oCurrentDocument.Application.Selection.Fields
-                                    arg1 = oCurrentDocument.Application.Selection.Range
-                                    arg3 = Microsoft.Office.Interop.Word.WdFieldType.wdFieldEmpty
-                                    arg2 = "DOCPROPERTY EvlavelTrackReference " + iTrackReference.ToString
-                                    oFields.Add(arg1, arg3, arg2, True)
+                                    oFieldRange = oCurrentDocument.Application.Selection.Range
+                                    oFieldType = Microsoft.Office.Interop.Word.WdFieldType.wdFieldEmpty
+                                    oFieldText = "DOCPROPERTY EvlavelTrackReference " + iTrackReference.ToString
+                                    oFields.Add(oFieldRange, oFieldType, oFieldText, True)
                                 Else
                                     Dim oFields As Fields
-                                    Dim arg1 As Microsoft.Office.Interop.Word.Range
-                                    Dim arg3, arg2 As Object
+                                    Dim oFieldRange As Microsoft.Office.Interop.Word.Range
+                                    Dim oFieldType, oFieldText As Object
                                     oFields = oCurrentDocument.Application.Selection.Fields
-                                    arg1 = oCurrentDocument.Application.Selection.Range
-                                    arg3 = Microsoft.Office.Interop.Word.WdFieldType.wdFieldEmpty
-                                    arg2 = "DOCPROPERTY EvlavelTrackReference " + iTrackReference.ToString
-                                    oFields.Add(arg1, arg3, arg2, True)
+                                    oFieldRange = oCurrentDocument.Application.Selection.Range
+                                    oFieldType = Microsoft.Office.Interop.Word.WdFieldType.wdFieldEmpty
+                                    oFieldText = "DOCPROPERTY EvlavelTrackReference " + iTrackReference.ToString
+                                    oFields.Add(oFieldRange, oFieldType, oFieldText, True)
                                     ' A "." is typed between the two fields, so the version field
                                     ' follows the track reference field.
                                     oCurrentDocument.Application.Selection.TypeText(".")
                                     oFields = oCurrentDocument.Application.Selection.Fields
-                                    arg1 = oCurrentDocument.Application.Selection.Range
-                                    arg3 = Microsoft.Office.Interop.Word.WdFieldType.wdFieldEmpty
-                                    arg2 = "DOCPROPERTY EvlavelVersionNumber " + lInternalVersionNumber.ToString
-                                    oFields.Add(arg1, arg3, arg2, True)
+                                    oFieldRange = oCurrentDocument.Application.Selection.Range
+                                    oFieldType = Microsoft.Office.Interop.Word.WdFieldType.wdFieldEmpty
+                                    oFieldText = "DOCPROPERTY EvlavelVersionNumber " + lInternalVersionNumber.ToString
+                                    oFields.Add(oFieldRange, oFieldType, oFieldText, True)
                                 End If
                                 'END Of DocLink
                             Else
@@ -480,28 +480,28 @@ Partial Public Class CaseDoc
                                 ' field code, and the method still returns True.
                                 If Not bWithVersionNumber Then
                                     Dim oFields As Fields
-                                    Dim arg1 As Microsoft.Office.Interop.Word.Range
-                                    Dim arg3, arg2 As Object
+                                    Dim oFieldRange As Microsoft.Office.Interop.Word.Range
+                                    Dim oFieldType, oFieldText As Object
                                     oFields = oCurrentDocument.Application.Selection.Fields
-                                    arg1 = oCurrentDocument.Application.Selection.Range
-                                    arg3 = Microsoft.Office.Interop.Word.WdFieldType.wdFieldEmpty
-                                    arg2 = "DOCPROPERTY EvlavelTrackReference 0"
-                                    oFields.Add(arg1, arg3, arg2, True)
+                                    oFieldRange = oCurrentDocument.Application.Selection.Range
+                                    oFieldType = Microsoft.Office.Interop.Word.WdFieldType.wdFieldEmpty
+                                    oFieldText = "DOCPROPERTY EvlavelTrackReference 0"
+                                    oFields.Add(oFieldRange, oFieldType, oFieldText, True)
                                 Else
                                     Dim oFields As Fields
-                                    Dim arg1 As Microsoft.Office.Interop.Word.Range
-                                    Dim arg3, arg2 As Object
+                                    Dim oFieldRange As Microsoft.Office.Interop.Word.Range
+                                    Dim oFieldType, oFieldText As Object
                                     oFields = oCurrentDocument.Application.Selection.Fields
-                                    arg1 = oCurrentDocument.Application.Selection.Range
-                                    arg3 = Microsoft.Office.Interop.Word.WdFieldType.wdFieldEmpty
-                                    arg2 = "DOCPROPERTY EvlavelTrackReference 0"
-                                    oFields.Add(arg1, arg3, arg2, True)
+                                    oFieldRange = oCurrentDocument.Application.Selection.Range
+                                    oFieldType = Microsoft.Office.Interop.Word.WdFieldType.wdFieldEmpty
+                                    oFieldText = "DOCPROPERTY EvlavelTrackReference 0"
+                                    oFields.Add(oFieldRange, oFieldType, oFieldText, True)
                                     oCurrentDocument.Application.Selection.TypeText(".")
                                     oFields = oCurrentDocument.Application.Selection.Fields
-                                    arg1 = oCurrentDocument.Application.Selection.Range
-                                    arg3 = Microsoft.Office.Interop.Word.WdFieldType.wdFieldEmpty
-                                    arg2 = "DOCPROPERTY EvlavelVersionNumber 0"
-                                    oFields.Add(arg1, arg3, arg2, True)
+                                    oFieldRange = oCurrentDocument.Application.Selection.Range
+                                    oFieldType = Microsoft.Office.Interop.Word.WdFieldType.wdFieldEmpty
+                                    oFieldText = "DOCPROPERTY EvlavelVersionNumber 0"
+                                    oFields.Add(oFieldRange, oFieldType, oFieldText, True)
                                 End If
 
                             End If
