@@ -469,14 +469,12 @@ Partial Public Class CaseDoc
                                             nVersion1 As Integer, _
                                             nVersion2 As Integer) As CompareVersionResult
 
-        Dim strFolder1 As String = String.Empty
-        Dim strFolder2 As String = String.Empty
+        Dim strTempFile1 As String = String.Empty
+        Dim strTempFile2 As String = String.Empty
 
         Dim strTempFolder As String = String.Empty
         Dim strTempFolder1 As String = String.Empty
         Dim strTempFolder2 As String = String.Empty
-        Dim strTempFile1 As String = String.Empty
-        Dim strTempFile2 As String = String.Empty
 
         Dim strSQL As String
 
@@ -516,19 +514,19 @@ Partial Public Class CaseDoc
 
             ' Each version is copied into its own subfolder. This means two copies with the
             ' same file name cannot overwrite each other.
-            strFolder1 = KHNetworkSecurity.NetworkSecurity.FileCopyToFolder2(nTrackRef:=nTrackRef, _
+            strTempFile1 = KHNetworkSecurity.NetworkSecurity.FileCopyToFolder2(nTrackRef:=nTrackRef, _
                                                                              nVersion:=nVersion1, _
                                                                              strTempFolder:=strTempFolder1)
 
-            strFolder2 = KHNetworkSecurity.NetworkSecurity.FileCopyToFolder2(nTrackRef:=nTrackRef, _
+            strTempFile2 = KHNetworkSecurity.NetworkSecurity.FileCopyToFolder2(nTrackRef:=nTrackRef, _
                                                                              nVersion:=nVersion2, _
                                                                              strTempFolder:=strTempFolder2)
 
             ' Lengths are compared first, so files of different sizes are never hashed. Files
             ' are treated as identical only when both length and hash match.
-            If KHNetworkSecurity.NetworkSecurity.GetLength(strFolder1) = KHNetworkSecurity.NetworkSecurity.GetLength(strFolder2) Then
+            If KHNetworkSecurity.NetworkSecurity.GetLength(strTempFile1) = KHNetworkSecurity.NetworkSecurity.GetLength(strTempFile2) Then
 
-                If KHNetworkSecurity.NetworkSecurity.GetHash(strFolder1) = KHNetworkSecurity.NetworkSecurity.GetHash(strFolder2) Then
+                If KHNetworkSecurity.NetworkSecurity.GetHash(strTempFile1) = KHNetworkSecurity.NetworkSecurity.GetHash(strTempFile2) Then
 
                     Return CompareVersionResult.nIdentical
 
@@ -553,15 +551,15 @@ Partial Public Class CaseDoc
 
                 dstWorking = oKHD.FillDataSetFromStatementWithoutTransaction(StatementText:=strSQL)
 
-                For Each oBand As Object In dstWorking.Tables(0).Rows
+                For Each oRow As Object In dstWorking.Tables(0).Rows
 
                     ' This comment is read into a local variable and then discarded. Only the
                     ' second version's comment affects the result.
-                    If oBand.item("Version") = nVersion1 Then
+                    If oRow.item("Version") = nVersion1 Then
 
                         Try
 
-                            Dim strComment As String = oBand.item("ShortComments").ToString
+                            Dim strComment As String = oRow.item("ShortComments").ToString
 
                         Catch ex As Exception
 
@@ -571,11 +569,11 @@ Partial Public Class CaseDoc
 
                     ' Only the comment of the second (latest) version decides the result. A
                     ' "Recovered File" comment on it counts as a recovery.
-                    If oBand.item("Version") = nVersion2 Then
+                    If oRow.item("Version") = nVersion2 Then
 
                         Try
 
-                            strMessage = oBand.item("ShortComments").ToString
+                            strMessage = oRow.item("ShortComments").ToString
 
                         Catch ex As Exception
 
@@ -633,11 +631,11 @@ Partial Public Class CaseDoc
         Finally
 
             'Delete Temp File
-            If Not String.IsNullOrEmpty(value:=strFolder1) Then
+            If Not String.IsNullOrEmpty(value:=strTempFile1) Then
 
                 Try
 
-                    KHNetworkSecurity.NetworkSecurity.DeleteFileHard(strFileName:=strFolder1)
+                    KHNetworkSecurity.NetworkSecurity.DeleteFileHard(strFileName:=strTempFile1)
 
                 Catch ex As System.Exception
 
@@ -645,11 +643,11 @@ Partial Public Class CaseDoc
 
             End If
 
-            If Not String.IsNullOrEmpty(value:=strFolder2) Then
+            If Not String.IsNullOrEmpty(value:=strTempFile2) Then
 
                 Try
 
-                    KHNetworkSecurity.NetworkSecurity.DeleteFileHard(strFileName:=strFolder2)
+                    KHNetworkSecurity.NetworkSecurity.DeleteFileHard(strFileName:=strTempFile2)
 
                 Catch ex As System.Exception
 
@@ -1003,15 +1001,15 @@ Partial Public Class CaseDoc
                                   newValue:=nActionID.ToString)
 
             ' Handle the null value if the query has no results
-            Dim Data98 As DataSet = Nothing
+            Dim dstCount As DataSet = Nothing
 
             Try
 
-                Data98 = oKHD.FillDataSetFromStatementWithoutTransaction(strSQL)
+                dstCount = oKHD.FillDataSetFromStatementWithoutTransaction(strSQL)
 
                 ' If the count query fails or returns no row, the exception is swallowed and
                 ' bInsertCDA stays False.
-                If Data98.Tables(0).Rows(0).Item("TOTAL") > 0 Then
+                If dstCount.Tables(0).Rows(0).Item("TOTAL") > 0 Then
 
                     bInsertCDA = True
 
@@ -1021,17 +1019,17 @@ Partial Public Class CaseDoc
 
             Finally
 
-                If Data98 IsNot Nothing Then
+                If dstCount IsNot Nothing Then
 
                     Try
 
-                        Data98.Dispose()
+                        dstCount.Dispose()
 
                     Catch ex2 As Exception
 
                     End Try
 
-                    Data98 = Nothing
+                    dstCount = Nothing
 
                 End If
 
@@ -1057,7 +1055,7 @@ Partial Public Class CaseDoc
 
             Dim bSucceeded As Boolean = False
 
-            Dim Data77 As DataSet = Nothing
+            Dim dstResult As DataSet = Nothing
             Try
 
                 ' The result reflects only whether this statement ran without an exception.
@@ -1073,17 +1071,17 @@ Partial Public Class CaseDoc
 
             Finally
 
-                If Data77 IsNot Nothing Then
+                If dstResult IsNot Nothing Then
 
                     Try
 
-                        Data77.Dispose()
+                        dstResult.Dispose()
 
                     Catch ex2 As Exception
 
                     End Try
 
-                    Data77 = Nothing
+                    dstResult = Nothing
 
                 End If
 
