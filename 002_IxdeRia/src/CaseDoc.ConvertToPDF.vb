@@ -51,7 +51,7 @@ Partial Public Class CaseDoc
                     End Try
                     If iVersionNumber < 12 Then
                         'Word 2003 or older
-                        oWord.Quit(0)
+                        oWord.Quit(Word.WdSaveOptions.wdDoNotSaveChanges)
                         Try
                             oWord = Nothing
                         Catch ex As Exception
@@ -76,9 +76,9 @@ Partial Public Class CaseDoc
                         oOpenedDoc.ExportAsFixedFormat(strOriginalFileDoc, Word.WdExportFormat.wdExportFormatPDF, False, Word.WdExportOptimizeFor.wdExportOptimizeForPrint, Word.WdExportRange.wdExportAllDocument, 1, 1,
                                                                     Word.WdExportItem.wdExportDocumentContent, False, True, Word.WdExportCreateBookmarks.wdExportCreateNoBookmarks, True, True, False)
                     End If
-                    ' Quit(0) closes Word without saving, so the opened document is discarded
+                    ' Quit(wdDoNotSaveChanges) closes Word without saving, so the opened document is discarded
                     ' rather than written back.
-                    oWord.Quit(0)
+                    oWord.Quit(Word.WdSaveOptions.wdDoNotSaveChanges)
                     Try
                         oWord = Nothing
                     Catch ex As Exception
@@ -100,7 +100,7 @@ Partial Public Class CaseDoc
                 Catch ex As Exception
                     Try
                         If Not oWord Is Nothing Then
-                            oWord.Quit(0)
+                            oWord.Quit(Word.WdSaveOptions.wdDoNotSaveChanges)
                         End If
                         oWord = Nothing
                     Catch ex2 As Exception

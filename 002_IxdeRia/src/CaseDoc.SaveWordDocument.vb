@@ -784,11 +784,11 @@ Partial Public Class CaseDoc
                                                     oTempD = oActiveDocument.Application.Documents.Open(sPath.Replace("Copy.docx", "Copy" & sExt))
                                                     ' This is the fallback format number used when
                                                     ' SaveFormat cannot be read.
-                                                    Dim nFormat As Integer = 16
+                                                    Dim nFormat As Integer = Word.WdSaveFormat.wdFormatDocumentDefault
                                                     Try
                                                         nFormat = oTempD.SaveFormat
                                                     Catch
-                                                        nFormat = 16
+                                                        nFormat = Word.WdSaveFormat.wdFormatDocumentDefault
                                                     End Try
                                                     oTempD.SaveAs2(sPath, nFormat)
                                                     Try
@@ -1293,11 +1293,11 @@ Partial Public Class CaseDoc
 
                                         RaiseEvent CheckConnection()
 
-                                        Dim nFormat As Integer = 16
+                                        Dim nFormat As Integer = Word.WdSaveFormat.wdFormatDocumentDefault
                                         Try
                                             nFormat = oActiveDocument.SaveFormat
                                         Catch
-                                            nFormat = 16
+                                            nFormat = Word.WdSaveFormat.wdFormatDocumentDefault
                                         End Try
                                         ' The document is re-saved under its unversioned name in
                                         ' the same folder, keeping its current format.
@@ -1671,11 +1671,11 @@ Partial Public Class CaseDoc
 
                                         RaiseEvent CheckConnection()
 
-                                        Dim nFormat As Integer = 16
+                                        Dim nFormat As Integer = Word.WdSaveFormat.wdFormatDocumentDefault
                                         Try
                                             nFormat = oActiveDocument.SaveFormat
                                         Catch
-                                            nFormat = 16
+                                            nFormat = Word.WdSaveFormat.wdFormatDocumentDefault
                                         End Try
                                         oActiveDocument.SaveAs2(Path.Combine(Path.GetDirectoryName(oActiveDocument.FullName), GetUnversionedFilename(oActiveDocument.FullName)), nFormat)
 

@@ -34,9 +34,9 @@ Partial Public Class CaseDoc
                     Dim oValue As Object = moEvlaVel.GetValue("OfficeAddinAutoSave", "Standard")
                     Select Case oValue
                         Case "Never"
-                            mnAutoSave = 0
+                            mnAutoSave = AutoSaveSettings.Never
                         Case "Evlavel"
-                            mnAutoSave = 2
+                            mnAutoSave = AutoSaveSettings.Evlavel
                         Case Else
                             ' Leave mnAutoSave = -1
                     End Select
@@ -69,12 +69,12 @@ Partial Public Class CaseDoc
                 End Try
                 If mnAutoSave = -1 Then
                     ' Set deafult if AutoSave setting failed
-                    mnAutoSave = 1
+                    mnAutoSave = AutoSaveSettings.Standard
                 End If
             End If
-            If mnAutoSave = 0 Then
+            If mnAutoSave = AutoSaveSettings.Never Then
                 Return AutoSaveSettings.Never
-            ElseIf mnAutoSave = 2 Then
+            ElseIf mnAutoSave = AutoSaveSettings.Evlavel Then
                 Return AutoSaveSettings.Evlavel
             Else
                 Return AutoSaveSettings.Standard
@@ -85,11 +85,11 @@ Partial Public Class CaseDoc
             ' this session even if the write below fails.
             Select Case value
                 Case AutoSaveSettings.Never
-                    mnAutoSave = 0
+                    mnAutoSave = AutoSaveSettings.Never
                 Case AutoSaveSettings.Evlavel
-                    mnAutoSave = 2
+                    mnAutoSave = AutoSaveSettings.Evlavel
                 Case Else
-                    mnAutoSave = 1
+                    mnAutoSave = AutoSaveSettings.Standard
             End Select
             Dim moHKCU As RegistryKey = Nothing
             Dim moSoftware As RegistryKey = Nothing
@@ -105,9 +105,9 @@ Partial Public Class CaseDoc
                 moEvlaVel = moSoftware.OpenSubKey("KHFramework", True)
 
                 Select Case mnAutoSave
-                    Case 0
+                    Case AutoSaveSettings.Never
                         moEvlaVel.SetValue("OfficeAddinAutoSave", "Never")
-                    Case 2
+                    Case AutoSaveSettings.Evlavel
                         moEvlaVel.SetValue("OfficeAddinAutoSave", "Evlavel")
                     Case Else
                         moEvlaVel.SetValue("OfficeAddinAutoSave", "Standard")
