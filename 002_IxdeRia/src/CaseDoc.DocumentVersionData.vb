@@ -571,10 +571,8 @@ Partial Public Class CaseDoc
                                 ' An existing entry always gets the new version number. Its write
                                 ' date changes only if the file time can be read.
                                 oLastWriteTime.VersionNumber = nVersionNumber
-                                Dim dWriteTime As Date
                                 Try
-                                    dWriteTime = KHNetworkSecurity.NetworkSecurity.FileGetLastWriteTime(nTrackReference, 0, sKHDFilePath)
-                                    oLastWriteTime.LastWriteDate = dWriteTime
+                                    oLastWriteTime.LastWriteDate = KHNetworkSecurity.NetworkSecurity.FileGetLastWriteTime(nTrackReference, 0, sKHDFilePath)
 
                                 Catch
 

@@ -183,7 +183,7 @@ Partial Public Class CaseDoc
                         Try
                             If Not oCurrentDocument Is Nothing Then
                                 Try
-                                    sDocFullPath = CStr(oCurrentDocument.FullName)
+                                    sDocFullPath = oCurrentDocument.FullName
                                     sDocumentPath = sDocFullPath
                                 Catch
                                     sDocumentPath = ""

@@ -87,8 +87,7 @@ Partial Public Class CaseDoc
                 ' reading the last write time fails.
                 oDocInfo.VersionNumber = nVersionNumber
                 Try
-                    Dim oFileTime As DateTime = NetworkSecurity.FileGetLastWriteTime(nTrackReference, 0, sFilePath)
-                    oDocInfo.LastWriteDate = oFileTime
+                    oDocInfo.LastWriteDate = NetworkSecurity.FileGetLastWriteTime(nTrackReference, 0, sFilePath)
                 Catch ex As Exception
                 End Try
             End If
