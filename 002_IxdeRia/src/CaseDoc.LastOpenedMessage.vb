@@ -22,18 +22,18 @@ Partial Public Class CaseDoc
     ''' logged-on handler. sHandlerName is used only when that handler still holds the checkout.
     ''' </summary>
     Private Shared Sub LastOpenedMessage(nTrackReference As Integer, sHandlerName As String)
-        Dim ked As EvlavelData.KHData = Nothing
+        Dim oKHData As EvlavelData.KHData = Nothing
         Dim ds As DataSet = Nothing
         Dim s As String = String.Empty
         Try
-            ked = GetEvlavelDataObject()
+            oKHData = GetEvlavelDataObject()
 
             Dim sprmTrackRef As New OleDb.OleDbParameter("TrackReference", OleDb.OleDbType.Integer)
             sprmTrackRef.Value = nTrackReference
             Dim sprmHdlr As New OleDb.OleDbParameter("Handler", OleDb.OleDbType.VarChar, 10)
             ' The checkout is checked against the logged-on handler, not against sHandlerName.
             sprmHdlr.Value = ComponentLogon.LogonHandler.sHandler
-            ds = ked.FillDataSetWithoutTransaction("[dbo].[ky_NETSPCheckMyCheckout]", sprmTrackRef, sprmHdlr)
+            ds = oKHData.FillDataSetWithoutTransaction("[dbo].[ky_NETSPCheckMyCheckout]", sprmTrackRef, sprmHdlr)
             ' Only the first row of the first table is read. False means the checkout was lost.
             ' True means it is still held, so another handler saved a newer version.
             If Not ds.Tables(0).Rows(0)("CheckedOutByMe") Then
@@ -74,12 +74,12 @@ Partial Public Class CaseDoc
                 End Try
                 ds = Nothing
             End If
-            If ked IsNot Nothing Then
+            If oKHData IsNot Nothing Then
                 Try
-                    ked.Dispose()
+                    oKHData.Dispose()
                 Catch
                 End Try
-                ked = Nothing
+                oKHData = Nothing
             End If
         End Try
         ' This sits after the Finally, so the message and the event always follow, even if the
