@@ -16,22 +16,22 @@ Partial Public Class CaseDoc
             ' cached value is returned. Missing keys, a failed open or an unknown stored text all
             ' end as 1 (Standard).
             If mnAutoSave = -1 Then
-                Dim moHKCU As RegistryKey = Nothing
-                Dim moSoftware As RegistryKey = Nothing
-                Dim moEvlaVel As RegistryKey = Nothing
+                Dim oSoftwareKey As RegistryKey = Nothing
+                Dim oEvlavelKey As RegistryKey = Nothing
+                Dim oKHFrameworkKey As RegistryKey = Nothing
                 Try
                     Try
-                        ' A failure here leaves moHKCU Nothing, so the next line throws and the
+                        ' A failure here leaves oSoftwareKey Nothing, so the next line throws and the
                         ' outer Catch leads to the default below.
-                        moHKCU = Registry.CurrentUser.OpenSubKey("Software", RegistryKeyPermissionCheck.ReadWriteSubTree)
+                        oSoftwareKey = Registry.CurrentUser.OpenSubKey("Software", RegistryKeyPermissionCheck.ReadWriteSubTree)
                     Catch
                     End Try
                     ' The keys are only opened, never created. If Evlavel or KHFramework is
                     ' absent, OpenSubKey returns Nothing and the following call throws into the
                     ' Catch.
-                    moSoftware = moHKCU.OpenSubKey("Evlavel", True)
-                    moEvlaVel = moSoftware.OpenSubKey("KHFramework", True)
-                    Dim oValue As Object = moEvlaVel.GetValue("OfficeAddinAutoSave", "Standard")
+                    oEvlavelKey = oSoftwareKey.OpenSubKey("Evlavel", True)
+                    oKHFrameworkKey = oEvlavelKey.OpenSubKey("KHFramework", True)
+                    Dim oValue As Object = oKHFrameworkKey.GetValue("OfficeAddinAutoSave", "Standard")
                     Select Case oValue
                         Case "Never"
                             mnAutoSave = AutoSaveSettings.Never
@@ -45,26 +45,26 @@ Partial Public Class CaseDoc
                 Finally
                     ' Keys are disposed in reverse order of opening, each in its own Try so that
                     ' one failure does not stop the rest.
-                    If moEvlaVel IsNot Nothing Then
+                    If oKHFrameworkKey IsNot Nothing Then
                         Try
-                            moEvlaVel.Dispose()
+                            oKHFrameworkKey.Dispose()
                         Catch
                         End Try
-                        moEvlaVel = Nothing
+                        oKHFrameworkKey = Nothing
                     End If
-                    If moSoftware IsNot Nothing Then
+                    If oEvlavelKey IsNot Nothing Then
                         Try
-                            moSoftware.Dispose()
+                            oEvlavelKey.Dispose()
                         Catch
                         End Try
-                        moSoftware = Nothing
+                        oEvlavelKey = Nothing
                     End If
-                    If moHKCU IsNot Nothing Then
+                    If oSoftwareKey IsNot Nothing Then
                         Try
-                            moHKCU.Dispose()
+                            oSoftwareKey.Dispose()
                         Catch
                         End Try
-                        moHKCU = Nothing
+                        oSoftwareKey = Nothing
                     End If
                 End Try
                 If mnAutoSave = -1 Then
@@ -91,49 +91,49 @@ Partial Public Class CaseDoc
                 Case Else
                     mnAutoSave = AutoSaveSettings.Standard
             End Select
-            Dim moHKCU As RegistryKey = Nothing
-            Dim moSoftware As RegistryKey = Nothing
-            Dim moEvlaVel As RegistryKey = Nothing
+            Dim oSoftwareKey As RegistryKey = Nothing
+            Dim oEvlavelKey As RegistryKey = Nothing
+            Dim oKHFrameworkKey As RegistryKey = Nothing
             Try
                 Try
-                    moHKCU = Registry.CurrentUser.OpenSubKey("Software", RegistryKeyPermissionCheck.ReadWriteSubTree)
+                    oSoftwareKey = Registry.CurrentUser.OpenSubKey("Software", RegistryKeyPermissionCheck.ReadWriteSubTree)
                 Catch
                 End Try
                 ' As in the getter, a missing key makes this throw, and the value is silently not
                 ' stored.
-                moSoftware = moHKCU.OpenSubKey("Evlavel", True)
-                moEvlaVel = moSoftware.OpenSubKey("KHFramework", True)
+                oEvlavelKey = oSoftwareKey.OpenSubKey("Evlavel", True)
+                oKHFrameworkKey = oEvlavelKey.OpenSubKey("KHFramework", True)
 
                 Select Case mnAutoSave
                     Case AutoSaveSettings.Never
-                        moEvlaVel.SetValue("OfficeAddinAutoSave", "Never")
+                        oKHFrameworkKey.SetValue("OfficeAddinAutoSave", "Never")
                     Case AutoSaveSettings.Evlavel
-                        moEvlaVel.SetValue("OfficeAddinAutoSave", "Evlavel")
+                        oKHFrameworkKey.SetValue("OfficeAddinAutoSave", "Evlavel")
                     Case Else
-                        moEvlaVel.SetValue("OfficeAddinAutoSave", "Standard")
+                        oKHFrameworkKey.SetValue("OfficeAddinAutoSave", "Standard")
                 End Select
             Catch
             Finally
-                If moEvlaVel IsNot Nothing Then
+                If oKHFrameworkKey IsNot Nothing Then
                     Try
-                        moEvlaVel.Dispose()
+                        oKHFrameworkKey.Dispose()
                     Catch
                     End Try
-                    moEvlaVel = Nothing
+                    oKHFrameworkKey = Nothing
                 End If
-                If moSoftware IsNot Nothing Then
+                If oEvlavelKey IsNot Nothing Then
                     Try
-                        moSoftware.Dispose()
+                        oEvlavelKey.Dispose()
                     Catch
                     End Try
-                    moSoftware = Nothing
+                    oEvlavelKey = Nothing
                 End If
-                If moHKCU IsNot Nothing Then
+                If oSoftwareKey IsNot Nothing Then
                     Try
-                        moHKCU.Dispose()
+                        oSoftwareKey.Dispose()
                     Catch
                     End Try
-                    moHKCU = Nothing
+                    oSoftwareKey = Nothing
                 End If
             End Try
             ' Raised whether or not the registry write succeeded.
@@ -144,38 +144,38 @@ Partial Public Class CaseDoc
     Public Shared Property AutoSaveInterval As Integer
         Get
             If mnAutoSaveInterval < 0 Then
-                Dim moHKCU As RegistryKey = Nothing
-                Dim moSoftware As RegistryKey = Nothing
-                Dim moEvlaVel As RegistryKey = Nothing
+                Dim oSoftwareKey As RegistryKey = Nothing
+                Dim oEvlavelKey As RegistryKey = Nothing
+                Dim oKHFrameworkKey As RegistryKey = Nothing
                 Try
-                    moHKCU = Registry.CurrentUser.OpenSubKey("Software", RegistryKeyPermissionCheck.ReadWriteSubTree)
-                    moSoftware = moHKCU.OpenSubKey("Evlavel", True)
-                    moEvlaVel = moSoftware.OpenSubKey("KHFramework", True)
+                    oSoftwareKey = Registry.CurrentUser.OpenSubKey("Software", RegistryKeyPermissionCheck.ReadWriteSubTree)
+                    oEvlavelKey = oSoftwareKey.OpenSubKey("Evlavel", True)
+                    oKHFrameworkKey = oEvlavelKey.OpenSubKey("KHFramework", True)
                     ' The value is stored as text. Non-numeric text makes CInt throw, which leaves
                     ' mnAutoSaveInterval as it was.
-                    mnAutoSaveInterval = CInt(moEvlaVel.GetValue("OfficeAddinAutoSaveInterval", "60"))
+                    mnAutoSaveInterval = CInt(oKHFrameworkKey.GetValue("OfficeAddinAutoSaveInterval", "60"))
                 Catch
                 Finally
-                    If moEvlaVel IsNot Nothing Then
+                    If oKHFrameworkKey IsNot Nothing Then
                         Try
-                            moEvlaVel.Dispose()
+                            oKHFrameworkKey.Dispose()
                         Catch
                         End Try
-                        moEvlaVel = Nothing
+                        oKHFrameworkKey = Nothing
                     End If
-                    If moSoftware IsNot Nothing Then
+                    If oEvlavelKey IsNot Nothing Then
                         Try
-                            moSoftware.Dispose()
+                            oEvlavelKey.Dispose()
                         Catch
                         End Try
-                        moSoftware = Nothing
+                        oEvlavelKey = Nothing
                     End If
-                    If moHKCU IsNot Nothing Then
+                    If oSoftwareKey IsNot Nothing Then
                         Try
-                            moHKCU.Dispose()
+                            oSoftwareKey.Dispose()
                         Catch
                         End Try
-                        moHKCU = Nothing
+                        oSoftwareKey = Nothing
                     End If
                 End Try
                 ' Only -1 is replaced by 60. Any other negative result is returned as it is, and
@@ -187,9 +187,9 @@ Partial Public Class CaseDoc
             Return mnAutoSaveInterval
         End Get
         Set(value As Integer)
-            Dim moHKCU As RegistryKey = Nothing
-            Dim moSoftware As RegistryKey = Nothing
-            Dim moEvlaVel As RegistryKey = Nothing
+            Dim oSoftwareKey As RegistryKey = Nothing
+            Dim oEvlavelKey As RegistryKey = Nothing
+            Dim oKHFrameworkKey As RegistryKey = Nothing
             ' A negative value falls back to 60 rather than 0, and values above 720 are capped.
             ' For example, -3 gives 60, 1000 gives 720, and 0 is kept.
             If value < 0 Then
@@ -200,33 +200,33 @@ Partial Public Class CaseDoc
                 mnAutoSaveInterval = value
             End If
             Try
-                moHKCU = Registry.CurrentUser.OpenSubKey("Software", RegistryKeyPermissionCheck.ReadWriteSubTree)
-                moSoftware = moHKCU.OpenSubKey("Evlavel", True)
-                moEvlaVel = moSoftware.OpenSubKey("KHFramework", True)
-                moEvlaVel.SetValue("OfficeAddinAutoSaveInterval", mnAutoSaveInterval.ToString)
+                oSoftwareKey = Registry.CurrentUser.OpenSubKey("Software", RegistryKeyPermissionCheck.ReadWriteSubTree)
+                oEvlavelKey = oSoftwareKey.OpenSubKey("Evlavel", True)
+                oKHFrameworkKey = oEvlavelKey.OpenSubKey("KHFramework", True)
+                oKHFrameworkKey.SetValue("OfficeAddinAutoSaveInterval", mnAutoSaveInterval.ToString)
                 ' HKEY_CURRENT_USER\Software\Evlavel\KHFramework\OfficeAddinAutoSaveInterval
             Catch
             Finally
-                If moEvlaVel IsNot Nothing Then
+                If oKHFrameworkKey IsNot Nothing Then
                     Try
-                        moEvlaVel.Dispose()
+                        oKHFrameworkKey.Dispose()
                     Catch
                     End Try
-                    moEvlaVel = Nothing
+                    oKHFrameworkKey = Nothing
                 End If
-                If moSoftware IsNot Nothing Then
+                If oEvlavelKey IsNot Nothing Then
                     Try
-                        moSoftware.Dispose()
+                        oEvlavelKey.Dispose()
                     Catch
                     End Try
-                    moSoftware = Nothing
+                    oEvlavelKey = Nothing
                 End If
-                If moHKCU IsNot Nothing Then
+                If oSoftwareKey IsNot Nothing Then
                     Try
-                        moHKCU.Dispose()
+                        oSoftwareKey.Dispose()
                     Catch
                     End Try
-                    moHKCU = Nothing
+                    oSoftwareKey = Nothing
                 End If
             End Try
             ' Raised whether or not the value was stored.
@@ -427,8 +427,8 @@ Partial Public Class CaseDoc
     ''' This overload discards the numeric parts of the version.
     ''' </summary>
     Public Shared Function DatabaseVersion() As String
-        Dim i1, i2, i3, i4 As Integer
-        Return DatabaseVersion(i1, i2, i3, i4)
+        Dim nMajor, nMinor, nBuild, nRevision As Integer
+        Return DatabaseVersion(nMajor, nMinor, nBuild, nRevision)
     End Function
     ''' <summary>
     ''' Returns a name for file saving - no extension.

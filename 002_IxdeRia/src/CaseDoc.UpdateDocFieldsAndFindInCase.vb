@@ -24,7 +24,7 @@ Partial Public Class CaseDoc
         Dim oAppWorkbook As Excel.Workbook = Nothing
         Dim oAppPresentation As PowerPoint.Presentation = Nothing
         Dim sMatterReference As String
-        Dim nDocumentID As Integer
+        Dim nActionID As Integer
         Dim nTrackReference As Integer
         Dim nCurrentVersion As Integer
         Dim oStoryRange As Word.Range
@@ -110,13 +110,13 @@ Partial Public Class CaseDoc
         ' With bRetrieveValues False these defaults stay as they are. No property is written, and
         ' only the field refresh and save run.
         sMatterReference = ""
-        nDocumentID = 0
+        nActionID = 0
         nTrackReference = 0
         nCurrentVersion = 0
 
         If bRetrieveValues = True Then
 
-            DocumentVersionData(sMatterReference, nDocumentID, nTrackReference, nCurrentVersion, sItemError)
+            DocumentVersionData(sMatterReference, nActionID, nTrackReference, nCurrentVersion, sItemError)
 
             ' Any reported error stops before the document is changed.
             If String.IsNullOrEmpty(sItemError) = False Then Return False
@@ -330,57 +330,57 @@ Partial Public Class CaseDoc
                 Dim sSQL As String
                 Dim oData As KHData = Nothing
                 Dim oDS As DataSet = Nothing
-                Dim oFW As RegistryKey = Nothing
-                Dim oApps As RegistryKey = Nothing
-                Dim oKHFW As RegistryKey = Nothing
+                Dim oSoftwareKey As RegistryKey = Nothing
+                Dim oEvlavelKey As RegistryKey = Nothing
+                Dim oKHFrameworkKey As RegistryKey = Nothing
                 Try
 
                     Try
-                        oFW = Registry.CurrentUser.OpenSubKey("Software", RegistryKeyPermissionCheck.ReadWriteSubTree)
+                        oSoftwareKey = Registry.CurrentUser.OpenSubKey("Software", RegistryKeyPermissionCheck.ReadWriteSubTree)
                     Catch ex As Exception
                     End Try
-                    If oFW Is Nothing Then
+                    If oSoftwareKey Is Nothing Then
                         Try
-                            oFW = Registry.CurrentUser.CreateSubKey("Software", RegistryKeyPermissionCheck.ReadWriteSubTree)
+                            oSoftwareKey = Registry.CurrentUser.CreateSubKey("Software", RegistryKeyPermissionCheck.ReadWriteSubTree)
                         Catch ex As Exception
                             mnHasFramework = 0
                             Return False
                         End Try
                     End If
 
-                    If oFW Is Nothing Then
+                    If oSoftwareKey Is Nothing Then
                         mnHasFramework = 0
                         Return False
                     End If
 
-                    oApps = Nothing
+                    oEvlavelKey = Nothing
                     Try
-                        oApps = oFW.OpenSubKey("Evlavel", RegistryKeyPermissionCheck.ReadWriteSubTree)
+                        oEvlavelKey = oSoftwareKey.OpenSubKey("Evlavel", RegistryKeyPermissionCheck.ReadWriteSubTree)
                     Catch ex As Exception
                     End Try
-                    If oApps Is Nothing Then
+                    If oEvlavelKey Is Nothing Then
                         Try
-                            oApps = oFW.CreateSubKey("Evlavel", RegistryKeyPermissionCheck.ReadWriteSubTree)
+                            oEvlavelKey = oSoftwareKey.CreateSubKey("Evlavel", RegistryKeyPermissionCheck.ReadWriteSubTree)
                         Catch ex As Exception
                             mnHasFramework = 0
                             Return False
                         End Try
                     End If
 
-                    If oApps Is Nothing Then
+                    If oEvlavelKey Is Nothing Then
                         mnHasFramework = 0
                         Return False
                     End If
 
-                    oKHFW = Nothing
+                    oKHFrameworkKey = Nothing
                     Try
-                        oKHFW = oApps.OpenSubKey("KHFramework", RegistryKeyPermissionCheck.ReadWriteSubTree)
+                        oKHFrameworkKey = oEvlavelKey.OpenSubKey("KHFramework", RegistryKeyPermissionCheck.ReadWriteSubTree)
                     Catch ex As Exception
                     End Try
                     ' The parent keys are created if they are missing, but the framework key is
                     ' only opened. If it is absent, the framework counts as not installed and that
                     ' result is cached.
-                    If oKHFW Is Nothing Then
+                    If oKHFrameworkKey Is Nothing Then
                         mnHasFramework = 0
                         Return False
                     End If
@@ -421,9 +421,9 @@ Partial Public Class CaseDoc
                         End Try
                     End If
                     oData = Nothing
-                    If oKHFW IsNot Nothing Then oKHFW.Close()
-                    If oApps IsNot Nothing Then oApps.Close()
-                    If oFW IsNot Nothing Then oFW.Close()
+                    If oKHFrameworkKey IsNot Nothing Then oKHFrameworkKey.Close()
+                    If oEvlavelKey IsNot Nothing Then oEvlavelKey.Close()
+                    If oSoftwareKey IsNot Nothing Then oSoftwareKey.Close()
                 End Try
             End If
             If mnHasFramework = 0 Then
@@ -616,7 +616,7 @@ Partial Public Class CaseDoc
     Private Function FindWordInCase() As FindInCaseReturnCodes
 
         ' IMPS 2023-0084
-        Dim oMatterDoc As Office.DocumentProperties = Nothing
+        Dim oCDP As Office.DocumentProperties = Nothing
         Dim nTrackRef As Integer = 0
 
         Try
@@ -638,30 +638,30 @@ Partial Public Class CaseDoc
             Return FindInCaseReturnCodes.NoActiveDocument
         End Try
         Try
-            oMatterDoc = moWordApp.ActiveDocument.CustomDocumentProperties
+            oCDP = moWordApp.ActiveDocument.CustomDocumentProperties
         Catch
         End Try
 
-        If oMatterDoc IsNot Nothing Then
-            Dim oCDP As Office.DocumentProperty = Nothing
-            If oMatterDoc IsNot Nothing Then
+        If oCDP IsNot Nothing Then
+            Dim oCDPDef As Office.DocumentProperty = Nothing
+            If oCDP IsNot Nothing Then
                 Try
-                    oCDP = oMatterDoc("EvlavelTrackReference")
+                    oCDPDef = oCDP("EvlavelTrackReference")
                 Catch
                 End Try
 
-                If oCDP IsNot Nothing Then
+                If oCDPDef IsNot Nothing Then
                     Try
                         ' A non-numeric value leaves nTrackRef at 0, so the file name fallback is
                         ' used.
-                        nTrackRef = CType(oCDP.Value, Integer)
+                        nTrackRef = CType(oCDPDef.Value, Integer)
                     Catch ex As Exception
                     End Try
-                    System.Runtime.InteropServices.Marshal.ReleaseComObject(oCDP)
-                    oCDP = Nothing
+                    System.Runtime.InteropServices.Marshal.ReleaseComObject(oCDPDef)
+                    oCDPDef = Nothing
                 End If
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(oMatterDoc)
-                oMatterDoc = Nothing
+                System.Runtime.InteropServices.Marshal.ReleaseComObject(oCDP)
+                oCDP = Nothing
             End If
         End If
 
