@@ -568,12 +568,12 @@ Partial Public Class CaseDoc
             sMatterRef = ""
             Dim iVersion As Integer
             Dim iTrackReference As Integer
-            Dim iHistoricMethod As Integer
-            Dim sDocLinkData As String
+            Dim iActionID As Integer
+            Dim sError As String
             iVersion = 0
             iTrackReference = 0
-            iHistoricMethod = 0
-            sDocLinkData = String.Empty
+            iActionID = 0
+            sError = String.Empty
             Dim bOriginalSaveStatus As Boolean
             Dim bSaveStatusGetOK As Boolean
             ' Defaults to True, but it is only applied back when the read succeeded.
@@ -587,7 +587,7 @@ Partial Public Class CaseDoc
 
             ' An empty matter reference means nothing is written, the Saved flag is restored and
             ' no dialog is shown.
-            DocumentVersionData(sMatterRef, iHistoricMethod, iTrackReference, iVersion, sDocLinkData)
+            DocumentVersionData(sMatterRef, iActionID, iTrackReference, iVersion, sError)
             If String.IsNullOrEmpty(sMatterRef) Then
                 If bSaveStatusGetOK Then
                     oCurrentDocument.Saved = bOriginalSaveStatus
@@ -717,7 +717,7 @@ Partial Public Class CaseDoc
 
                     'THE NEW BIT END =====================================================
                     Dim oDocProperties As DocProperties
-                    oDocProperties = New DocProperties(sMatterRef, iHistoricMethod, iTrackReference, iVersion)
+                    oDocProperties = New DocProperties(sMatterRef, iActionID, iTrackReference, iVersion)
                     ' Modal. The dialog is disposed once it closes.
                     oDocProperties.ShowDialog()
                     oDocProperties.Dispose()
