@@ -11,44 +11,44 @@ Partial Public Class CaseDoc
     ''' caller.
     ''' </summary>
     Public Shared Sub UpdateWordTags(ByVal oDoc As Object)
-        Dim oDocA As Object = Nothing
+        Dim oWindow As Object = Nothing
         Dim oApp As Object = Nothing
         Dim oView As Object = Nothing
         Dim sText As String = String.Empty
 
         Try
             '# fix window issue
-            oDocA = oDoc.ActiveWindow
+            oWindow = oDoc.ActiveWindow
             oApp = oDoc.Application
-            oView = oDocA.View
+            oView = oWindow.View
 
             ' A split window has a second pane. Closing it makes ActivePane the only pane before
             ' seeking.
             If oView.SplitSpecial <> 0 Then
-                oDocA.Panes(2).Close()
+                oWindow.Panes(2).Close()
             End If
 
             Dim oPane As Object = Nothing
-            Dim oDocR As Object = Nothing
+            Dim oPaneView As Object = Nothing
 
             Try
-                oPane = oDocA.ActivePane
-                oDocR = oPane.View
+                oPane = oWindow.ActivePane
+                oPaneView = oPane.View
 
                 ' View types 1 and 2 are switched to 3 before SeekView is set. If this fails, the
                 ' following pass searches whatever story is active.
-                If oDocR.Type = 1 Or oDocR.Type = 2 Then
-                    oDocR.Type = 3
+                If oPaneView.Type = 1 Or oPaneView.Type = 2 Then
+                    oPaneView.Type = 3
                 End If
-                oDocA.ActivePane.View.SeekView = 9
+                oWindow.ActivePane.View.SeekView = 9
             Catch
             Finally
-                If Not oDocR Is Nothing Then
+                If Not oPaneView Is Nothing Then
                     Try
-                        Marshal.ReleaseComObject(oDocR)
+                        Marshal.ReleaseComObject(oPaneView)
                     Catch
                     End Try
-                    oDocR = Nothing
+                    oPaneView = Nothing
                 End If
                 If Not oPane Is Nothing Then
                     Try
@@ -119,25 +119,25 @@ Partial Public Class CaseDoc
 
             ' The earlier pass may have left a split, so this check repeats before each seek.
             If oView.SplitSpecial <> 0 Then
-                oDocA.Panes(2).Close()
+                oWindow.Panes(2).Close()
             End If
 
             Try
-                oPane = oDocA.ActivePane
-                oDocR = oPane.View
+                oPane = oWindow.ActivePane
+                oPaneView = oPane.View
 
-                If oDocR.Type = 1 Or oDocR.Type = 2 Then
-                    oDocR.Type = 3
+                If oPaneView.Type = 1 Or oPaneView.Type = 2 Then
+                    oPaneView.Type = 3
                 End If
-                oDocA.ActivePane.View.SeekView = 10
+                oWindow.ActivePane.View.SeekView = 10
             Catch
             Finally
-                If Not oDocR Is Nothing Then
+                If Not oPaneView Is Nothing Then
                     Try
-                        Marshal.ReleaseComObject(oDocR)
+                        Marshal.ReleaseComObject(oPaneView)
                     Catch
                     End Try
-                    oDocR = Nothing
+                    oPaneView = Nothing
                 End If
                 If Not oPane Is Nothing Then
                     Try
@@ -194,25 +194,25 @@ Partial Public Class CaseDoc
             End Try
 
             If oView.SplitSpecial <> 0 Then
-                oDocA.Panes(2).Close()
+                oWindow.Panes(2).Close()
             End If
 
             Try
-                oPane = oDocA.ActivePane
-                oDocR = oPane.View
+                oPane = oWindow.ActivePane
+                oPaneView = oPane.View
 
-                If oDocR.Type = 1 Or oDocR.Type = 2 Then
-                    oDocR.Type = 3
+                If oPaneView.Type = 1 Or oPaneView.Type = 2 Then
+                    oPaneView.Type = 3
                 End If
-                oDocA.ActivePane.View.SeekView = 0
+                oWindow.ActivePane.View.SeekView = 0
             Catch
             Finally
-                If Not oDocR Is Nothing Then
+                If Not oPaneView Is Nothing Then
                     Try
-                        Marshal.ReleaseComObject(oDocR)
+                        Marshal.ReleaseComObject(oPaneView)
                     Catch
                     End Try
-                    oDocR = Nothing
+                    oPaneView = Nothing
                 End If
                 If Not oPane Is Nothing Then
                     Try
@@ -278,12 +278,12 @@ Partial Public Class CaseDoc
                 End Try
                 oView = Nothing
             End If
-            If Not oDocA Is Nothing Then
+            If Not oWindow Is Nothing Then
                 Try
-                    Marshal.ReleaseComObject(oDocA)
+                    Marshal.ReleaseComObject(oWindow)
                 Catch
                 End Try
-                oDocA = Nothing
+                oWindow = Nothing
             End If
         End Try
     End Sub
