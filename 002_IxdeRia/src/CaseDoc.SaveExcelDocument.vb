@@ -54,7 +54,7 @@ Partial Public Class CaseDoc
         Dim sActiveDocumentPath As String = String.Empty
         Dim sFolder As String = String.Empty
         Dim sClientDocumentText As String = String.Empty
-        Dim sNewFileToOpen As String = String.Empty
+        Dim sExistingDocFileName As String = String.Empty
         Dim sUnversionedFilename As String = String.Empty
         Dim sSCWPFolder As String = NetworkSecurity.SCWPFolder
         Dim bLocalDocIsInKeyhouse As Boolean = False
@@ -411,9 +411,9 @@ Partial Public Class CaseDoc
                                         sNewFileLocation = CStr(oCustProp.Value)
                                         Try
                                             If Not String.IsNullOrEmpty(sNewFileLocation) Then
-                                                sNewFileToOpen = Path.GetFileName(sNewFileLocation)
+                                                sExistingDocFileName = Path.GetFileName(sNewFileLocation)
                                             End If
-                                            If Not String.IsNullOrEmpty(sNewFileToOpen) Then
+                                            If Not String.IsNullOrEmpty(sExistingDocFileName) Then
                                                 sUnversionedFilename = GetUnversionedFilename(sNewFileLocation)
                                                 ' Applies only to storage that is not blob storage
                                                 ' and only when a track reference is known. The
@@ -470,7 +470,7 @@ Partial Public Class CaseDoc
                                             sNewFileLocation = Path.Combine(Path.GetDirectoryName(sNewFileLocation), GetUnversionedFilename(sNewFileLocation))
                                             ' There are two outcomes here. If the open file's
                                             ' unversioned name matches the stored one but its
-                                            ' actual name differs, sNewFileToOpen takes the actual
+                                            ' actual name differs, sExistingDocFileName takes the actual
                                             ' name, and that later triggers the "earlier version"
                                             ' prompt. If the unversioned names differ and the
                                             ' extensions differ too, for example an open .xlsm
@@ -479,7 +479,7 @@ Partial Public Class CaseDoc
                                             If Not String.IsNullOrEmpty(sActiveDocumentPath) Then
                                                 If GetUnversionedFilename(sActiveDocumentPath) = sUnversionedFilename Then
                                                     If Path.GetFileName(sActiveDocumentPath) <> sUnversionedFilename Then
-                                                        sNewFileToOpen = Path.GetFileName(sActiveDocumentPath)
+                                                        sExistingDocFileName = Path.GetFileName(sActiveDocumentPath)
                                                     End If
                                                 Else
                                                     ' Extensions are compared case-insensitively, so
@@ -990,8 +990,8 @@ Partial Public Class CaseDoc
                                 ' with No as the default button. On Yes the workbook is renamed
                                 ' locally to the unversioned name, and the KeyhouseFileLocation
                                 ' property is pointed at it.
-                                If Not String.IsNullOrEmpty(sNewFileToOpen) Then
-                                    If sNewFileToOpen <> sUnversionedFilename Then
+                                If Not String.IsNullOrEmpty(sExistingDocFileName) Then
+                                    If sExistingDocFileName <> sUnversionedFilename Then
                                         If MsgBox("You have made changes to an earlier version of this document" & vbCrLf & vbCrLf & "If you save these changes now your updates will be applied to the current version of this document" & vbCrLf & vbCrLf & "If this is what you want to do, proceed. Otherwise, click ""No"" and then choose ""Save as new version"" after clicking on the ""Save to Keyhouse"" button" & vbCrLf & vbCrLf & "Proceed?", MsgBoxStyle.Question + MsgBoxStyle.YesNo + MsgBoxStyle.DefaultButton2, "Save to current version?") = vbNo Then
                                             RaiseEvent CheckConnection()
                                             If bSavedStateRecorded Then oWorkbook.Saved = bOriginalSavedState
@@ -1262,8 +1262,8 @@ ExtractText:
                                     End If
                                 End If
 
-                                If Not String.IsNullOrEmpty(sNewFileToOpen) Then
-                                    If sNewFileToOpen <> sUnversionedFilename Then
+                                If Not String.IsNullOrEmpty(sExistingDocFileName) Then
+                                    If sExistingDocFileName <> sUnversionedFilename Then
                                         If MsgBox("You have made changes to an earlier version of this document" & vbCrLf & vbCrLf & "If you save these changes now your updates will be applied to the current version of this document" & vbCrLf & vbCrLf & "If this is what you want to do, proceed. Otherwise, click ""No"" and then choose ""Save as new version"" after clicking on the ""Save to Keyhouse"" button" & vbCrLf & vbCrLf & "Proceed?", MsgBoxStyle.Question + MsgBoxStyle.YesNo + MsgBoxStyle.DefaultButton2, "Save to current version?") = vbNo Then
                                             RaiseEvent CheckConnection()
                                             If bSavedStateRecorded Then oWorkbook.Saved = bOriginalSavedState

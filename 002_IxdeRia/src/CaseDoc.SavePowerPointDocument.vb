@@ -61,7 +61,7 @@ Partial Public Class CaseDoc
         Dim sSCWPFolder As String = NetworkSecurity.SCWPFolder
         Dim bFileIsInSCWPFolder As Boolean = False
 
-        Dim bSaveRequired As Boolean = False
+        Dim bSavedStateRecorded As Boolean = False
         Dim oSaveState As Microsoft.Office.Core.MsoTriState = Microsoft.Office.Core.MsoTriState.msoFalse
         Try
             ' With no presentation open there is nothing to save. A COM failure while reading the
@@ -130,7 +130,7 @@ Partial Public Class CaseDoc
             End If
         End If
         If bFileIsInSCWPFolder = True Then
-            bSaveRequired = True
+            bSavedStateRecorded = True
             ' This is captured before SaveAs, which leaves the presentation marked as saved.
             ' Refusal paths restore this value so unsaved edits are still flagged to the user.
             oSaveState = oPresentation.Saved
@@ -211,7 +211,7 @@ Partial Public Class CaseDoc
                 ' A forced save always writes. msoFalse becomes the state restored on failure.
                 If bForceSaveToEvlavel = True Then
                     oPresentation.Saved = Microsoft.Office.Core.MsoTriState.msoFalse
-                    bSaveRequired = True
+                    bSavedStateRecorded = True
                     oSaveState = oPresentation.Saved
                 End If
 
@@ -228,8 +228,8 @@ Partial Public Class CaseDoc
                 End Try
                 ' Taken before any save below, so refusal paths can put back the user's original
                 ' dirty state.
-                If bSaveRequired = False Then
-                    bSaveRequired = True
+                If bSavedStateRecorded = False Then
+                    bSavedStateRecorded = True
                     oSaveState = oPresentation.Saved
                 End If
                 If bIsAutoSave = True Then
@@ -504,7 +504,7 @@ Partial Public Class CaseDoc
                                             ' The user is told to save it as a new document
                                             ' instead.
                                             If System.IO.Path.GetExtension(sFileName).ToLower <> System.IO.Path.GetExtension(sTempFileName).ToLower Then
-                                                If bSaveRequired = True Then
+                                                If bSavedStateRecorded = True Then
                                                     oPresentation.Saved = oSaveState
                                                 End If
                                                 Try
@@ -751,7 +751,7 @@ Partial Public Class CaseDoc
                                                  "if the " & CaseLabel & " to which this document belongs was closed while you were working on it"
                             MsgBox(sMsg, MsgBoxStyle.Exclamation, "Cannot save to Evlavel")
                             RaiseEvent CheckConnection()
-                            If bSaveRequired = True Then
+                            If bSavedStateRecorded = True Then
                                 oPresentation.Saved = oSaveState
                             End If
                             Return False
@@ -781,7 +781,7 @@ Partial Public Class CaseDoc
                                 End If
                                 MsgBox(sCheckedOutMsg, MsgBoxStyle.Exclamation, "Cannot save to Evlavel")
                                 RaiseEvent CheckConnection()
-                                If bSaveRequired = True Then
+                                If bSavedStateRecorded = True Then
                                     oPresentation.Saved = oSaveState
                                 End If
                                 Return False
@@ -793,7 +793,7 @@ Partial Public Class CaseDoc
                                                     "Please save your document locally and liaise with " & oCheckoutStatus.sCheckedOutBy & " to prevent loss of work"
                                 MsgBox(sCheckedOutMsg, MsgBoxStyle.Exclamation, "Cannot save to Evlavel")
                                 RaiseEvent CheckConnection()
-                                If bSaveRequired = True Then
+                                If bSavedStateRecorded = True Then
                                     oPresentation.Saved = oSaveState
                                 End If
                                 Return False
@@ -806,7 +806,7 @@ Partial Public Class CaseDoc
                                                     "Please save your document locally and check your changes on " & oCheckoutStatus.sCheckedOutLocalHost & " to prevent loss of work"
                                 MsgBox(sCheckedOutMsg, MsgBoxStyle.Exclamation, "Cannot save to Evlavel")
                                 RaiseEvent CheckConnection()
-                                If bSaveRequired = True Then
+                                If bSavedStateRecorded = True Then
                                     oPresentation.Saved = oSaveState
                                 End If
                                 Return False
@@ -850,7 +850,7 @@ Partial Public Class CaseDoc
                                            "If this issue persists, save the document to your local machine " &
                                            "and check your connections to your network and/or the Internet", MsgBoxStyle.Information, "Cannot save document to Evlavel")
                                     RaiseEvent CheckConnection()
-                                    If bSaveRequired = True Then
+                                    If bSavedStateRecorded = True Then
                                         oPresentation.Saved = oSaveState
                                     End If
                                     Try
@@ -920,7 +920,7 @@ Partial Public Class CaseDoc
                                            "If this issue persists, save the document to your local machine " &
                                            "and check your connections to your network and/or the Internet", MsgBoxStyle.Information, "Cannot save document to Evlavel")
                                     RaiseEvent CheckConnection()
-                                    If bSaveRequired = True Then
+                                    If bSavedStateRecorded = True Then
                                         oPresentation.Saved = oSaveState
                                     End If
                                     Try
@@ -958,7 +958,7 @@ Partial Public Class CaseDoc
                                                   vbNewLine & "If this is what you want to do, proceed. Otherwise, click ""No"" and then choose ""Save as new version"" after clicking on the ""Save to Evlavel"" button" & vbNewLine &
                                                   vbNewLine & "Proceed?", MsgBoxStyle.Question + MsgBoxStyle.YesNo + MsgBoxStyle.DefaultButton2, "Save to current version?") = MsgBoxResult.No Then
                                             RaiseEvent CheckConnection()
-                                            If bSaveRequired = True Then
+                                            If bSavedStateRecorded = True Then
                                                 oPresentation.Saved = oSaveState
                                             End If
                                             Try
@@ -1030,7 +1030,7 @@ Partial Public Class CaseDoc
                                 If String.IsNullOrEmpty(sLastUpdater) = False Then
                                     If sLastUpdater <> LogonHandler.sHandler Then
                                         LastOpenedMessage(nExistingDocTrackRef, sLastUpdaterName)
-                                        If bSaveRequired = True Then
+                                        If bSavedStateRecorded = True Then
                                             oPresentation.Saved = oSaveState
                                         End If
                                         Try
@@ -1092,7 +1092,7 @@ Partial Public Class CaseDoc
                                            "If this issue persists, save the document to your local machine " &
                                            "and check your connections to your network and/or the Internet", MsgBoxStyle.Information, "Cannot save document to Evlavel")
                                     RaiseEvent CheckConnection()
-                                    If bSaveRequired = True Then
+                                    If bSavedStateRecorded = True Then
                                         oPresentation.Saved = oSaveState
                                     End If
                                     Try
@@ -1171,7 +1171,7 @@ Partial Public Class CaseDoc
                                                     "and check your connections to your network and/or the Internet"
                                     MsgBox(sErrorDetails, MsgBoxStyle.Exclamation, "Error Details")
                                     RaiseEvent CheckConnection()
-                                    If bSaveRequired = True Then
+                                    If bSavedStateRecorded = True Then
                                         oPresentation.Saved = oSaveState
                                     End If
                                     Try
@@ -1207,7 +1207,7 @@ Partial Public Class CaseDoc
                                                   vbNewLine & "If this is what you want to do, proceed. Otherwise, click ""No"" and then choose ""Save as new version"" after clicking on the ""Save to Evlavel"" button" & vbNewLine &
                                                   vbNewLine & "Proceed?", MsgBoxStyle.Question + MsgBoxStyle.YesNo + MsgBoxStyle.DefaultButton2, "Save to current version?") = MsgBoxResult.No Then
                                             RaiseEvent CheckConnection()
-                                            If bSaveRequired = True Then
+                                            If bSavedStateRecorded = True Then
                                                 oPresentation.Saved = oSaveState
                                             End If
                                             Try
@@ -1282,7 +1282,7 @@ Partial Public Class CaseDoc
                                 If String.IsNullOrEmpty(sTempLastUpdater) = False Then
                                     If sTempLastUpdater <> LogonHandler.sHandler Then
                                         LastOpenedMessage(nExistingDocTrackRef, sTempLastUpdaterName)
-                                        If bSaveRequired = True Then
+                                        If bSavedStateRecorded = True Then
                                             oPresentation.Saved = oSaveState
                                         End If
                                         Try
@@ -1347,7 +1347,7 @@ Partial Public Class CaseDoc
             ' The file is not present at its location, so nothing is sent to Evlavel.
             MsgBox("The system was unable to find the document at its location.", MsgBoxStyle.Information, "Cannot save this document")
             RaiseEvent CheckConnection()
-            If bSaveRequired = True Then
+            If bSavedStateRecorded = True Then
                 oPresentation.Saved = oSaveState
             End If
             Try
@@ -1367,7 +1367,7 @@ Partial Public Class CaseDoc
         If oSaveError IsNot Nothing Then
             MsgBox("An error occurred trying to save this document." & vbNewLine & vbNewLine & oSaveError.Message, MsgBoxStyle.Information, "Document was not saved")
             RaiseEvent CheckConnection()
-            If bSaveRequired = True Then
+            If bSavedStateRecorded = True Then
                 oPresentation.Saved = oSaveState
             End If
             Try

@@ -68,7 +68,7 @@ Partial Public Class CaseDoc
         Dim sSCWPFolder As String = NetworkSecurity.SCWPFolder
         Dim bCurrentDocSavedOK As Boolean = False
 
-        Dim bSaveAsNeeded As Boolean = False
+        Dim bSavedStateRecorded As Boolean = False
         Dim bOriginalSavedState As Boolean = False
 
         Dim bSaveToEvlavel As Boolean
@@ -152,7 +152,7 @@ Partial Public Class CaseDoc
 
         If bSaveToEvlavel Then
 
-            bSaveAsNeeded = True
+            bSavedStateRecorded = True
             ' The Saved state is recorded before SaveAs2 so failure paths can put it back.
             bOriginalSavedState = oActiveDocument.Saved
 
@@ -186,7 +186,7 @@ Partial Public Class CaseDoc
 
         End If
 
-        Dim bIsNotABadlySavedDocument As Boolean = False
+        Dim bIsNotFromTemporaryFolder As Boolean = False
 
         'If our document is a "Pseudo" Evlavel document that is being temp-opened from outside Evlavel then dont save it
         If sActiveDocumentFileName.IndexOf(Path.Combine(EvlavelAppPath.Replace("KHFramework", "WINWORD"), "Temp"), 0, StringComparison.CurrentCultureIgnoreCase) <> 0 Then
@@ -194,7 +194,7 @@ Partial Public Class CaseDoc
                 If sActiveDocumentFileName.IndexOf(Path.Combine(EvlavelAppPath.Replace("KHFramework", "POWERPOINT"), "Temp"), 0, StringComparison.CurrentCultureIgnoreCase) <> 0 Then
                     If sActiveDocumentFileName.IndexOf(EvlavelAppPath.Replace("KHFramework", "AzurePrecedents"), 0, StringComparison.CurrentCultureIgnoreCase) <> 0 Then
                         If sActiveDocumentFileName.IndexOf(Path.Combine(EvlavelAppPath, "Temp", "MoveActionTemp"), 0, StringComparison.CurrentCultureIgnoreCase) <> 0 Then
-                            bIsNotABadlySavedDocument = True
+                            bIsNotFromTemporaryFolder = True
                         End If
                     End If
                 End If
@@ -248,7 +248,7 @@ Partial Public Class CaseDoc
                     ' is recorded after that, restoring it leaves the document unsaved.
                     If bForceSaveToEvlavel Then
                         oActiveDocument.Saved = False
-                        bSaveAsNeeded = True
+                        bSavedStateRecorded = True
                         bOriginalSavedState = oActiveDocument.Saved
                     End If
 
@@ -271,8 +271,8 @@ Partial Public Class CaseDoc
 
                     ' Captures the Saved state here only if the earlier branches did not already
                     ' capture it.
-                    If Not bSaveAsNeeded Then
-                        bSaveAsNeeded = True
+                    If Not bSavedStateRecorded Then
+                        bSavedStateRecorded = True
                         bOriginalSavedState = oActiveDocument.Saved
                     End If
 
@@ -317,7 +317,7 @@ Partial Public Class CaseDoc
                     End Try
                     If Not oDocumentProperty Is Nothing Then
 
-                        If Not bIsNotABadlySavedDocument Then
+                        If Not bIsNotFromTemporaryFolder Then
                             Try
                                 ' The precedent code is taken only for files under the
                                 ' AzurePrecedents area. Elsewhere the property is ignored, and the
@@ -331,7 +331,7 @@ Partial Public Class CaseDoc
 
                     End If
                     If Not oDocumentProperty Is Nothing Then
-                        If bIsNotABadlySavedDocument Then
+                        If bIsNotFromTemporaryFolder Then
                             Try
                                 oDocumentProperty.Delete()
                                 ' Removing a property leaves Word's document unchanged on disk
@@ -357,7 +357,7 @@ Partial Public Class CaseDoc
                     End Try
                     If Not oDocumentProperty Is Nothing Then
 
-                        If Not bIsNotABadlySavedDocument Then
+                        If Not bIsNotFromTemporaryFolder Then
                             Try
                                 If sActiveDocumentFileName.IndexOf(EvlavelAppPath.Replace("KHFramework", "AzurePrecedents"), 0, StringComparison.CurrentCultureIgnoreCase) = 0 Then
                                     sDocumentPropertyFileLocationReference = oDocumentProperty.Value
@@ -368,7 +368,7 @@ Partial Public Class CaseDoc
 
                     End If
                     If Not oDocumentProperty Is Nothing Then
-                        If bIsNotABadlySavedDocument Then
+                        If bIsNotFromTemporaryFolder Then
                             Try
                                 oDocumentProperty.Delete()
                                 oActiveDocument.Saved = False
@@ -393,7 +393,7 @@ Partial Public Class CaseDoc
                         End Try
                         If Not oDocumentProperty Is Nothing Then
 
-                            If Not bIsNotABadlySavedDocument Then
+                            If Not bIsNotFromTemporaryFolder Then
                                 Try
                                     sDocumentPropertySiteGuid = oDocumentProperty.Value
                                     Dim nSiteID As Integer
@@ -413,7 +413,7 @@ Partial Public Class CaseDoc
 
                         End If
                         If Not oDocumentProperty Is Nothing Then
-                            If bIsNotABadlySavedDocument Then
+                            If bIsNotFromTemporaryFolder Then
                                 Try
                                     oDocumentProperty.Delete()
                                     oActiveDocument.Saved = False
@@ -437,7 +437,7 @@ Partial Public Class CaseDoc
                         End Try
                         If Not oDocumentProperty Is Nothing Then
 
-                            If Not bIsNotABadlySavedDocument Then
+                            If Not bIsNotFromTemporaryFolder Then
                                 Try
                                     ' If the property value is not an integer, the conversion
                                     ' throws and the track reference stays 0.
@@ -448,7 +448,7 @@ Partial Public Class CaseDoc
 
                         End If
                         If Not oDocumentProperty Is Nothing Then
-                            If bIsNotABadlySavedDocument Then
+                            If bIsNotFromTemporaryFolder Then
                                 Try
                                     oDocumentProperty.Delete()
                                     oActiveDocument.Saved = False
@@ -467,7 +467,7 @@ Partial Public Class CaseDoc
 
                         ' The matter reference and version number are never read here. They are
                         ' only removed when the flag is True.
-                        If bIsNotABadlySavedDocument Then
+                        If bIsNotFromTemporaryFolder Then
 
                             oDocumentProperty = Nothing
                             Try
@@ -475,7 +475,7 @@ Partial Public Class CaseDoc
                             Catch ex As Exception
                             End Try
                             If Not oDocumentProperty Is Nothing Then
-                                If bIsNotABadlySavedDocument Then
+                                If bIsNotFromTemporaryFolder Then
                                     Try
                                         oDocumentProperty.Delete()
                                         oActiveDocument.Saved = False
@@ -498,7 +498,7 @@ Partial Public Class CaseDoc
                             Catch ex As Exception
                             End Try
                             If Not oDocumentProperty Is Nothing Then
-                                If bIsNotABadlySavedDocument Then
+                                If bIsNotFromTemporaryFolder Then
                                     Try
                                         oDocumentProperty.Delete()
                                         oActiveDocument.Saved = False
@@ -524,7 +524,7 @@ Partial Public Class CaseDoc
                         End Try
                         If Not oDocumentProperty Is Nothing Then
 
-                            If Not bIsNotABadlySavedDocument Then
+                            If Not bIsNotFromTemporaryFolder Then
                                 Try
                                     sDocumentPropertyFileLocation = oDocumentProperty.Value
                                     Try
@@ -612,7 +612,7 @@ Partial Public Class CaseDoc
 
                                                     ' Puts back the Saved state recorded at the start so
                                                     ' Word does not treat the refused save as done.
-                                                    If bSaveAsNeeded Then
+                                                    If bSavedStateRecorded Then
                                                         oActiveDocument.Saved = bOriginalSavedState
                                                     End If
 
@@ -644,7 +644,7 @@ Partial Public Class CaseDoc
                         ' The file-location property is removed on the same rule as the other
                         ' Evlavel properties.
                         If Not oDocumentProperty Is Nothing Then
-                            If bIsNotABadlySavedDocument Then
+                            If bIsNotFromTemporaryFolder Then
                                 Try
                                     oDocumentProperty.Delete()
                                     oActiveDocument.Saved = False
@@ -1002,7 +1002,7 @@ Partial Public Class CaseDoc
                             RaiseEvent CheckConnection()
                             ' The Saved state is restored so closing Word still offers to keep the
                             ' edits.
-                            If bSaveAsNeeded Then
+                            If bSavedStateRecorded Then
                                 oActiveDocument.Saved = bOriginalSavedState
                             End If
 
@@ -1062,7 +1062,7 @@ Partial Public Class CaseDoc
                                 End If
                                 MsgBox(sCheckoutError, vbExclamation, "Cannot save to Evlavel")
                                 RaiseEvent CheckConnection()
-                                If bSaveAsNeeded Then
+                                If bSavedStateRecorded Then
                                     oActiveDocument.Saved = bOriginalSavedState
                                 End If
                                 Return False
@@ -1082,7 +1082,7 @@ Partial Public Class CaseDoc
                                                  "Please save your document locally and liaise with " & oCheckoutStatus.sCheckedOutBy & " to prevent loss of work"
                                 MsgBox(sCheckoutError, vbExclamation, "Cannot save to Evlavel")
                                 RaiseEvent CheckConnection()
-                                If bSaveAsNeeded Then
+                                If bSavedStateRecorded Then
                                     oActiveDocument.Saved = bOriginalSavedState
                                 End If
                                 Return False
@@ -1093,7 +1093,7 @@ Partial Public Class CaseDoc
                                                     "Please save your document locally and check your changes on " & oCheckoutStatus.sCheckedOutLocalHost & " to prevent loss of work"
                                 MsgBox(sCheckoutError, vbExclamation, "Cannot save to Evlavel")
                                 RaiseEvent CheckConnection()
-                                If bSaveAsNeeded Then
+                                If bSavedStateRecorded Then
                                     oActiveDocument.Saved = bOriginalSavedState
                                 End If
                                 Return False
@@ -1141,7 +1141,7 @@ Partial Public Class CaseDoc
                                     MsgBox("Document could not be saved at this time (01)." & vbCrLf & "Please try again." & vbCrLf & vbCrLf &
                                            "If this issue persists, save the document to your local machine and check your connections to your network and/or the Internet", MsgBoxStyle.Information, "Cannot save document to Evlavel")
                                     RaiseEvent CheckConnection()
-                                    If bSaveAsNeeded Then
+                                    If bSavedStateRecorded Then
                                         oActiveDocument.Saved = bOriginalSavedState
                                     End If
 
@@ -1233,7 +1233,7 @@ Partial Public Class CaseDoc
                                     MsgBox("Document could not be saved at this time (02)." & vbCrLf & "Please try again." & vbCrLf & vbCrLf &
                                            "If this issue persists, save the document to your local machine and check your connections to your network and/or the Internet", MsgBoxStyle.Information, "Cannot save document to Evlavel")
                                     RaiseEvent CheckConnection()
-                                    If bSaveAsNeeded Then
+                                    If bSavedStateRecorded Then
                                         oActiveDocument.Saved = bOriginalSavedState
                                     End If
 
@@ -1275,7 +1275,7 @@ Partial Public Class CaseDoc
                                                   "If this is what you want to do, proceed. Otherwise, click ""No"" and then choose ""Save as new version"" after clicking on the ""Save to Evlavel"" button" & vbCrLf & vbCrLf &
                                                   "Proceed?", MsgBoxStyle.YesNo Or MsgBoxStyle.Question Or MsgBoxStyle.DefaultButton2, "Save to current version?") = MsgBoxResult.No Then
                                             RaiseEvent CheckConnection()
-                                            If bSaveAsNeeded Then
+                                            If bSavedStateRecorded Then
                                                 oActiveDocument.Saved = bOriginalSavedState
                                             End If
 
@@ -1377,7 +1377,7 @@ Partial Public Class CaseDoc
 
                                     LastOpenedMessage(nDocumentPropertyTrackReference, sLastUpdaterNameCurrent)
 
-                                    If bSaveAsNeeded Then
+                                    If bSavedStateRecorded Then
                                         oActiveDocument.Saved = bOriginalSavedState
                                     End If
 
@@ -1441,7 +1441,7 @@ Partial Public Class CaseDoc
                                     MsgBox("Document could not be saved at this time (03)." & vbCrLf & "Please try again." & vbCrLf & vbCrLf &
                                            "If this issue persists, save the document to your local machine and check your connections to your network and/or the Internet", MsgBoxStyle.Information, "Cannot save document to Evlavel")
                                     RaiseEvent CheckConnection()
-                                    If bSaveAsNeeded Then
+                                    If bSavedStateRecorded Then
                                         oActiveDocument.Saved = bOriginalSavedState
                                     End If
 
@@ -1612,7 +1612,7 @@ Partial Public Class CaseDoc
                                     Dim sErrorTitle As String = "Error Details"
                                     MsgBox(sErrorMessage, MsgBoxStyle.Exclamation + MsgBoxStyle.OkOnly, sErrorTitle)
                                     RaiseEvent CheckConnection()
-                                    If bSaveAsNeeded Then
+                                    If bSavedStateRecorded Then
                                         oActiveDocument.Saved = bOriginalSavedState
                                     End If
 
@@ -1653,7 +1653,7 @@ Partial Public Class CaseDoc
                                                   "If this is what you want to do, proceed. Otherwise, click ""No"" and then choose ""Save as new version"" after clicking on the ""Save to Evlavel"" button" & vbCrLf & vbCrLf &
                                                   "Proceed?", MsgBoxStyle.YesNo Or MsgBoxStyle.Question Or MsgBoxStyle.DefaultButton2, "Save to current version?") = MsgBoxResult.No Then
                                             RaiseEvent CheckConnection()
-                                            If bSaveAsNeeded Then
+                                            If bSavedStateRecorded Then
                                                 oActiveDocument.Saved = bOriginalSavedState
                                             End If
 
@@ -1747,7 +1747,7 @@ Partial Public Class CaseDoc
 
                                     LastOpenedMessage(nDocumentPropertyTrackReference, sLastUpdaterNameCurrent)
 
-                                    If bSaveAsNeeded Then
+                                    If bSavedStateRecorded Then
                                         oActiveDocument.Saved = bOriginalSavedState
                                     End If
 
@@ -1830,7 +1830,7 @@ Partial Public Class CaseDoc
 
                 MsgBox("The system was unable to find the document at its location.", vbInformation, "Cannot save this document")
                 RaiseEvent CheckConnection()
-                If bSaveAsNeeded Then
+                If bSavedStateRecorded Then
                     oActiveDocument.Saved = bOriginalSavedState
                 End If
 
@@ -1855,7 +1855,7 @@ Partial Public Class CaseDoc
             MsgBox("An error occurred trying to save this document." & vbCrLf & vbCrLf &
                    oSaveException.Message, vbInformation, "Document was not saved")
             RaiseEvent CheckConnection()
-            If bSaveAsNeeded Then
+            If bSavedStateRecorded Then
                 oActiveDocument.Saved = bOriginalSavedState
             End If
 
