@@ -83,7 +83,7 @@ Partial Public Class MatterSearchControl
     Public Shared Function FillMatterList(sMatterListSQL As String) As List(Of MatterListEntry)
         Dim bUseColours As Boolean
         Dim oConvertedList As List(Of MatterListEntry)
-        Dim oID As System.Data.DataSet
+        Dim oDS As System.Data.DataSet
         Dim oKHData As EvlavelData.KHData
         Dim nFileColourInt As Integer
         Dim sColour As String
@@ -142,15 +142,15 @@ Partial Public Class MatterSearchControl
         If oKHData Is Nothing Then
             Return oConvertedList
         Else
-            oID = Nothing
+            oDS = Nothing
             Try
-                ' Any query exception is swallowed and leaves oID as Nothing. A database error
+                ' Any query exception is swallowed and leaves oDS as Nothing. A database error
                 ' therefore reaches the caller as an empty list, the same as no matches.
-                oID = oKHData.FillDataSetFromStatementWithoutTransaction(sMatterListSQL)
+                oDS = oKHData.FillDataSetFromStatementWithoutTransaction(sMatterListSQL)
             Catch
             End Try
 
-            If oID Is Nothing Then
+            If oDS Is Nothing Then
                 Try
                     oKHData.CloseConnection()
                 Catch
@@ -161,29 +161,12 @@ Partial Public Class MatterSearchControl
                 End Try
                 oKHData = Nothing
                 Return oConvertedList
-            ElseIf oID.Tables Is Nothing Then
+            ElseIf oDS.Tables Is Nothing Then
                 Try
-                    oID.Dispose()
+                    oDS.Dispose()
                 Catch
                 End Try
-                oID = Nothing
-                Try
-                    oKHData.CloseConnection()
-                Catch
-                End Try
-                Try
-                    oKHData.Dispose()
-                Catch
-                End Try
-
-                oKHData = Nothing
-                Return oConvertedList
-            ElseIf oID.Tables.Count = 0 Then
-                Try
-                    oID.Dispose()
-                Catch
-                End Try
-                oID = Nothing
+                oDS = Nothing
                 Try
                     oKHData.CloseConnection()
                 Catch
@@ -195,12 +178,12 @@ Partial Public Class MatterSearchControl
 
                 oKHData = Nothing
                 Return oConvertedList
-            ElseIf oID.Tables(0).Rows Is Nothing Then
+            ElseIf oDS.Tables.Count = 0 Then
                 Try
-                    oID.Dispose()
+                    oDS.Dispose()
                 Catch
                 End Try
-                oID = Nothing
+                oDS = Nothing
                 Try
                     oKHData.CloseConnection()
                 Catch
@@ -212,12 +195,29 @@ Partial Public Class MatterSearchControl
 
                 oKHData = Nothing
                 Return oConvertedList
-            ElseIf oID.Tables(0).Rows.Count = 0 Then
+            ElseIf oDS.Tables(0).Rows Is Nothing Then
                 Try
-                    oID.Dispose()
+                    oDS.Dispose()
                 Catch
                 End Try
-                oID = Nothing
+                oDS = Nothing
+                Try
+                    oKHData.CloseConnection()
+                Catch
+                End Try
+                Try
+                    oKHData.Dispose()
+                Catch
+                End Try
+
+                oKHData = Nothing
+                Return oConvertedList
+            ElseIf oDS.Tables(0).Rows.Count = 0 Then
+                Try
+                    oDS.Dispose()
+                Catch
+                End Try
+                oDS = Nothing
                 Try
                     oKHData.CloseConnection()
                 Catch
@@ -232,7 +232,7 @@ Partial Public Class MatterSearchControl
             Else
                 ' Once one FileRGBColour value fails to convert, bUseColours stays False. Every
                 ' later row in this read gets -1 even if its value is valid.
-                For Each oRow As DataRow In oID.Tables(0).Rows
+                For Each oRow As DataRow In oDS.Tables(0).Rows
                     ' Every column named in this loop must exist in the result set. A missing one
                     ' throws from the DataRow indexer and propagates out of FillMatterList. DBNull
                     ' values become empty strings through ToString.
@@ -280,10 +280,10 @@ Partial Public Class MatterSearchControl
                     oConvertedList.Add(oMLE)
                 Next
                 Try
-                    oID.Dispose()
+                    oDS.Dispose()
                 Catch
                 End Try
-                oID = Nothing
+                oDS = Nothing
                 Try
                     oKHData.CloseConnection()
                 Catch
