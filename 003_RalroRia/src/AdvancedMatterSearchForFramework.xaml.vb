@@ -1686,7 +1686,7 @@ Partial Public Class AdvancedMatterSearchWindow
                     btnDefaultOption.IsEnabled = False
                     recDisabledChoices.Visibility = Windows.Visibility.Visible
                 Else
-                    cboChoice.IsEnabled = If(cboChoice.Items.Count > 1, True, False)
+                    cboChoice.IsEnabled = cboChoice.Items.Count > 1
                     btnDefaultOption.IsEnabled = True
                     recDisabledChoices.Visibility = Windows.Visibility.Hidden
                 End If
@@ -1793,7 +1793,7 @@ Partial Public Class AdvancedMatterSearchWindow
             recDisabledChoices.Visibility = Windows.Visibility.Visible
             Exit Sub
         Else
-            cboChoice.IsEnabled = If(cboChoice.Items.Count > 1, True, False)
+            cboChoice.IsEnabled = cboChoice.Items.Count > 1
             btnDefaultOption.IsEnabled = True
             recDisabledChoices.Visibility = Windows.Visibility.Hidden
         End If
