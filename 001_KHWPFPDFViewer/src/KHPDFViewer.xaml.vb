@@ -683,11 +683,8 @@ Public Class KHPDFViewer
                             ' Example: container 800 wide and page 1000 wide gives 0.8. If no page
                             ' can be measured, dZoom stays 0 and the text is left unchanged.
                             dZoom = gContainer.ActualWidth / imgImage.Source.Width
-                        Else
                         End If
-                    Else
                     End If
-                Else
                 End If
             End If
         Catch
@@ -761,9 +758,7 @@ Public Class KHPDFViewer
             If mbFitToWidth = False Then
                 ' Example: 150% of a 600-wide page gives a container 900 wide.
                 gContainer.Width = mdCurrentZoom * imgImage.Source.Width / 100
-            Else
             End If
-        Else
         End If
         moImages = New List(Of ImageSource)
         moImages.Add(oImage)
@@ -1025,9 +1020,7 @@ Public Class KHPDFViewer
                         If Not (imgPage Is Nothing) Then
                             If mbFitToWidth = False Then
                                 gContainer.Width = mdCurrentZoom * imgImage.Source.Width / 100
-                            Else
                             End If
-                        Else
                         End If
                     Catch
 
