@@ -357,13 +357,13 @@ Partial Public Class CaseDoc
     sHandlerName = String.Empty
     Try
 
-      Dim oPar1 As New OleDbParameter("TrackReference", OleDbType.Integer) : oPar1.Value = nTrackReference
+      Dim oTrackRefParam As New OleDbParameter("TrackReference", OleDbType.Integer) : oTrackRefParam.Value = nTrackReference
       ' Size 10 matches the VARCHAR(10) handler code used in the fallback SQL.
-      Dim oPar2 As New OleDbParameter("Handler", OleDbType.VarChar, 10) : oPar2.Value = LogonHandler.sHandler
+      Dim oHandlerParam As New OleDbParameter("Handler", OleDbType.VarChar, 10) : oHandlerParam.Value = LogonHandler.sHandler
 
       oKHData = GetEvlavelDataObject()
       Try
-        oDS = oKHData.FillDataSetWithoutTransaction("[dbo].[ky_NETSPGetLastDATUpdater]", New OleDbParameter() {oPar1, oPar2})
+        oDS = oKHData.FillDataSetWithoutTransaction("[dbo].[ky_NETSPGetLastDATUpdater]", New OleDbParameter() {oTrackRefParam, oHandlerParam})
       Catch
       End Try
       ' Inline SQL is used only when the procedure call threw. It finds the logged-on handler's
