@@ -229,16 +229,16 @@ Partial Public Class CaseDoc
     End If
 
     Try
-      Dim oLWT As New LastChangedInfo
-      oLWT.TrackReference = TrackReference
-      oLWT.VersionNumber = VersionNumber
-      oLWT.LastWriteDate = LastWriteDate
+      Dim oLastWriteTime As New LastChangedInfo
+      oLastWriteTime.TrackReference = TrackReference
+      oLastWriteTime.VersionNumber = VersionNumber
+      oLastWriteTime.LastWriteDate = LastWriteDate
 
       ' A later call for the same reference replaces the earlier entry.
       If moTrackReferenceLastWriteTimeList.ContainsKey(TrackReference) = False Then
-        moTrackReferenceLastWriteTimeList.Add(TrackReference, oLWT)
+        moTrackReferenceLastWriteTimeList.Add(TrackReference, oLastWriteTime)
       Else
-        moTrackReferenceLastWriteTimeList.Item(TrackReference) = oLWT
+        moTrackReferenceLastWriteTimeList.Item(TrackReference) = oLastWriteTime
       End If
     Catch
     End Try
