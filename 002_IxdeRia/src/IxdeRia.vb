@@ -249,11 +249,11 @@ Partial Public Class CaseDoc
   ''' is caught.
   ''' </summary>
   Public Shared Function LastOpenedDate(ByVal TrackReference As Int32) As Date
-    Dim oRet As Date = Nothing
+    Dim dRet As Date = Nothing
 
-    Try : oRet = moTrackReferenceLastWriteTimeList.Item(TrackReference).LastWriteDate : Catch : End Try
+    Try : dRet = moTrackReferenceLastWriteTimeList.Item(TrackReference).LastWriteDate : Catch : End Try
 
-    Return oRet
+    Return dRet
 
   End Function
   ''' <summary>
