@@ -182,7 +182,7 @@ Partial Public Class CaseDoc
     Dim oDS As DataSet = Nothing
     Dim nVersion As Int32 = 0
 
-    Dim sVersionSP As String = _
+    Dim sVersionSQL As String = _
 "SELECT ISNULL(MAX([DAV].[Version]), 0) + 1 AS [CurrentVersion]
   FROM [dbo].[DiaryAttachmentVersioning] [DAV]
  WHERE [DAV].[TrackReference] = {trackreference}"
@@ -190,9 +190,9 @@ Partial Public Class CaseDoc
     Try
 
       ' TrackReference is an Int32, so only digits and an optional minus sign are inserted.
-      sVersionSP = sVersionSP.Replace("{trackreference}", TrackReference.ToString)
+      sVersionSQL = sVersionSQL.Replace("{trackreference}", TrackReference.ToString)
       oKHData = GetEvlavelDataObject()
-      oDS = oKHData.FillDataSetFromStatementWithoutTransaction(sVersionSP)
+      oDS = oKHData.FillDataSetFromStatementWithoutTransaction(sVersionSQL)
       nVersion = CInt(oDS.Tables(0).Rows(0).Item("CurrentVersion"))
     Catch ex As Exception
     Finally
