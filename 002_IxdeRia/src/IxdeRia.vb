@@ -477,20 +477,20 @@ ELSE
 
   'http://www.vbforums.com/showthread.php?t=344312
   Friend Shared Function ConvertHResultToHexString(ByVal nHResult As Int32) As String
-    Dim nAbs As Int64 = nHResult
+    Dim nUnsigned As Int64 = nHResult
 
     ConvertHResultToHexString = ""
-    If nAbs < 0 Then
+    If nUnsigned < 0 Then
       ' Clears the sign-extended upper 32 bits so the loop sees the unsigned value. -2147024894
       ' becomes 2147942402 and gives "0x80070002", with sHexDigits holding the digits in hex
       ' order.
-      nAbs = nAbs Xor &HFFFFFFFF00000000
+      nUnsigned = nUnsigned Xor &HFFFFFFFF00000000
     End If
-    Do While nAbs > 0
-      Dim m16 As Int64 = nAbs Mod 16
+    Do While nUnsigned > 0
+      Dim m16 As Int64 = nUnsigned Mod 16
       ConvertHResultToHexString = sHexDigits(m16) & ConvertHResultToHexString
-      nAbs -= m16
-      nAbs \= 16
+      nUnsigned -= m16
+      nUnsigned \= 16
     Loop
     Do While Len(ConvertHResultToHexString) < 8
       ConvertHResultToHexString = "0" & ConvertHResultToHexString
