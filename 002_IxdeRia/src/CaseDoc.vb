@@ -298,16 +298,16 @@ Partial Public Class CaseDoc
                     Return False
                 End If
 
-                Dim oPrimaryKey As Microsoft.Win32.RegistryKey = Nothing
+                Dim oEvlavelKey As Microsoft.Win32.RegistryKey = Nothing
                 Try
-                    oPrimaryKey = oSoftwareKey.OpenSubKey("Evlavel",
+                    oEvlavelKey = oSoftwareKey.OpenSubKey("Evlavel",
                                                           Microsoft.Win32.RegistryKeyPermissionCheck.ReadWriteSubTree)
                 Catch ex As Exception
                 End Try
-                If oPrimaryKey Is Nothing Then
+                If oEvlavelKey Is Nothing Then
                     '	no key - Create a new one then
                     Try
-                        oPrimaryKey =
+                        oEvlavelKey =
                             oSoftwareKey.CreateSubKey("Evlavel",
                                                       Microsoft.Win32.RegistryKeyPermissionCheck.ReadWriteSubTree)
                     Catch ex As Exception
@@ -315,17 +315,17 @@ Partial Public Class CaseDoc
                         Return False
                     End Try
                 End If
-                If oPrimaryKey Is Nothing Then
+                If oEvlavelKey Is Nothing Then
                     oSoftwareKey.Close()
                     Return False
                 End If
 
                 Dim sLogSaveAs As String = String.Empty
                 Try
-                    sLogSaveAs = CStr(oPrimaryKey.GetValue("DoSaveDocumentToCaseLogging", "False"))
+                    sLogSaveAs = CStr(oEvlavelKey.GetValue("DoSaveDocumentToCaseLogging", "False"))
                 Catch
                 End Try
-                oPrimaryKey.Close()
+                oEvlavelKey.Close()
                 oSoftwareKey.Close()
                 ' Only the exact, case-sensitive text "True" turns logging on. A missing value
                 ' reads as "False".
