@@ -7,7 +7,7 @@ Public Class fAbout
         InitializeComponent()
         
         ' Add any initialization after the InitializeComponent() call.
-        Dim xData As EvlavelData.KHData = Nothing
+        Dim oKHData As EvlavelData.KHData = Nothing
         Dim oRst As System.Data.DataSet = Nothing
         Dim sExePath As String, sSamPath As String
         
@@ -15,15 +15,15 @@ Public Class fAbout
             New System.Resources.ResourceManager("IxdeRia.SQL", _
                                                  System.Reflection.Assembly.GetExecutingAssembly())
 
-        xData = New EvlavelData.KHData
+        oKHData = New EvlavelData.KHData
         Try
             Try
-                xData.ApplicationName("WelvaNia_OfficeAddin")
+                oKHData.ApplicationName("WelvaNia_OfficeAddin")
             Catch ex As Exception
 
             End Try
             Try
-                xData.CurrentHandlerCode = ComponentLogon.LogonHandler.sHandler
+                oKHData.CurrentHandlerCode = ComponentLogon.LogonHandler.sHandler
             Catch
             End Try
             
@@ -31,7 +31,7 @@ Public Class fAbout
             ' placeholder text.
             lblConsoleData.Text = ""
             Try
-                lblConsoleData.Text = xData.EvlavelConsole()
+                lblConsoleData.Text = oKHData.EvlavelConsole()
             Catch ex As Exception
 
             End Try
@@ -41,7 +41,7 @@ Public Class fAbout
             lblSAM.Text = ""
             sSamPath = ""
             Try
-                sExePath = xData.EvlavelExePath()
+                sExePath = oKHData.EvlavelExePath()
                 ' Adds a trailing backslash so "sam.ini" lands inside the folder. The empty check
                 ' comes first because Substring on an empty string would throw.
                 If sExePath <> "" AndAlso sExePath.Substring(sExePath.Length - 1) <> "\" Then sExePath = sExePath & "\"
@@ -59,12 +59,12 @@ Public Class fAbout
             ' Server and database are read only when sam.ini was found; otherwise they stay blank.
             If sSamPath <> "" Then
                 Try
-                    lblServer.Text = xData.EvlavelServer()
+                    lblServer.Text = oKHData.EvlavelServer()
                 Catch ex As Exception
 
                 End Try
                 Try
-                    lblDatabase.Text = xData.EvlavelDatabase()
+                    lblDatabase.Text = oKHData.EvlavelDatabase()
                 Catch ex As Exception
 
                 End Try
@@ -73,7 +73,7 @@ Public Class fAbout
             lblSaveToPath.Text = ""
             lblUNCEquivalent.Text = ""
             Try
-                oRst = xData.FillDataSetFromStatementWithoutTransaction(rmSQL.GetString("SaveToPath"), True)
+                oRst = oKHData.FillDataSetFromStatementWithoutTransaction(rmSQL.GetString("SaveToPath"), True)
                 ' Only the first row of the first table is read. An empty result throws here and
                 ' leaves both path labels blank.
                 With oRst.Tables(0).Rows(0)
@@ -116,12 +116,12 @@ Public Class fAbout
                 End Try
                 oRst = Nothing
             End If
-            If xData IsNot Nothing Then
+            If oKHData IsNot Nothing Then
                 Try
-                    xData.Dispose()
+                    oKHData.Dispose()
                 Catch
                 End Try
-                xData = Nothing
+                oKHData = Nothing
             End If
         End Try
 
