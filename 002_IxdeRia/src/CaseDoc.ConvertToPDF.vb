@@ -41,7 +41,7 @@ Partial Public Class CaseDoc
                     ' 012345
                     ' 14.0.5115    14
                     Try
-                        Dim sFullVerNumber As String = oWord.Version.ToString.Trim
+                        Dim sFullVerNumber As String = oWord.Version.Trim
                         ' The text before the first dot becomes the major version. Example:
                         ' "14.0.5115" gives 14. If there is no dot or the text does not convert,
                         ' iVersionNumber stays 0 and the file is rejected as too old.
@@ -120,7 +120,7 @@ Partial Public Class CaseDoc
                     ' 012345
                     ' 14.0.5115    14
                     Try
-                        Dim sFullVerNumber As String = oPowerpoint.Version.ToString.Trim
+                        Dim sFullVerNumber As String = oPowerpoint.Version.Trim
                         iVersionNumber = sFullVerNumber.Substring(0, sFullVerNumber.IndexOf("."))
                     Catch ex As Exception
 

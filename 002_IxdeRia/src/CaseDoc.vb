@@ -187,11 +187,11 @@ Partial Public Class CaseDoc
         Try
             ' Yields "DOMAIN-MACHINE", e.g. domain OFFICE on machine WS12 gives "OFFICE-WS12". If
             ' the domain cannot be read, the machine name is used alone.
-            CKName = Environment.UserDomainName.ToString & "-" _
-                & Environment.MachineName.ToString()
+            CKName = Environment.UserDomainName & "-" _
+                & Environment.MachineName
         Catch
             Try
-                CKName = Environment.MachineName.ToString()
+                CKName = Environment.MachineName
             Catch
             End Try
         End Try

@@ -34,7 +34,7 @@ Partial Public Class CaseDoc
           Dim sVersion As String
           Dim nVersion As Integer = 0
           Try
-            sVersion = oWordDoc.Application.Version.ToString.Trim
+            sVersion = oWordDoc.Application.Version.Trim
             ' A version such as "16.0" gives 16. With no "." the Substring call throws, nVersion
             ' stays 0, and no export is attempted.
             nVersion = CInt(sVersion.Substring(0, sVersion.IndexOf(".")))
@@ -98,7 +98,7 @@ Partial Public Class CaseDoc
           Application.DoEvents()
           Dim nVersion As Integer = 0
           Try
-            Dim sVersion As String = oPPTDoc.Application.Version.ToString.Trim
+            Dim sVersion As String = oPPTDoc.Application.Version.Trim
             nVersion = CInt(sVersion.Substring(0, sVersion.IndexOf(".")))
           Catch ex As Exception
           End Try
@@ -144,7 +144,7 @@ Partial Public Class CaseDoc
         Try
           Dim nVersion As Integer = 0
           Try
-            Dim sVersion As String = oExcelDoc.Application.Version.ToString.Trim
+            Dim sVersion As String = oExcelDoc.Application.Version.Trim
             nVersion = CInt(sVersion.Substring(0, sVersion.IndexOf(".")))
           Catch ex As Exception
           End Try
