@@ -32,7 +32,6 @@ Partial Public Class CaseDoc
         Dim oDR As DataRow
         Dim bOriginallySaved As Boolean
         Dim bOriginallySavedGetOK As Boolean
-        Dim oLocal As System.Reflection.Assembly
         Dim oStrings As System.Resources.ResourceManager
 
         Dim oDPs As DocumentProperties
@@ -69,8 +68,7 @@ Partial Public Class CaseDoc
         Catch ex As System.Exception
         End Try
         lInternalVersionNumber = 0
-        oLocal = System.Reflection.Assembly.GetExecutingAssembly
-        oStrings = New System.Resources.ResourceManager("IxdeRia.SQL", oLocal)
+        oStrings = New System.Resources.ResourceManager("IxdeRia.SQL", System.Reflection.Assembly.GetExecutingAssembly)
 
         sKHDErrorString = ""
         If HasFramework Then
