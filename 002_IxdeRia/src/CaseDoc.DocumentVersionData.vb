@@ -21,7 +21,7 @@ Partial Public Class CaseDoc
         Dim oKeyhouse As EvlavelData.KHData = Nothing
         Dim oDS As DataSet = Nothing
         Dim sSQL As String
-        Dim sLogon As String
+        Dim sCode As String
         Dim sTeam As String
         sError = String.Empty
         Dim nError As Integer
@@ -125,8 +125,8 @@ Partial Public Class CaseDoc
                     ' Rows(0) throws when no handler matches. The jump to CleanUp then leaves all
                     ' outputs zero and shows no message.
                     oDR = oDS.Tables(0).Rows(0)
-                    sLogon = ""
-                    sLogon = CStr(oDR("code"))
+                    sCode = ""
+                    sCode = CStr(oDR("code"))
                     sTeam = CStr(oDR("team"))
 
                 Catch ex As Exception
@@ -142,7 +142,7 @@ Partial Public Class CaseDoc
 
                 ' A handler row with a blank code is treated as a failed logon. The user is told,
                 ' and CheckConnection is raised.
-                If String.IsNullOrEmpty(sLogon) Then
+                If String.IsNullOrEmpty(sCode) Then
                     ' Failed to log on to Keyhouse.
 
                     KillConnection(oKeyhouse)
