@@ -1496,7 +1496,7 @@ Partial Public Class CaseDoc
                                     Dim oData As EvlavelData.KHData = Nothing
 
                                     Try
-                                        Dim nActionRef As Integer = 0
+                                        Dim nFileNameTrackReference As Integer = 0
 
                                         Dim sGenericFilePath As String = String.Empty
                                         sGenericFilePath = Path.GetFileNameWithoutExtension(sDocumentPropertyFileLocation)
@@ -1505,18 +1505,18 @@ Partial Public Class CaseDoc
                                         'If the current TrackReference is for an APP_COPY version of a linked WORKAREA version
                                         'of the linked document then we must open the TRUE current version and save a copy from here
                                         If sDocumentPropertyFileLocation.LastIndexOf("_") > -1 Then
-                                            Dim sVersionString As String = sDocumentPropertyFileLocation.Substring(sDocumentPropertyFileLocation.LastIndexOf("_") + 1)
-                                            If sVersionString.IndexOf(".") > -1 Then
-                                                sVersionString = sVersionString.Substring(0, sVersionString.IndexOf("."))
+                                            Dim sFileNameTrackReference As String = sDocumentPropertyFileLocation.Substring(sDocumentPropertyFileLocation.LastIndexOf("_") + 1)
+                                            If sFileNameTrackReference.IndexOf(".") > -1 Then
+                                                sFileNameTrackReference = sFileNameTrackReference.Substring(0, sFileNameTrackReference.IndexOf("."))
                                             End If
 
-                                            nActionRef = CInt(sVersionString)
+                                            nFileNameTrackReference = CInt(sFileNameTrackReference)
 
-                                            If nActionRef > 0 Then
-                                                If nActionRef <> nDocumentPropertyTrackReference Then
+                                            If nFileNameTrackReference > 0 Then
+                                                If nFileNameTrackReference <> nDocumentPropertyTrackReference Then
 
                                                     Dim oTrackRefParam As New OleDb.OleDbParameter("TrackReference", OleDb.OleDbType.Integer)
-                                                    oTrackRefParam.Value = nActionRef
+                                                    oTrackRefParam.Value = nFileNameTrackReference
                                                     Dim oVersionParam As New OleDb.OleDbParameter("Version", OleDb.OleDbType.Integer)
                                                     Dim oParams() As OleDb.OleDbParameter = {oTrackRefParam, oVersionParam}
 
@@ -1525,10 +1525,10 @@ Partial Public Class CaseDoc
                                                     ' Only when the stored FilePath's file name without
                                                     ' its extension, lower-cased, equals sGenericFilePath
                                                     ' (the location's name without its extension) is the save
-                                                    ' redirected to nActionRef. In that case the default
+                                                    ' redirected to nFileNameTrackReference. In that case the default
                                                     ' comment code becomes 7e.
                                                     If Path.GetFileNameWithoutExtension(oDS.Tables(0).Rows(0).Item("FilePath")).ToString.ToLower = sGenericFilePath.ToLower Then
-                                                        nDocumentPropertyTrackReference = nActionRef
+                                                        nDocumentPropertyTrackReference = nFileNameTrackReference
                                                         If bDefaultNewVersionComment Then
                                                             sNewVersionComment = "Document modified by " & ComponentLogon.LogonHandler.sHandler & " (7e)"
                                                         End If
@@ -1559,7 +1559,7 @@ Partial Public Class CaseDoc
                                     End Try
 
                                     ' This call uses nDocumentPropertyTrackReference, which the
-                                    ' step above may have switched to the action reference.
+                                    ' step above may have switched to the one in the file name.
                                     NetworkSecurity.FileSaveNewVersion(nDocumentPropertyTrackReference, sDocumentPropertyFileLocation, sActiveDocumentFileName, True, ComponentLogon.LogonHandler.sHandler, sNewVersionComment, bNewVersion, oNewVersionException)
                                 End If
 
