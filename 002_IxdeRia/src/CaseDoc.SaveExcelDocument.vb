@@ -301,12 +301,12 @@ Partial Public Class CaseDoc
                                 If Not bIsNewDoc Then
                                     Try
                                         sDocSiteID = CStr(oCustProp.Value)
-                                        Dim nTemp As Integer
+                                        Dim nSiteID As Integer
                                         ' A numeric KeyhouseSiteID is replaced by this site's GUID
-                                        ' and written back to the property, so the site check at
-                                        ' 644 passes for it. A non-numeric value is kept as read
+                                        ' and written back to the property, so the site check
+                                        ' further down passes for it. A non-numeric value is kept as read
                                         ' and passes only if it already equals the site GUID.
-                                        If Integer.TryParse(sDocSiteID, nTemp) Then
+                                        If Integer.TryParse(sDocSiteID, nSiteID) Then
                                             sDocSiteID = NetworkSecurity.SiteGuid
                                             oCustProp.Value = sDocSiteID
                                         End If

@@ -338,11 +338,11 @@ Partial Public Class CaseDoc
                         If bIsNotFromTemporaryFolder = False Then
                             Try
                                 sExistingDocSiteID = oDocProperty.Value
-                                Dim nTemp As Integer = 0
+                                Dim nSiteID As Integer = 0
                                 ' A site ID that parses as an integer, e.g. "12", is replaced by
                                 ' the current SiteGuid and written back into the property. That
                                 ' lets the SiteGuid comparison further down accept such documents.
-                                If Integer.TryParse(sExistingDocSiteID, nTemp) = True Then
+                                If Integer.TryParse(sExistingDocSiteID, nSiteID) = True Then
                                     sExistingDocSiteID = NetworkSecurity.SiteGuid
                                     oDocProperty.Value = sExistingDocSiteID
                                 End If
