@@ -1240,13 +1240,13 @@ ExtractText:
                                         ' bypass the overwrite section and land at the end of the
                                         ' Try block, so the method goes on to the success cleanup.
                                         If String.IsNullOrEmpty(sClientDocumentText) Then
-                                            GoTo ProcessDocxFromTempLocation
+                                            GoTo EndOfSaveBlock
                                         End If
                                         If Not String.IsNullOrEmpty(sClientDocumentText) AndAlso sClientDocumentText.Length > 50000 Then
                                             sClientDocumentText = sClientDocumentText.Substring(0, 50000)
                                         End If
                                         SetDocumentText(nDocTrackReference, sClientDocumentText)
-                                        GoTo ProcessDocxFromTempLocation
+                                        GoTo EndOfSaveBlock
                                     Else
                                         MsgBox("Document could not be saved at this time (08)." & vbCrLf & "Please try again." & vbCrLf & vbCrLf & "If this issue persists, save the document to your local machine and check your connections to your network and/or the Internet", MsgBoxStyle.Information, "Cannot save document to Keyhouse")
                                         RaiseEvent CheckConnection()
@@ -1418,7 +1418,7 @@ ExtractText:
                             End If
                         End If
 ' Target of the two jumps in the new-version branch.
-ProcessDocxFromTempLocation:
+EndOfSaveBlock:
                     Catch ex As Exception
                         ' Any exception escaping the save block is kept in oSaveException. It is reported after
                         ' folder access is revoked and it turns the result into False.
