@@ -1275,7 +1275,7 @@ Partial Public Class CaseDoc
                                 End If
 
                                 Dim bFileCopied As Boolean = False
-                                Dim oSaveException As Exception = Nothing
+                                Dim oCopyException As Exception = Nothing
                                 Dim sTempLastUpdater As String = String.Empty
                                 Dim sTempLastUpdaterName As String = String.Empty
                                 LastUpdater(nExistingDocTrackRef, sTempLastUpdater, sTempLastUpdaterName)
@@ -1299,15 +1299,15 @@ Partial Public Class CaseDoc
                                 End If
 
                                 If bForceSaveToEvlavel = True Then
-                                    NetworkSecurity.FileCopy(sFilePathToUse, nExistingDocTrackRef, 0, bFileCopied, oSaveException)
+                                    NetworkSecurity.FileCopy(sFilePathToUse, nExistingDocTrackRef, 0, bFileCopied, oCopyException)
                                 Else
-                                    NetworkSecurity.FileCopy(sFileName, nExistingDocTrackRef, 0, bFileCopied, oSaveException)
+                                    NetworkSecurity.FileCopy(sFileName, nExistingDocTrackRef, 0, bFileCopied, oCopyException)
                                 End If
 
-                                ' FileCopy reports failure through oSaveException rather than
+                                ' FileCopy reports failure through oCopyException rather than
                                 ' throwing. The message after the main Try shows it.
-                                If oSaveException IsNot Nothing Then
-                                    oSaveError = oSaveException
+                                If oCopyException IsNot Nothing Then
+                                    oSaveError = oCopyException
                                 Else
                                     Dim dtLastFileWriteDate As Date
                                     ' Date.MinValue is taken to mean no write time was found under
