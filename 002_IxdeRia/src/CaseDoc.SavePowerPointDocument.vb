@@ -1276,12 +1276,12 @@ Partial Public Class CaseDoc
 
                                 Dim bFileCopied As Boolean = False
                                 Dim oCopyException As Exception = Nothing
-                                Dim sTempLastUpdater As String = String.Empty
-                                Dim sTempLastUpdaterName As String = String.Empty
-                                LastUpdater(nExistingDocTrackRef, sTempLastUpdater, sTempLastUpdaterName)
-                                If String.IsNullOrEmpty(sTempLastUpdater) = False Then
-                                    If sTempLastUpdater <> LogonHandler.sHandler Then
-                                        LastOpenedMessage(nExistingDocTrackRef, sTempLastUpdaterName)
+                                Dim sLastUpdater As String = String.Empty
+                                Dim sLastUpdaterName As String = String.Empty
+                                LastUpdater(nExistingDocTrackRef, sLastUpdater, sLastUpdaterName)
+                                If String.IsNullOrEmpty(sLastUpdater) = False Then
+                                    If sLastUpdater <> LogonHandler.sHandler Then
+                                        LastOpenedMessage(nExistingDocTrackRef, sLastUpdaterName)
                                         If bSavedStateRecorded = True Then
                                             oPresentation.Saved = oSaveState
                                         End If
