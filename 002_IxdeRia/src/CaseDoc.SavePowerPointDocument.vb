@@ -1056,9 +1056,7 @@ Partial Public Class CaseDoc
                                     NetworkSecurity.FileCopy(sFileName, sExistingDocLocation, True)
                                 End If
 
-                                Dim dtLastFileWriteDate As Date
-                                dtLastFileWriteDate = NetworkSecurity.FileGetLastWriteTime(nExistingDocTrackRef, 0, sExistingDocLocation)
-                                SetUpdated(nExistingDocTrackRef, dtLastFileWriteDate)
+                                SetUpdated(nExistingDocTrackRef, NetworkSecurity.FileGetLastWriteTime(nExistingDocTrackRef, 0, sExistingDocLocation))
 
                             End If
                         Else

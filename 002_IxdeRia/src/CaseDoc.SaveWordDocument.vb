@@ -1609,8 +1609,7 @@ Partial Public Class CaseDoc
                                                     sErrorMessage
                                     sErrorMessage += vbCrLf & vbCrLf & "Message was copied to your Clipboard"
                                     sErrorMessage += vbCrLf & vbCrLf & "If this issue persists, save the document to your local machine and check your connections to your network and/or the Internet"
-                                    Dim sErrorTitle As String = "Error Details"
-                                    MsgBox(sErrorMessage, MsgBoxStyle.Exclamation + MsgBoxStyle.OkOnly, sErrorTitle)
+                                    MsgBox(sErrorMessage, MsgBoxStyle.Exclamation + MsgBoxStyle.OkOnly, "Error Details")
                                     RaiseEvent CheckConnection()
                                     If bSavedStateRecorded Then
                                         oActiveDocument.Saved = bOriginalSavedState
