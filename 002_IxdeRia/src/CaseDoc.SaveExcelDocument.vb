@@ -27,7 +27,7 @@ Partial Public Class CaseDoc
         Dim sRecoveryFolder As String = String.Empty
         Dim sBackupFolder As String = String.Empty
         Dim sBackupFilename As String = String.Empty
-        Dim sNewPartialBackupFilename As String = String.Empty
+        Dim sTimestampedBackupFilename As String = String.Empty
         sRecoveryFolder = System.Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData)
         sRecoveryFolder = Path.Combine(sRecoveryFolder, "Evlavel", "Recovery")
         ' & appends to the folder name instead of adding a path segment. The backup folder is
@@ -100,7 +100,7 @@ Partial Public Class CaseDoc
                         ' The backup name inserts a 14-digit yyyyMMddHHmmss stamp between the base
                         ' name and the extension, so repeated saves do not overwrite each other's
                         ' backups.
-                        sNewPartialBackupFilename = Path.Combine(sBackupFolder, Path.GetFileNameWithoutExtension(sActiveDocumentPath) & DateTime.Now.ToString("yyyyMMddHHmmss") & Path.GetExtension(sActiveDocumentPath))
+                        sTimestampedBackupFilename = Path.Combine(sBackupFolder, Path.GetFileNameWithoutExtension(sActiveDocumentPath) & DateTime.Now.ToString("yyyyMMddHHmmss") & Path.GetExtension(sActiveDocumentPath))
                     Catch ex As Exception
 
                     End Try
@@ -182,8 +182,8 @@ Partial Public Class CaseDoc
                     ' The recovery copy is copied to the timestamped file in the backup folder and
                     ' then deleted. If no timestamped name could be built, or the recovery copy
                     ' was never written, the recovery copy is left in place.
-                    If System.IO.File.Exists(sBackupFilename) AndAlso Not String.IsNullOrEmpty(sNewPartialBackupFilename) Then
-                        System.IO.File.Copy(sBackupFilename, sNewPartialBackupFilename, True)
+                    If System.IO.File.Exists(sBackupFilename) AndAlso Not String.IsNullOrEmpty(sTimestampedBackupFilename) Then
+                        System.IO.File.Copy(sBackupFilename, sTimestampedBackupFilename, True)
                         System.IO.File.Delete(sBackupFilename)
                     End If
                 Catch
@@ -491,8 +491,8 @@ Partial Public Class CaseDoc
                                                         MsgBox("The current version of this workbook has a """ & Path.GetExtension(sUnversionedFilename).Replace(".", "") & """ extension" & vbCrLf & vbCrLf & "You cannot overwrite the workbook in Keyhouse" & vbCrLf & vbCrLf & "You will need to use ""Save to Keyhouse"" and pick the ""Save As"" option to save it to Keyhouse as a NEW workbook" & vbCrLf & vbCrLf & "Alternatively, you can save your workbook locally and then right-click on any file in Keyhouse and take the ""Import New Version"" option", MsgBoxStyle.Information, "Cannot proceed")
                                                         RaiseEvent CheckConnection()
                                                         Try
-                                                            If System.IO.File.Exists(sBackupFilename) AndAlso Not String.IsNullOrEmpty(sNewPartialBackupFilename) Then
-                                                                System.IO.File.Copy(sBackupFilename, sNewPartialBackupFilename, True)
+                                                            If System.IO.File.Exists(sBackupFilename) AndAlso Not String.IsNullOrEmpty(sTimestampedBackupFilename) Then
+                                                                System.IO.File.Copy(sBackupFilename, sTimestampedBackupFilename, True)
                                                                 System.IO.File.Delete(sBackupFilename)
                                                             End If
                                                         Catch
@@ -734,8 +734,8 @@ Partial Public Class CaseDoc
                                     ' Success of the precedent route. The remaining Keyhouse save
                                     ' steps are skipped.
                                     Try
-                                        If System.IO.File.Exists(sBackupFilename) AndAlso Not String.IsNullOrEmpty(sNewPartialBackupFilename) Then
-                                            System.IO.File.Copy(sBackupFilename, sNewPartialBackupFilename, True)
+                                        If System.IO.File.Exists(sBackupFilename) AndAlso Not String.IsNullOrEmpty(sTimestampedBackupFilename) Then
+                                            System.IO.File.Copy(sBackupFilename, sTimestampedBackupFilename, True)
                                             System.IO.File.Delete(sBackupFilename)
                                         End If
                                     Catch
@@ -784,8 +784,8 @@ Partial Public Class CaseDoc
                                         oWorkbook.Saved = False
 
                                         Try
-                                            If System.IO.File.Exists(sBackupFilename) AndAlso Not String.IsNullOrEmpty(sNewPartialBackupFilename) Then
-                                                System.IO.File.Copy(sBackupFilename, sNewPartialBackupFilename, True)
+                                            If System.IO.File.Exists(sBackupFilename) AndAlso Not String.IsNullOrEmpty(sTimestampedBackupFilename) Then
+                                                System.IO.File.Copy(sBackupFilename, sTimestampedBackupFilename, True)
                                                 System.IO.File.Delete(sBackupFilename)
                                             End If
                                         Catch
@@ -868,8 +868,8 @@ Partial Public Class CaseDoc
                                         oWorkbook.Saved = False
 
                                         Try
-                                            If System.IO.File.Exists(sBackupFilename) AndAlso Not String.IsNullOrEmpty(sNewPartialBackupFilename) Then
-                                                System.IO.File.Copy(sBackupFilename, sNewPartialBackupFilename, True)
+                                            If System.IO.File.Exists(sBackupFilename) AndAlso Not String.IsNullOrEmpty(sTimestampedBackupFilename) Then
+                                                System.IO.File.Copy(sBackupFilename, sTimestampedBackupFilename, True)
                                                 System.IO.File.Delete(sBackupFilename)
                                             End If
                                         Catch
@@ -885,8 +885,8 @@ Partial Public Class CaseDoc
                                         RaiseEvent CheckConnection()
                                         If bSavedStateRecorded Then oWorkbook.Saved = bOriginalSavedState
                                         Try
-                                            If System.IO.File.Exists(sBackupFilename) AndAlso Not String.IsNullOrEmpty(sNewPartialBackupFilename) Then
-                                                System.IO.File.Copy(sBackupFilename, sNewPartialBackupFilename, True)
+                                            If System.IO.File.Exists(sBackupFilename) AndAlso Not String.IsNullOrEmpty(sTimestampedBackupFilename) Then
+                                                System.IO.File.Copy(sBackupFilename, sTimestampedBackupFilename, True)
                                                 System.IO.File.Delete(sBackupFilename)
                                             End If
                                         Catch
@@ -962,8 +962,8 @@ Partial Public Class CaseDoc
                                         RaiseEvent CheckConnection()
                                         If bSavedStateRecorded Then oWorkbook.Saved = bOriginalSavedState
                                         Try
-                                            If System.IO.File.Exists(sBackupFilename) AndAlso Not String.IsNullOrEmpty(sNewPartialBackupFilename) Then
-                                                System.IO.File.Copy(sBackupFilename, sNewPartialBackupFilename, True)
+                                            If System.IO.File.Exists(sBackupFilename) AndAlso Not String.IsNullOrEmpty(sTimestampedBackupFilename) Then
+                                                System.IO.File.Copy(sBackupFilename, sTimestampedBackupFilename, True)
                                                 System.IO.File.Delete(sBackupFilename)
                                             End If
                                         Catch
@@ -996,8 +996,8 @@ Partial Public Class CaseDoc
                                             RaiseEvent CheckConnection()
                                             If bSavedStateRecorded Then oWorkbook.Saved = bOriginalSavedState
                                             Try
-                                                If System.IO.File.Exists(sBackupFilename) AndAlso Not String.IsNullOrEmpty(sNewPartialBackupFilename) Then
-                                                    System.IO.File.Copy(sBackupFilename, sNewPartialBackupFilename, True)
+                                                If System.IO.File.Exists(sBackupFilename) AndAlso Not String.IsNullOrEmpty(sTimestampedBackupFilename) Then
+                                                    System.IO.File.Copy(sBackupFilename, sTimestampedBackupFilename, True)
                                                     System.IO.File.Delete(sBackupFilename)
                                                 End If
                                             Catch
@@ -1048,8 +1048,8 @@ Partial Public Class CaseDoc
                                                     oWorkbook.Saved = False
 
                                                     Try
-                                                        If System.IO.File.Exists(sBackupFilename) AndAlso Not String.IsNullOrEmpty(sNewPartialBackupFilename) Then
-                                                            System.IO.File.Copy(sBackupFilename, sNewPartialBackupFilename, True)
+                                                        If System.IO.File.Exists(sBackupFilename) AndAlso Not String.IsNullOrEmpty(sTimestampedBackupFilename) Then
+                                                            System.IO.File.Copy(sBackupFilename, sTimestampedBackupFilename, True)
                                                             System.IO.File.Delete(sBackupFilename)
                                                         End If
                                                     Catch
@@ -1099,8 +1099,8 @@ ExtractText:
                                         oWorkbook.Saved = False
 
                                         Try
-                                            If System.IO.File.Exists(sBackupFilename) AndAlso Not String.IsNullOrEmpty(sNewPartialBackupFilename) Then
-                                                System.IO.File.Copy(sBackupFilename, sNewPartialBackupFilename, True)
+                                            If System.IO.File.Exists(sBackupFilename) AndAlso Not String.IsNullOrEmpty(sTimestampedBackupFilename) Then
+                                                System.IO.File.Copy(sBackupFilename, sTimestampedBackupFilename, True)
                                                 System.IO.File.Delete(sBackupFilename)
                                             End If
                                         Catch
@@ -1120,8 +1120,8 @@ ExtractText:
                                         RaiseEvent CheckConnection()
                                         If bSavedStateRecorded Then oWorkbook.Saved = bOriginalSavedState
                                         Try
-                                            If System.IO.File.Exists(sBackupFilename) AndAlso Not String.IsNullOrEmpty(sNewPartialBackupFilename) Then
-                                                System.IO.File.Copy(sBackupFilename, sNewPartialBackupFilename, True)
+                                            If System.IO.File.Exists(sBackupFilename) AndAlso Not String.IsNullOrEmpty(sTimestampedBackupFilename) Then
+                                                System.IO.File.Copy(sBackupFilename, sTimestampedBackupFilename, True)
                                                 System.IO.File.Delete(sBackupFilename)
                                             End If
                                         Catch
@@ -1252,8 +1252,8 @@ ExtractText:
                                         RaiseEvent CheckConnection()
                                         If bSavedStateRecorded Then oWorkbook.Saved = bOriginalSavedState
                                         Try
-                                            If System.IO.File.Exists(sBackupFilename) AndAlso Not String.IsNullOrEmpty(sNewPartialBackupFilename) Then
-                                                System.IO.File.Copy(sBackupFilename, sNewPartialBackupFilename, True)
+                                            If System.IO.File.Exists(sBackupFilename) AndAlso Not String.IsNullOrEmpty(sTimestampedBackupFilename) Then
+                                                System.IO.File.Copy(sBackupFilename, sTimestampedBackupFilename, True)
                                                 System.IO.File.Delete(sBackupFilename)
                                             End If
                                         Catch
@@ -1268,8 +1268,8 @@ ExtractText:
                                             RaiseEvent CheckConnection()
                                             If bSavedStateRecorded Then oWorkbook.Saved = bOriginalSavedState
                                             Try
-                                                If System.IO.File.Exists(sBackupFilename) AndAlso Not String.IsNullOrEmpty(sNewPartialBackupFilename) Then
-                                                    System.IO.File.Copy(sBackupFilename, sNewPartialBackupFilename, True)
+                                                If System.IO.File.Exists(sBackupFilename) AndAlso Not String.IsNullOrEmpty(sTimestampedBackupFilename) Then
+                                                    System.IO.File.Copy(sBackupFilename, sTimestampedBackupFilename, True)
                                                     System.IO.File.Delete(sBackupFilename)
                                                 End If
                                             Catch
@@ -1308,8 +1308,8 @@ ExtractText:
                                                     oWorkbook.Saved = False
 
                                                     Try
-                                                        If System.IO.File.Exists(sBackupFilename) AndAlso Not String.IsNullOrEmpty(sNewPartialBackupFilename) Then
-                                                            System.IO.File.Copy(sBackupFilename, sNewPartialBackupFilename, True)
+                                                        If System.IO.File.Exists(sBackupFilename) AndAlso Not String.IsNullOrEmpty(sTimestampedBackupFilename) Then
+                                                            System.IO.File.Copy(sBackupFilename, sTimestampedBackupFilename, True)
                                                             System.IO.File.Delete(sBackupFilename)
                                                         End If
                                                     Catch
@@ -1334,8 +1334,8 @@ ExtractText:
                                     LastOpenedMessage(nDocTrackReference, sCurrentUpdaterName)
                                     If bSavedStateRecorded Then oWorkbook.Saved = bOriginalSavedState
                                     Try
-                                        If System.IO.File.Exists(sBackupFilename) AndAlso Not String.IsNullOrEmpty(sNewPartialBackupFilename) Then
-                                            System.IO.File.Copy(sBackupFilename, sNewPartialBackupFilename, True)
+                                        If System.IO.File.Exists(sBackupFilename) AndAlso Not String.IsNullOrEmpty(sTimestampedBackupFilename) Then
+                                            System.IO.File.Copy(sBackupFilename, sTimestampedBackupFilename, True)
                                             System.IO.File.Delete(sBackupFilename)
                                         End If
                                     Catch
@@ -1438,8 +1438,8 @@ EndOfSaveBlock:
                     RaiseEvent CheckConnection()
                     If bSavedStateRecorded Then oWorkbook.Saved = bOriginalSavedState
                     Try
-                        If System.IO.File.Exists(sBackupFilename) AndAlso Not String.IsNullOrEmpty(sNewPartialBackupFilename) Then
-                            System.IO.File.Copy(sBackupFilename, sNewPartialBackupFilename, True)
+                        If System.IO.File.Exists(sBackupFilename) AndAlso Not String.IsNullOrEmpty(sTimestampedBackupFilename) Then
+                            System.IO.File.Copy(sBackupFilename, sTimestampedBackupFilename, True)
                             System.IO.File.Delete(sBackupFilename)
                         End If
                     Catch
@@ -1456,8 +1456,8 @@ EndOfSaveBlock:
                     RaiseEvent CheckConnection()
                     If bSavedStateRecorded Then oWorkbook.Saved = bOriginalSavedState
                     Try
-                        If System.IO.File.Exists(sBackupFilename) AndAlso Not String.IsNullOrEmpty(sNewPartialBackupFilename) Then
-                            System.IO.File.Copy(sBackupFilename, sNewPartialBackupFilename, True)
+                        If System.IO.File.Exists(sBackupFilename) AndAlso Not String.IsNullOrEmpty(sTimestampedBackupFilename) Then
+                            System.IO.File.Copy(sBackupFilename, sTimestampedBackupFilename, True)
                             System.IO.File.Delete(sBackupFilename)
                         End If
                     Catch
@@ -1467,8 +1467,8 @@ EndOfSaveBlock:
                 ' Success path: the recovery copy is rotated into the backup folder before
                 ' returning True.
                 Try
-                    If System.IO.File.Exists(sBackupFilename) AndAlso Not String.IsNullOrEmpty(sNewPartialBackupFilename) Then
-                        System.IO.File.Copy(sBackupFilename, sNewPartialBackupFilename, True)
+                    If System.IO.File.Exists(sBackupFilename) AndAlso Not String.IsNullOrEmpty(sTimestampedBackupFilename) Then
+                        System.IO.File.Copy(sBackupFilename, sTimestampedBackupFilename, True)
                         System.IO.File.Delete(sBackupFilename)
                     End If
                 Catch
