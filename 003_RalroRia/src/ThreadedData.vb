@@ -272,8 +272,8 @@ Class ThreadedData
 				oData = Nothing
 				Exit Sub
 			Else
-				Dim bFirst As Boolean = True
-				' bFirst stays True only until a FileRGBColour value fails to convert. After
+				Dim bUseColours As Boolean = True
+				' bUseColours stays True only until a FileRGBColour value fails to convert. After
 				' that, every later row gets -1 without trying. A DBNull value also gives -1
 				' but does not stop later rows.
 				For Each oRow As DataRow In oDS.Tables(0).Rows
@@ -282,7 +282,7 @@ Class ThreadedData
 					Dim sFileColourName As String = oRow.Item("FileColour").ToString
 					Dim iFileColour As Integer
 					Try
-						If bFirst Then
+						If bUseColours Then
 							If IsDBNull(oRow.Item("FileRGBColour")) Then
 								iFileColour = -1
 							Else
@@ -292,7 +292,7 @@ Class ThreadedData
 							iFileColour = -1
 						End If
 					Catch ex As Exception
-						bFirst = False
+						bUseColours = False
 						iFileColour = -1
 					End Try
 					Dim oMLE As New MatterListEntry
