@@ -21,7 +21,7 @@ Public Class MSLookupControl
     Private WithEvents lvItemContainerGenerator As ItemContainerGenerator
     Private lvFiltered As Object
     Private moDropList As Object
-    Private dtLastMouseDown As Long = DateTime.Now.Ticks
+    Private mnLastPopupClosed As Long = DateTime.Now.Ticks
     Private mbLoading As Boolean = False
     Public Property DropList As Object
         Get
@@ -152,7 +152,7 @@ Public Class MSLookupControl
         mbLoading = True
         ProcessSelectedItem()
         mbLoading = False
-        dtLastMouseDown = DateTime.Now.Ticks
+        mnLastPopupClosed = DateTime.Now.Ticks
         If Not lvItems Is Nothing Then
             If Not lvItems.Items Is Nothing Then lvItems.Items.Filter = Nothing
             lvFiltered = lvItems.ItemsSource
@@ -175,7 +175,7 @@ Public Class MSLookupControl
         ' Ticks are 100 ns, so dividing by 10000 gives milliseconds. A mouse-up within 200 ms of
         ' the popup closing is ignored, so the click that closed a StaysOpen=False popup does not
         ' reopen it at once. For example, 1,500,000 ticks is 150 ms, so nothing happens.
-        If CLng((DateTime.Now.Ticks - dtLastMouseDown) / 10000) < 200 Then Exit Sub
+        If CLng((DateTime.Now.Ticks - mnLastPopupClosed) / 10000) < 200 Then Exit Sub
         ShowDropdown()
         Exit Sub
     End Sub
