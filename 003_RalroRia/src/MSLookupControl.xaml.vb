@@ -311,11 +311,11 @@ Public Class MSLookupControl
         Dim sValue As String = oValue.Text
         Dim sSearch As String = oSearch.Text
         Dim I As Integer
-        Dim [oF] As System.Drawing.Font = New System.Drawing.Font(oValue.FontFamily.ToString, 9)
-        Dim oS As New StackPanel
-        oS.Orientation = Orientation.Horizontal
-        oS.HorizontalAlignment = HorizontalAlignment.Left
-        oG.Children.Add(oS)
+        Dim oFont As System.Drawing.Font = New System.Drawing.Font(oValue.FontFamily.ToString, 9)
+        Dim oStackPanel As New StackPanel
+        oStackPanel.Orientation = Orientation.Horizontal
+        oStackPanel.HorizontalAlignment = HorizontalAlignment.Left
+        oG.Children.Add(oStackPanel)
 
         ' The match is case-insensitive in the current culture. For example, with "Smith v
         ' Smithers" and "smith", the first pass adds "" then a yellow "Smith", leaving " v
@@ -323,28 +323,28 @@ Public Class MSLookupControl
         ' match.
         I = sValue.IndexOf(sSearch, 0, StringComparison.CurrentCultureIgnoreCase)
         While I > -1
-            Dim oG2 As New Grid
-            oG2.Visibility = Visibility.Visible
-            oG2.Background = System.Windows.Media.Brushes.Transparent
-            oG2.Margin = New Thickness(0)
-            oS.Children.Add(oG2)
-            Dim oT As New TextBlock
-            oT.Text = sValue.Substring(0, I)
-            oG2.Children.Add(oT)
-            oG2 = New Grid
-            oG2.Visibility = Visibility.Visible
-            oG2.Background = System.Windows.Media.Brushes.Yellow
-            oG2.Margin = New Thickness(0)
-            oS.Children.Add(oG2)
-            oT = New TextBlock
-            oT.Text = sValue.Substring(I, sSearch.Length)
-            oG2.Children.Add(oT)
+            Dim oPartGrid As New Grid
+            oPartGrid.Visibility = Visibility.Visible
+            oPartGrid.Background = System.Windows.Media.Brushes.Transparent
+            oPartGrid.Margin = New Thickness(0)
+            oStackPanel.Children.Add(oPartGrid)
+            Dim oPartText As New TextBlock
+            oPartText.Text = sValue.Substring(0, I)
+            oPartGrid.Children.Add(oPartText)
+            oPartGrid = New Grid
+            oPartGrid.Visibility = Visibility.Visible
+            oPartGrid.Background = System.Windows.Media.Brushes.Yellow
+            oPartGrid.Margin = New Thickness(0)
+            oStackPanel.Children.Add(oPartGrid)
+            oPartText = New TextBlock
+            oPartText.Text = sValue.Substring(I, sSearch.Length)
+            oPartGrid.Children.Add(oPartText)
             sValue = sValue.Substring(I + sSearch.Length)
             I = sValue.IndexOf(sSearch, 0, StringComparison.CurrentCultureIgnoreCase)
         End While
 
-        [oF].Dispose()
-        [oF] = Nothing
+        oFont.Dispose()
+        oFont = Nothing
     End Sub
 
     ''' <summary>
