@@ -279,8 +279,8 @@ Partial Public Class MatterSearchForCaseDocuments
     '****************************************************************************************************************************************************************
 
     Private Sub MatterSearchForCaseDocuments_Activated(sender As Object, e As EventArgs) Handles Me.Activated
-        Dim nCount As Integer
-        Dim oWKTOptn As WTAction
+        Dim nIndex As Integer
+        Dim oAction As WTAction
 
         ' Activated fires every time the window regains focus. Only the first activation, while
         ' still initialising, applies the presets.
@@ -310,12 +310,12 @@ Partial Public Class MatterSearchForCaseDocuments
         Me.mnPresetADMKD = -1
 
         ' The first action with code ADMKD wins. If there is none, no action is preselected.
-        For nCount = 0 To Me.Combo_Actions.Items.Count - 1
-            oWKTOptn = Nothing
-            oWKTOptn = TryCast(Me.Combo_Actions.Items(nCount), WTAction)
-            If Not oWKTOptn Is Nothing Then
-                If oWKTOptn.ActionCode = "ADMKD" Then
-                    Me.mnPresetADMKD = nCount
+        For nIndex = 0 To Me.Combo_Actions.Items.Count - 1
+            oAction = Nothing
+            oAction = TryCast(Me.Combo_Actions.Items(nIndex), WTAction)
+            If Not oAction Is Nothing Then
+                If oAction.ActionCode = "ADMKD" Then
+                    Me.mnPresetADMKD = nIndex
                     Exit For
                 End If
             End If
