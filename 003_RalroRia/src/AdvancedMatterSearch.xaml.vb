@@ -107,7 +107,7 @@ Partial Public Class AdvancedMatterSearch
         bOK = oConn.GetSQLTable(sSQL)
         If bOK Then
             Dim sValue As String
-            sValue = (oConn.RowItemString("UserPrompt1")).ToString().Replace(":", "")
+            sValue = oConn.RowItemString("UserPrompt1").Replace(":", "")
             If Not String.IsNullOrEmpty(sValue) Then
                 If sValue <> "" Then
                     lblUserPrompt1.Content = sValue
@@ -115,14 +115,14 @@ Partial Public Class AdvancedMatterSearch
                     CBX_User1.Content = sValue
                 End If
             End If
-            sValue = (oConn.RowItemString("UserPrompt2")).ToString().Replace(":", "")
+            sValue = oConn.RowItemString("UserPrompt2").Replace(":", "")
             If Not String.IsNullOrEmpty(sValue) Then
                 If sValue <> "" Then
                     lblUserPrompt2.Content = sValue
                     lblAndOrUser2.Content = sValue & ":"
                 End If
             End If
-            sValue = (oConn.RowItemString("UserPrompt3")).ToString().Replace(":", "")
+            sValue = oConn.RowItemString("UserPrompt3").Replace(":", "")
             If Not String.IsNullOrEmpty(sValue) Then
                 If sValue <> "" Then
                     lblUserPrompt3.Content = sValue

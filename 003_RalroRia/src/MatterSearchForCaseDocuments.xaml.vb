@@ -104,19 +104,19 @@ Partial Public Class MatterSearchForCaseDocuments
         ' text in place.
         If (oConn.GetSQLTable(oRM.GetString("UserPrompts")) = True) Then
             Dim sUserPrompt As String
-            sUserPrompt = oConn.RowItemString("UserPrompt1").ToString.Replace(":", "")
+            sUserPrompt = oConn.RowItemString("UserPrompt1").Replace(":", "")
             If Not String.IsNullOrEmpty(sUserPrompt) Then
                 If Not sUserPrompt = "" Then
                     lblUserPrompt1.Content = sUserPrompt
                 End If
             End If
-            sUserPrompt = oConn.RowItemString("UserPrompt2").ToString.Replace(":", "")
+            sUserPrompt = oConn.RowItemString("UserPrompt2").Replace(":", "")
             If Not String.IsNullOrEmpty(sUserPrompt) Then
                 If Not sUserPrompt = "" Then
                     lblUserPrompt2.Content = sUserPrompt
                 End If
             End If
-            sUserPrompt = oConn.RowItemString("UserPrompt3").ToString.Replace(":", "")
+            sUserPrompt = oConn.RowItemString("UserPrompt3").Replace(":", "")
             If Not String.IsNullOrEmpty(sUserPrompt) Then
                 If Not sUserPrompt = "" Then
                     lblUserPrompt3.Content = sUserPrompt
@@ -352,7 +352,7 @@ Partial Public Class MatterSearchForCaseDocuments
             sSQL = oRM.GetString("ActionsForWorkType")
             ' Single quotes are doubled because the code is substituted straight into the SQL
             ' text.
-            sSQL = sSQL.Replace("{WorkType}", oCD.Code.ToString.Replace("'", "''"))
+            sSQL = sSQL.Replace("{WorkType}", oCD.Code.Replace("'", "''"))
         Catch ex As Exception
             ' If it errors, no work type is selected.
             Exit Sub
@@ -450,11 +450,11 @@ Partial Public Class MatterSearchForCaseDocuments
         ' With no matter selected nothing happens, and the dialog stays open.
         If Me.SelectedItem Is Nothing Then
         Else
-            If Me.txtDocName.Text.ToString.Trim = "" Then
+            If Me.txtDocName.Text.Trim = "" Then
                 Me.SelectedItem = Nothing
             Else
                 ' The name is returned trimmed. A name that is only whitespace is refused above.
-                Me.DocumentName = Me.txtDocName.Text.ToString.Trim
+                Me.DocumentName = Me.txtDocName.Text.Trim
 
                 Try
                     oDocumentClass = Nothing

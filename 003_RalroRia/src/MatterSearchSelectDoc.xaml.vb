@@ -161,7 +161,7 @@ Public Class MatterSearchSelectDocWindow
 
         Dim sDocumentSearchText As String = ""
         Try
-            sDocumentSearchText = txtDocumentSearch.Text.ToString.Trim
+            sDocumentSearchText = txtDocumentSearch.Text.Trim
         Catch
         End Try
 
