@@ -52,7 +52,7 @@ Public Class DocumentListItem
                 oData = Nothing
                 Return New List(Of DocumentListItem)
             Else
-                Dim DocumentCount As Integer
+                Dim DocumentIndex As Integer
                 Dim oDocuments As DataTable
                 Dim objDocument As DataRow
                 Dim sfp As String
@@ -172,8 +172,8 @@ Public Class DocumentListItem
                 Else
                     ' The rows are walked backwards, so the list is in the reverse of the row
                     ' order.
-                    For DocumentCount = oDocuments.Rows.Count - 1 To 0 Step -1
-                        objDocument = oDocuments.Rows(DocumentCount)
+                    For DocumentIndex = oDocuments.Rows.Count - 1 To 0 Step -1
+                        objDocument = oDocuments.Rows(DocumentIndex)
 
                         sfp = ""
                         Try
