@@ -651,7 +651,7 @@ Partial Public Class AdvancedMatterSearchWindow
             oconName.Value = "gMatterList"
             Dim oownName As New OleDbParameter("@ownername", OleDbType.VarChar)
             oownName.Value = "AdvancedMatterSearchWindow"
-            Dim oApp() As OleDbParameter = {oHandler, oconName, oownName}
+            Dim oParams() As OleDbParameter = {oHandler, oconName, oownName}
             If oHData Is Nothing Then
                 Try
                     oHData = New EvlavelData.KHData
@@ -661,7 +661,7 @@ Partial Public Class AdvancedMatterSearchWindow
                 End Try
             End If
             Try
-                ds = oHData.FillDataSetWithoutTransaction("[dbo].[ky_NETSPGetHandlerControlSettings]", oApp, True)
+                ds = oHData.FillDataSetWithoutTransaction("[dbo].[ky_NETSPGetHandlerControlSettings]", oParams, True)
             Catch ex As Exception
 
             End Try
@@ -777,7 +777,7 @@ Partial Public Class AdvancedMatterSearchWindow
             oownName.Value = "AdvancedMatterSearchWindow"
             Dim osetName As New OleDbParameter("@settings", OleDbType.VarChar)
             osetName.Value = xmlDoc.OuterXml
-            Dim oApp() As OleDbParameter = {oHandler, oconName, oownName, osetName}
+            Dim oParams() As OleDbParameter = {oHandler, oconName, oownName, osetName}
             Dim oHData As EvlavelData.KHData = Nothing
             oHData = New EvlavelData.KHData
             Globals.SetCurrentHandler(oHData, MatterSearchControl.msCurrentHandler)
@@ -814,7 +814,7 @@ Partial Public Class AdvancedMatterSearchWindow
             End If
 
             If Not oHData Is Nothing Then
-                oHData.ExecuteNonQuery("[dbo].[ky_NETSPSaveHandlerControlSettings]", oApp, True)
+                oHData.ExecuteNonQuery("[dbo].[ky_NETSPSaveHandlerControlSettings]", oParams, True)
                 Try
                     oHData.CloseConnection()
                 Catch

@@ -674,12 +674,12 @@ Partial Public Class MatterSearchControl
             nColumn += 1
         Loop
 
-        Dim sMVCS As String = GetMattersViewControlSettings()
+        Dim sSettings As String = GetMattersViewControlSettings()
 
-        If String.IsNullOrEmpty(sMVCS) = False Then
+        If String.IsNullOrEmpty(sSettings) = False Then
 
             Dim oControlXML As New Xml.XmlDocument
-            oControlXML.LoadXml(sMVCS)
+            oControlXML.LoadXml(sSettings)
 
             Dim oGridViewColumnsNode As Xml.XmlNode = oControlXML.SelectSingleNode("GridViewColumns")
 

@@ -163,12 +163,12 @@ ExitRoutine:
         ' OriginalIndex="0" NewIndex="2" Width="120" />. moMatterGridColumnsOriginalOrder must
         ' hold at least as many columns as gMattersView. IndexOf gives -1 for a column no longer
         ' in the view.
-        For icount = 0 To nColumns - 1
-            Dim colOriginal As System.Windows.Controls.GridViewColumn = moMatterGridColumnsOriginalOrder.Item(icount)
+        For nIndex = 0 To nColumns - 1
+            Dim colOriginal As System.Windows.Controls.GridViewColumn = moMatterGridColumnsOriginalOrder.Item(nIndex)
             Dim xColumn As XmlElement = xmlDoc.CreateElement("Column")
             xColumns.AppendChild(xColumn)
             xAttribute = xmlDoc.CreateAttribute("OriginalIndex")
-            xAttribute.Value = icount.ToString().Trim()
+            xAttribute.Value = nIndex.ToString().Trim()
             xColumn.Attributes.SetNamedItem(xAttribute)
 
             xAttribute = xmlDoc.CreateAttribute("NewIndex")
@@ -479,8 +479,8 @@ ExitRoutine:
         ' Each combo is filled only while it has no selection, so a reload keeps the user's
         ' choice. The first row is selected when there is one.
         If moDTHandler IsNot Nothing AndAlso Combo_AndOrHandlerList.SelectedIndex < 0 Then
-            Dim handlerProv As New HandlerListview
-            Combo_AndOrHandlerList.DropList = handlerProv
+            Dim oHandlerListview As New HandlerListview
+            Combo_AndOrHandlerList.DropList = oHandlerListview
             Dim itemList As List(Of HandlerListItem) = New List(Of HandlerListItem)
             For Each row As DataRow In moDTHandler.Rows
 
