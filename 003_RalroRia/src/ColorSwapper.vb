@@ -70,8 +70,8 @@ Public Class ColorSwapper
         Dim nBlue As Decimal = oColour.B
         ' Perceived brightness from 0 to 255. Pure red gives sqrt(0.299 × 255²) ≈ 139, which is
         ' below 167, so it gets white text.
-        Dim val As Decimal = Math.Sqrt(0.299 * nRed * nRed + 0.587 * nGreen * nGreen + 0.114 * nBlue * nBlue)
-        If val < 167 Then
+        Dim nBrightness As Decimal = Math.Sqrt(0.299 * nRed * nRed + 0.587 * nGreen * nGreen + 0.114 * nBlue * nBlue)
+        If nBrightness < 167 Then
             moColors.Add(sTemp, "white")
             Return "white"
         Else
