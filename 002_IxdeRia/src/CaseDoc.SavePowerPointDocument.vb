@@ -1,4 +1,4 @@
-Imports EvlaVelData
+Imports EvlavelData
 Imports KHNetworkSecurity
 Imports KHAzureFunctions
 Imports ComponentLogon
