@@ -1,4 +1,4 @@
-Imports EvlaVelData
+Imports EvlavelData
 Imports ComponentLogon
 Imports KHDocumentClassControls
 Imports KHCommonControls
